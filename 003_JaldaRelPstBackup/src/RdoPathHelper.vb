@@ -1,0 +1,5 @@
+''' <summary>
+''' Declares no members, so it serves only as a type name.
+''' </summary>
+Public Class RdoPathHelper
+End Class
