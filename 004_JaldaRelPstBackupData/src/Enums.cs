@@ -63,7 +63,8 @@ namespace JaldaRel.PstBackup.Data
         {
             Unknown,
             Pst,
-            Ost
+            Ost,
+            DownloadableOstFile
         }
 
         #endregion
@@ -112,7 +113,9 @@ namespace JaldaRel.PstBackup.Data
             Activated,
             Trial,
             TrialExpired,
-            ActivatedUpgradable
+            ActivatedUpgradable,
+            Missing,
+            Invalid
 
         }
         /// <summary>
@@ -131,7 +134,9 @@ namespace JaldaRel.PstBackup.Data
             /// Set apart from the other failures to mark a result read before any activation call
             /// ran.
             /// </summary>
-            NotInitializedError = -100
+            NotInitializedError = -100,
+            TrialExpired = -101,
+            Error = -102
         }
     }
 }
