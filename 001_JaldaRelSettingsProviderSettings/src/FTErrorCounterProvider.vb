@@ -31,6 +31,14 @@ Public Class FTErrorCounterProvider
         End If
     End Sub
 
+    ''' <summary>
+    ''' For ApplicationSettingsBase, which creates the provider of FTErrorCounter itself. The
+    ''' name is the provider's name; the folder comes from the shared short name.
+    ''' </summary>
+    Public Sub New()
+        Me.New("FTErrorCounterProvider", Nothing, Nothing)
+    End Sub
+
     Public Shared ReadOnly Property ProductShortname() As String
         Get
             Return _productShortname

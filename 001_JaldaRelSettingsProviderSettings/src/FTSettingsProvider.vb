@@ -56,15 +56,15 @@ Public Class FTSettingsProvider
         FreeVariables.Add("OSTToConvert")
         FreeVariables.Add("ActivationCode")
         FreeVariables.Add("SyncStartTime")
-        FreeVariables.Add("SkipNonLocalPSTs")
+        FreeVariables.Add("SkipNonLocalOSTs")
         FreeVariables.Add("ConnectToOutlook")
 
         If Not String.IsNullOrEmpty(productShortname) Then
             _productShortName = productShortname
         End If
 
-        ' Receives the product name as passed, even when it is empty or Nothing.
-        _errorCounterProvider = New FTErrorCounterProvider(productShortname, Nothing, Nothing)
+        ' Sets the shared short name that puts ErrorCounter.config in this product's settings folder.
+        _errorCounterProvider = New FTErrorCounterProvider(Nothing, Nothing, productShortname)
 
         If String.IsNullOrEmpty(settingsPath) Then
             ' GetAppSettingsPath is overridable and runs from the constructor, so an override

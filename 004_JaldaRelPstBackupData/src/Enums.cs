@@ -49,7 +49,8 @@ namespace JaldaRel.PstBackup.Data
             SyncInLastMonthsTasks,
             SyncInLastMonthsJournal,
             SyncInLastMonthsMails,
-            ConnectToOutlook
+            ConnectToOutlook,
+            ScanProfile
         }
 
         #endregion
