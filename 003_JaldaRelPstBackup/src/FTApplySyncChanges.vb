@@ -189,8 +189,8 @@ Public Class FTApplySyncChanges
                 End If
 
                 ' Deletes from the left collection look up the deleted entry in column
-                ' EntryID2 and delete its EntryID1 partner from the left store.
-                ProcessDeletes(_outlookFoldersSync.DeletesLeftCollection, CollectionFromTypes.FromSource)
+                ' EntryID1 and delete its EntryID2 partner from the right store.
+                ProcessDeletes(_outlookFoldersSync.DeletesLeftCollection, CollectionFromTypes.FromDestination)
 
                 If worker.CancellationPending Then
                     e.Cancel = True
@@ -198,8 +198,8 @@ Public Class FTApplySyncChanges
                 End If
 
                 ' Deletes from the right collection look up the deleted entry in column
-                ' EntryID1 and delete its EntryID2 partner from the right store.
-                ProcessDeletes(_outlookFoldersSync.DeletesRightCollection, CollectionFromTypes.FromDestination)
+                ' EntryID2 and delete its EntryID1 partner from the left store.
+                ProcessDeletes(_outlookFoldersSync.DeletesRightCollection, CollectionFromTypes.FromSource)
 
                 If worker.CancellationPending Then
                     e.Cancel = True
@@ -216,8 +216,9 @@ Public Class FTApplySyncChanges
                     Return False
                 End If
 
-                ' With -1 the lookup store is beStore.LeftStore; ModifiedItemsLeftCollection
-                ' is not applied by this method.
+                ' With 0 the left changes are copied over their partners in beStore.RightStore;
+                ' with -1 the lookup store is beStore.LeftStore.
+                ProcessModifiedItems(_outlookFoldersSync.ModifiedItemsLeftCollection, 0)
                 ProcessModifiedItems(_outlookFoldersSync.ModifiedItemsRightCollection, -1)
 
                 If worker.CancellationPending Then
@@ -548,16 +549,16 @@ Public Class FTApplySyncChanges
             If FTLog.ConsecutiveErrCountReached Then
                 Dim res As PathHelper.PathErrors
 
-                If Not PathHelper.DirectoryExists(CStr(_settings.Item(OstToPstSettings.PstPath.ToString).Value),
+                If Not PathHelper.DirectoryExists(CStr(_settings.Item(OstToPstSettings.DestinationPath.ToString).Value),
                                                   res) AndAlso res <> PathHelper.PathErrors.Success Then
-                    SyncStatus = FtSyncStatus.DestinationFolderNotAvailable
+                    SyncStatus = FtSyncStatus.DestinationNotAvailable
 
                     _syncCommon.IncreaseErrorCounter(FTErrorCounter.Default.DestinationFolder,
                                                      String.Format(LogTexts.Errors_DestFldNotAvail,
-                                                                   _settings.Item(OstToPstSettings.PstPath.ToString).Value))
+                                                                   _settings.Item(OstToPstSettings.DestinationPath.ToString).Value))
 
                     Throw New Exception(String.Format(LogTexts.Errors_DestFldNotAvail2,
-                                                      _settings.Item(OstToPstSettings.PstPath.ToString).Value))
+                                                      _settings.Item(OstToPstSettings.DestinationPath.ToString).Value))
 
                 End If
 
@@ -926,19 +927,19 @@ Public Class FTApplySyncChanges
                                                     Dim res As PathHelper.PathErrors
 
                                                     If Not PathHelper.DirectoryExists(CStr(
-                                                        _settings.Item(OstToPstSettings.PstPath.ToString).Value),
+                                                        _settings.Item(OstToPstSettings.DestinationPath.ToString).Value),
                                                                                       res) AndAlso
                                                        res <> PathHelper.PathErrors.Success Then
-                                                        SyncStatus = FtSyncStatus.DestinationFolderNotAvailable
+                                                        SyncStatus = FtSyncStatus.DestinationNotAvailable
 
                                                         _syncCommon.IncreaseErrorCounter(
                                                             FTErrorCounter.Default.DestinationFolder,
                                                             String.Format(LogTexts.Errors_DestFldNotAvail,
-                                                                          _settings.Item(OstToPstSettings.PstPath.ToString).Value))
+                                                                          _settings.Item(OstToPstSettings.DestinationPath.ToString).Value))
 
                                                         Throw New Exception(
                                                                 String.Format(LogTexts.Errors_DestFldNotAvail2,
-                                                                              _settings.Item(OstToPstSettings.PstPath.ToString).Value))
+                                                                              _settings.Item(OstToPstSettings.DestinationPath.ToString).Value))
 
                                                     End If
 
@@ -1032,7 +1033,7 @@ Public Class FTApplySyncChanges
                                                     End Try
 
                                                     worker.ReportProgress(totalProgress + 1,
-                                                                          New ProgressReport(ProgressStages.currentSyncError,
+                                                                          New ProgressReport(ProgressStages.CopyingItems,
                                                                                              filePath))
 
                                                 Else
@@ -1228,7 +1229,7 @@ Public Class FTApplySyncChanges
     Private Sub ProcessDeletes(ByRef DeletedItems As Collection, collectionFrom As CollectionFromTypes,
                                Optional ByVal moveToDeletedFolder As Boolean = False)
 
-        If DeletedItems IsNot Nothing AndAlso DeletedItems.Count > 0 Then
+        If DeletedItems Is Nothing OrElse DeletedItems.Count = 0 Then
             Return
         End If
 
@@ -1430,18 +1431,18 @@ Public Class FTApplySyncChanges
                                     Dim res As PathHelper.PathErrors
 
                                     If Not PathHelper.DirectoryExists(CStr(
-                                        _settings.Item(OstToPstSettings.PstPath.ToString).Value),
+                                        _settings.Item(OstToPstSettings.DestinationPath.ToString).Value),
                                                                       res) AndAlso
                                        res <> PathHelper.PathErrors.Success Then
-                                        SyncStatus = FtSyncStatus.DestinationFolderNotAvailable
+                                        SyncStatus = FtSyncStatus.DestinationNotAvailable
 
                                         _syncCommon.IncreaseErrorCounter(FTErrorCounter.Default.DestinationFolder,
                                                                          String.Format(LogTexts.Errors_DestFldNotAvail,
-                                                                                       _settings.Item(OstToPstSettings.PstPath.ToString).Value))
+                                                                                       _settings.Item(OstToPstSettings.DestinationPath.ToString).Value))
 
                                         Throw New Exception(
                                                 String.Format(LogTexts.Errors_DestFldNotAvail2,
-                                                              _settings.Item(OstToPstSettings.PstPath.ToString).Value))
+                                                              _settings.Item(OstToPstSettings.DestinationPath.ToString).Value))
 
                                     End If
 
@@ -1586,9 +1587,9 @@ Public Class FTApplySyncChanges
                                         '' items of SOURCE Folder
                                         curLeftEntryID = curEntryID.EntryID
                                         curLeftSubject = .LeftSubject
-                                        curLeftLastModificationDate = .LeftLastModified
+                                        curLeftLastModificationDate = .LastModified
                                         '' items of TARGET folder
-                                        curRightEntryID = curEntryID.RightEntryID
+                                        curRightEntryID = curEntryID.PairEntryID
                                         curRightMessageClass = .Tag
                                         curRightSubject = .RightSubject
 
@@ -1867,18 +1868,18 @@ Public Class FTApplySyncChanges
                                     Dim res As PathHelper.PathErrors
 
                                     If Not PathHelper.DirectoryExists(CStr(
-                                        _settings.Item(OstToPstSettings.PstPath.ToString).Value),
+                                        _settings.Item(OstToPstSettings.DestinationPath.ToString).Value),
                                                                       res) AndAlso
                                        res <> PathHelper.PathErrors.Success Then
-                                        SyncStatus = FtSyncStatus.DestinationFolderNotAvailable
+                                        SyncStatus = FtSyncStatus.DestinationNotAvailable
 
                                         _syncCommon.IncreaseErrorCounter(FTErrorCounter.Default.DestinationFolder,
                                                                          String.Format(LogTexts.Errors_DestFldNotAvail,
-                                                                                       _settings.Item(OstToPstSettings.PstPath.ToString).Value))
+                                                                                       _settings.Item(OstToPstSettings.DestinationPath.ToString).Value))
 
                                         Throw New Exception(
                                                 String.Format(LogTexts.Errors_DestFldNotAvail2,
-                                                              _settings.Item(OstToPstSettings.PstPath.ToString).Value))
+                                                              _settings.Item(OstToPstSettings.DestinationPath.ToString).Value))
 
                                     End If
 

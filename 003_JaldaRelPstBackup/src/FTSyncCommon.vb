@@ -158,7 +158,7 @@ Public Class FTSyncCommon
         Try
             ' The cap comes from the setting's DefaultValue, not Value, so changing the stored
             ' value does not move it. Once the counter reaches the cap it stays there.
-            Dim limit As Integer = CInt(_settings(OstToPstSettings.LimitCounter.ToString()).DefaultValue)
+            Dim limit As Integer = CInt(_settings(OstToPstSettings.FailuresLimit.ToString()).DefaultValue)
 
             If errorCounter < limit Then
                 errorCounter += 1
@@ -185,7 +185,7 @@ Public Class FTSyncCommon
     End Sub
 
     Public Sub ConfigureServerLog()
-        FTLog.ConfigureServerListener(CStr(_settings(OstToPstSettings.ServerUrl.ToString()).Value), ProductShortName, False)
+        FTLog.ConfigureServerListener(CStr(_settings(OstToPstSettings.ServerLogPath.ToString()).Value), ProductShortName, False)
     End Sub
 
     ''' <summary>
@@ -217,8 +217,8 @@ Public Class FTSyncCommon
             ' Missing, and any other negative gives Invalid. An exception, including oLib4Team
             ' being Nothing, also gives Invalid.
             iRest = oLib4Team.GetRest()
-            If iRest = 0 Then Return ActivationStatus.Valid
-            If iRest > 0 Then Return ActivationStatus.Value
+            If iRest = 0 Then Return ActivationStatus.Activated
+            If iRest > 0 Then Return ActivationStatus.Trial
 
             If iRest = -2 Then
                 Return ActivationStatus.Missing
@@ -250,7 +250,7 @@ Public Class FTSyncCommon
                 ' is not increased.
                 errorMessage = String.Format(message)
 
-                FTLog.ServerError(errorMessage, CStr(_settings(OstToPstSettings.ServerUrl.ToString()).Value), FTMainSync._scheduledSync)
+                FTLog.ServerError(errorMessage, CStr(_settings(OstToPstSettings.ServerLogPath.ToString()).Value), FTMainSync._scheduledSync)
                 errorMessage = String.Format(LogTexts.Errors_Act1, errorMessage, GetInstallationID())
                 FTLog.Error(errorMessage)
                 ' The counter is saved straight after the increment so the new count survives a
@@ -263,7 +263,7 @@ Public Class FTSyncCommon
                 Dim errorText As String = GetActivationErrorDescription(ActivationError)
 
                 errorText = String.Format(LogTexts.Errors_Act2, errorText)
-                FTLog.ServerError(errorText, CStr(_settings(OstToPstSettings.ServerUrl.ToString()).Value), FTMainSync._scheduledSync)
+                FTLog.ServerError(errorText, CStr(_settings(OstToPstSettings.ServerLogPath.ToString()).Value), FTMainSync._scheduledSync)
                 errorText = String.Format(LogTexts.Errors_Act1, errorText, GetInstallationID())
 
                 FTLog.Error(errorText)

@@ -30,7 +30,7 @@ Public Class PstFileAddToOutlookManager
             ' forced collection also frees wrappers created implicitly above, such as the Stores
             ' collection.
             oRdoSession.Logoff()
-            System.Runtime.InteropServices.Marshal.FinalReleaseComObject(oRdoSession)
+            If Marshal.IsComObject(oRdoSession) Then System.Runtime.InteropServices.Marshal.FinalReleaseComObject(oRdoSession)
             GC.Collect()
             GC.WaitForPendingFinalizers()
 

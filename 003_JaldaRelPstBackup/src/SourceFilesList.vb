@@ -74,7 +74,7 @@ Public Class SourceFilesList
     Public Overrides Function ToString() As String
         ' Only the first path is returned, because the loop exits after one item and the separator
         ' is never added.
-        If Me.Dictionary.Count > 0 Then
+        If Me.Count > 0 Then
             Dim value As New StringBuilder()
             For Each file In Me
                 If value.Length > 0 Then value.Append(_splitSymbol & " ")
@@ -126,7 +126,7 @@ Public Class SourceFilesList
 
     Protected Function GetListByConnection(ByVal isConnected As Boolean) As SourceFilesList
         Dim result = New SourceFilesList
-        For Each item In Me
+        For Each item As FilesToConvert In Me
             If item.IsConnected = isConnected Then
                 result.Add(item)
             End If

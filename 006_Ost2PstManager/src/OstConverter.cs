@@ -94,9 +94,10 @@ namespace Ost2Pst.Manager
             {
                 if (session.LoggedOn)
                     session.Logoff();
-                Marshal.ReleaseComObject(session);
+                if (Marshal.IsComObject(session))
+                    Marshal.ReleaseComObject(session);
             }
-            if (currentFolder != null)
+            if (currentFolder != null && Marshal.IsComObject(currentFolder))
                 Marshal.ReleaseComObject(currentFolder);
             session = null;
             currentFolder = null;
@@ -133,7 +134,7 @@ namespace Ost2Pst.Manager
                 {
                     stepCount++;
 
-                    worker.ReportProgress(lastProgress + stepCount, new ProgressReport(ProgressStages.OstConversion, Path.GetFileName(this.ostManager.OstPath)));
+                    worker.ReportProgress(lastProgress + stepCount, new ProgressReport(ProgressStages.LoadingNotConFileItems, Path.GetFileName(this.ostManager.OstPath)));
                     for (int j = 1; j < 20; j++)
                     {
                         Thread.Sleep(1000);
@@ -257,7 +258,7 @@ namespace Ost2Pst.Manager
                         // lastProgress. Dividing by totalItems throws when it is zero, but that
                         // can only happen if no folder had children, in which case this loop never
                         // runs.
-                        worker.ReportProgress(lastProgress + ((((errorItems + processedItems + skippedItems) * (62/totalFilesCount)) / totalItems)), new ProgressReport(ProgressStages.MessageConversion, Path.GetFileName(logonPstPath)));
+                        worker.ReportProgress(lastProgress + ((((errorItems + processedItems + skippedItems) * (62/totalFilesCount)) / totalItems)), new ProgressReport(ProgressStages.CopyingNotConItems, Path.GetFileName(logonPstPath)));
                     }
 
                     // The temporary folder is removed after every page of 100, so the disk holds
@@ -502,7 +503,7 @@ namespace Ost2Pst.Manager
             {
                 // Releases each imported item at once so COM references do not pile up over
                 // thousands of messages.
-                if (mail != null)
+                if (mail != null && Marshal.IsComObject(mail))
                     Marshal.ReleaseComObject(mail);
             }
         }

@@ -166,7 +166,7 @@ namespace Ost2Pst.Manager
         {
             get
             {
-                if (this.storageType == StorageType.OutLook)
+                if (this.storageType == StorageType.Ost)
                 {
                     return this.storageFile.Root;
                 }
@@ -218,11 +218,11 @@ namespace Ost2Pst.Manager
                 string extention = Path.GetExtension(filePath);
                 if (!string.IsNullOrEmpty(extention) && extention.ToLower() == ".pst")
                 {
-                    this.storageType = StorageType.Exchange;
+                    this.storageType = StorageType.Pst;
                 }
                 else if (!string.IsNullOrEmpty(extention) && extention.ToLower() == ".ost")
                 {
-                    this.storageType = StorageType.OutLook;
+                    this.storageType = StorageType.Ost;
                 }
                 else
                 {
@@ -251,7 +251,7 @@ namespace Ost2Pst.Manager
                         counter++;
 
                         // Report progress
-                        worker.ReportProgress(lastProgress + counter, new ProgressReport(ProgressStages.LoadingFiles, System.IO.Path.GetFileName(filePath)));
+                        worker.ReportProgress(lastProgress + counter, new ProgressReport(ProgressStages.LoadingNotConFile, System.IO.Path.GetFileName(filePath)));
 
                         // Sleep while thread is working
                         for (int i = 1; i < 20; i++)
@@ -329,11 +329,11 @@ namespace Ost2Pst.Manager
                 string extention = Path.GetExtension(filePath);
                 if (!string.IsNullOrEmpty(extention) && extention.ToLower() == ".pst")
                 {
-                    this.storageType = StorageType.Exchange;
+                    this.storageType = StorageType.Pst;
                 }
                 else if (!string.IsNullOrEmpty(extention) && extention.ToLower() == ".ost")
                 {
-                    this.storageType = StorageType.OutLook;
+                    this.storageType = StorageType.Ost;
                 }
                 else
                 {
@@ -457,7 +457,7 @@ namespace Ost2Pst.Manager
             }
 
             RecoveredFolder rootFolder = new RecoveredFolder();
-            if (this.storageType == StorageType.Exchange)
+            if (this.storageType == StorageType.Pst)
             {
                 rootFolder.Id = this.storageFile.MailboxRoot.Id;
                 rootFolder.Name = this.Name;
@@ -758,21 +758,21 @@ namespace Ost2Pst.Manager
         {
             if (!string.IsNullOrEmpty(containerClass))
             {
-                if (containerClass == ItemType.ToString(ItemTypeEnum.Appoinment))
+                if (containerClass == ItemType.ToString(ItemTypeEnum.Appointment))
                 {
-                    return FolderIcon.Appointment;
+                    return FolderIcon.Calendar;
                 }
                 else if (containerClass == ItemType.ToString(ItemTypeEnum.Contact))
                 {
-                    return FolderIcon.Contact;
+                    return FolderIcon.Contacts;
                 }
                 else if (containerClass == ItemType.ToString(ItemTypeEnum.Meeting))
                 {
-                    return FolderIcon.Meeting;
+                    return FolderIcon.Calendar;
                 }
                 else if (containerClass == ItemType.ToString(ItemTypeEnum.Note))
                 {
-                    return FolderIcon.Note;
+                    return FolderIcon.Notes;
                 }
                 else if (containerClass == ItemType.ToString(ItemTypeEnum.Report))
                 {
@@ -780,12 +780,12 @@ namespace Ost2Pst.Manager
                 }
                 else if (containerClass == ItemType.ToString(ItemTypeEnum.Task))
                 {
-                    return FolderIcon.Task;
+                    return FolderIcon.Tasks;
                 }
             }
 
             // Outlook known folder
-            if (this.storageType == StorageType.Exchange)
+            if (this.storageType == StorageType.Pst)
             {
                 if (folderId == 32802)
                 {
@@ -793,23 +793,23 @@ namespace Ost2Pst.Manager
                 }
                 else if (folderId == 32930)
                 {
-                    return FolderIcon.Deleted;
+                    return FolderIcon.DeletedItems;
                 }
                 else if (folderId == 32866)
                 {
-                    return FolderIcon.Draft;
+                    return FolderIcon.Drafts;
                 }
                 else if (folderId == 32962)
                 {
-                    return FolderIcon.Junkmail;
+                    return FolderIcon.JunkEmail;
                 }
                 else if (folderId == 33506)
                 {
-                    return FolderIcon.RSS;
+                    return FolderIcon.RSSFeed;
                 }
                 else if (folderId == 33474)
                 {
-                    return FolderIcon.Task;
+                    return FolderIcon.Tasks;
                 }
                 else if (folderId == 33442)
                 {
@@ -818,7 +818,7 @@ namespace Ost2Pst.Manager
             }
 
             // Exchange folder
-            if (this.storageType == StorageType.OutLook)
+            if (this.storageType == StorageType.Ost)
             {
                 if (folderId == 8578)
                 {
@@ -826,23 +826,23 @@ namespace Ost2Pst.Manager
                 }
                 else if (folderId == 8610)
                 {
-                    return FolderIcon.Deleted;
+                    return FolderIcon.DeletedItems;
                 }
                 else if (folderId == 8546)
                 {
-                    return FolderIcon.Draft;
+                    return FolderIcon.Drafts;
                 }
                 else if (folderId == 8642)
                 {
-                    return FolderIcon.Junkmail;
+                    return FolderIcon.JunkEmail;
                 }
                 else if (folderId == 37730)
                 {
-                    return FolderIcon.RSS;
+                    return FolderIcon.RSSFeed;
                 }
                 else if (folderId == 37794)
                 {
-                    return FolderIcon.Task;
+                    return FolderIcon.Tasks;
                 }
                 else if (folderId == 32898)
                 {
@@ -859,11 +859,11 @@ namespace Ost2Pst.Manager
         /// </summary>
         private IList<Folder> GetAllFolders()
         {
-            if (this.storageType == StorageType.Exchange)
+            if (this.storageType == StorageType.Pst)
             {
                 return this.storageFile.MailboxRoot.GetFolders(true);
             }
-            else if (this.storageType == StorageType.OutLook)
+            else if (this.storageType == StorageType.Ost)
             {
                 Folder realRootFolder = this.GetStorageRootForExchange();
                 if (realRootFolder != null)
@@ -900,7 +900,7 @@ namespace Ost2Pst.Manager
                 currentFolder = this.storageFile.Root;
             }
 
-            if (this.storageType == StorageType.OutLook)
+            if (this.storageType == StorageType.Ost)
             {
                 // Find IPM_SUBTREE folder
                 foreach (Folder subFolder in currentFolder.GetFolders())

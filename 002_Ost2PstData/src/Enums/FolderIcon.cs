@@ -19,6 +19,8 @@ namespace Ost2Pst.Data.Enums
         RSSFeed = 11,
         SentItems = 12,
         Tasks = 13,
-        Empty = 14
+        Empty = 14,
+        Report = 15,
+        Folder = 16
     }
 }

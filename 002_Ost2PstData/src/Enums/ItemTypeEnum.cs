@@ -21,6 +21,10 @@ namespace Ost2Pst.Data.Enums
         [Description("Task")]
         Task = 5,
         [Description("Note.OutlookHomepage")]
-        RssFeed = 6
+        RssFeed = 6,
+        [Description("Meeting")]
+        Meeting = 7,
+        [Description("Report")]
+        Report = 8
     }
 }

@@ -37,6 +37,7 @@ Namespace Synchronization
 
         Private WithEvents AppChange As FTApplySyncChanges = Nothing
         Private WithEvents OutlookSync As FTOutlookSynchronization = Nothing
+        Private WithEvents _worker As New System.ComponentModel.BackgroundWorker With {.WorkerReportsProgress = True, .WorkerSupportsCancellation = True}
 
         'Main sync vars
 
@@ -75,15 +76,15 @@ Namespace Synchronization
         ''' </summary>
         Private Function CreateDirs() As Boolean
 
-            If CType(_settings.Item(OstToPstSettings.EnableBackup.ToString).Value, Boolean) Then
+            If CType(_settings.Item(OstToPstSettings.CreateDestinationPath.ToString).Value, Boolean) Then
                 Dim pe As PathHelper.PathErrors
                 Try
-                    If PathHelper.ValidatePath(CType(_settings.Item(OstToPstSettings.SecondaryDirPath.ToString).Value, String)
-                        ) Then System.IO.Directory.CreateDirectory(CType(_settings.Item(OstToPstSettings.SecondaryDirPath.ToString).Value, String))
+                    If PathHelper.ValidatePath(CType(_settings.Item(OstToPstSettings.DestinationPath.ToString).Value, String)
+                        ) Then System.IO.Directory.CreateDirectory(CType(_settings.Item(OstToPstSettings.DestinationPath.ToString).Value, String))
                 Catch dirEx As System.IO.DirectoryNotFoundException
                     Throw
                 End Try
-                If PathHelper.DirectoryExists(CType(_settings.Item(OstToPstSettings.SecondaryDirPath.ToString).Value, String), pe) Then
+                If PathHelper.DirectoryExists(CType(_settings.Item(OstToPstSettings.DestinationPath.ToString).Value, String), pe) Then
                     Return True
                 End If
                 Return False
@@ -92,7 +93,145 @@ Namespace Synchronization
         End Function
 
 
+        ''' <summary>
+        ''' Starts a run on the synchronizer's own worker and returns at once. The worker reports
+        ''' ProgressReport stages and can be cancelled; when the run ends, FTSyncCommon holds its
+        ''' SyncStatus and SyncErrors and the worker's result is a ConvertResult with the files created.
+        ''' </summary>
         Public Sub Synchronize(ByVal scheduledSync As Boolean)
+            _scheduledSync = scheduledSync
+            FTSyncCommon.Synchronizing = True
+            _syncCommon.SyncResultRecieved = False
+            _worker.RunWorkerAsync(scheduledSync)
+        End Sub
+
+        Public ReadOnly Property Worker() As System.ComponentModel.BackgroundWorker
+            Get
+                Return _worker
+            End Get
+        End Property
+
+        Private Sub _worker_DoWork(ByVal sender As Object, ByVal e As System.ComponentModel.DoWorkEventArgs) Handles _worker.DoWork
+            Dim notFound As New List(Of String)
+            Dim created As New ArrayList
+            _syncStart = Now
+            _syncStatus = FtSyncStatus.SyncStarted
+            Try
+                _syncCommon.ConfigureLocalLog()
+                PrepareSynchronization(_worker, e)
+                If _syncStatus = FtSyncStatus.SyncFailed Then Return
+                If e.Cancel Then
+                    _syncStatus = FtSyncStatus.SyncStopped
+                    Return
+                End If
+
+                Dim activation As ActivationStatus = _syncCommon.ActivationState()
+                If activation <> ActivationStatus.Activated AndAlso activation <> ActivationStatus.Trial Then
+                    _syncCommon.SetActivationError()
+                    If Not _settings.FreeParamsOnly() Then
+                        _syncStatus = FtSyncStatus.SyncStartFailed
+                        Return
+                    End If
+                End If
+
+                _worker.ReportProgress(Data.Consts.PrgBarReadDataBeforeSync, New Ost2Pst.Data.Classes.ProgressReport(Ost2Pst.Data.Enums.ProgressStages.ReadingInitialData, String.Empty))
+                LoadStores(CStr(_settings.Item(OstToPstSettings.DestinationPath.ToString).Value), _worker, e, notFound, created)
+                If e.Cancel OrElse _syncStatus = FtSyncStatus.SyncStopped Then
+                    _syncStatus = FtSyncStatus.SyncStopped
+                    Return
+                End If
+
+                ' Named files that are not in the profile but exist on disk are converted as not connected.
+                Dim notConnected As List(Of String) = notFound.FindAll(Function(file) IO.File.Exists(file))
+                notFound.RemoveAll(Function(file) IO.File.Exists(file))
+                If notFound.Count > 0 Then FTLog.Error(String.Format(LogTexts.Errors_SrcPathErr, ConvertToString(notFound)))
+                If created.Count > 0 Then FTLog.Information(String.Format(LogTexts.Errors_StoragesNewBackup, ConvertToString(created.Cast(Of String).ToList())))
+                _worker.ReportProgress(Data.Consts.PrgBarLoadItemsBeforeSynctValue, New Ost2Pst.Data.Classes.ProgressReport(Ost2Pst.Data.Enums.ProgressStages.LoadingItems, String.Empty))
+
+                Dim totalFiles As Integer = notConnected.Count
+                If syncBeRdoStores Is Nothing OrElse syncBeRdoStores.Count = 0 Then
+                    FTLog.Information(LogTexts.Errors_NoStores)
+                    If notConnected.Count = 0 Then _syncStatus = FtSyncStatus.NoFiles
+                ElseIf AllStoresUnchanged(syncBeRdoStores) Then
+                    FTLog.Information(LogTexts.Errors_BackupSkipped)
+                Else
+                    For Each beStore As FTSyncBEStore In syncBeRdoStores.Values
+                        If beStore.NothingChanged Then
+                            beStore.Release()
+                            FileTimeUtils.RestoreFileTimes(beStore.LeftStorePath)
+                        End If
+                    Next
+                    RemoveUnchangedStores(syncBeRdoStores)
+                    totalFiles += syncBeRdoStores.Count
+
+                    OutlookSync = New FTOutlookSynchronization(_syncErrors, _syncCommon, _settings, _outlookFoldersSync)
+                    Select Case OutlookSync.Sync(1S, syncBeRdoStores, _worker, e, totalFiles)
+                        Case FtSyncStatus.SyncStopped
+                            _syncStatus = FtSyncStatus.SyncStopped
+                            Return
+                        Case FtSyncStatus.SyncFailed
+                            _syncStatus = FtSyncStatus.SyncFailed
+                            Return
+                    End Select
+
+                    AppChange = New FTApplySyncChanges(_settings, _syncCommon, _outlookFoldersSync)
+                    If Not AppChange.Apply(OutlookSync.ItemsCount, syncBeRdoStores, _syncStatus, _worker, e, True, totalFiles) Then
+                        _syncStatus = If(e.Cancel, FtSyncStatus.SyncStopped, FtSyncStatus.SyncFailed)
+                        Return
+                    End If
+                    _syncErrors.Errors = FTLog.ErrorCount
+                End If
+                ' The stores are closed before the not connected files open their own session.
+                CloseOutlook()
+
+                Dim lastProgress As Integer = CInt(Data.Consts.PrgBarSyncApllyEndValue * (totalFiles - notConnected.Count) / Math.Max(1, totalFiles))
+                For Each ostPath As String In notConnected
+                    _ostManager.LoadStorage(_worker, e, ostPath, totalFiles, lastProgress, CType(_settings.Item(OstToPstSettings.SkipFolders.ToString).Value, Specialized.StringCollection))
+                    If e.Cancel Then
+                        _syncStatus = FtSyncStatus.SyncStopped
+                        Exit For
+                    End If
+                    If _ostManager.CorruptOst OrElse _ostManager.LockedOst OrElse _ostManager.ErrorLoading Then
+                        _syncErrors.Failed += 1
+                    Else
+                        _ostManager.OstConverter.DoConvert(_worker, e, CStr(_settings.Item(OstToPstSettings.DestinationPath.ToString).Value), created, totalFiles, lastProgress,
+                                                           CBool(_settings.Item(OstToPstSettings.SyncPrivateItems.ToString).Value))
+                    End If
+                    _ostManager.CloseStorage()
+                Next
+                If notConnected.Count > 0 Then _ostManager.OstConverter.Close()
+                If e.Cancel Then _syncStatus = FtSyncStatus.SyncStopped
+            Catch destEx As Exception When TypeOf destEx Is DestinationNotAvailableException OrElse TypeOf destEx Is IO.DirectoryNotFoundException
+                FTLog.Error(destEx.Message)
+                _syncStatus = FtSyncStatus.DestinationNotAvailable
+                _syncCommon.IncreaseErrorCounter(FTErrorCounter.Default.DestinationFolder, destEx.Message)
+                FTErrorCounter.Default.Save()
+            Catch ex As Exception
+                FTLog.Error(ex.Message)
+                _syncStatus = FtSyncStatus.SyncFailed
+            Finally
+                If _syncStatus = FtSyncStatus.SyncStarted Then _syncStatus = FtSyncStatus.SyncComplete
+                _syncFinish = Now
+                CloseOutlook()
+                If _storeHelper IsNot Nothing Then _storeHelper.Dispose()
+                Select Case _syncStatus
+                    Case FtSyncStatus.SyncComplete
+                        FTLog.Information(String.Format(If(_syncErrors.Failed > 0, LogTexts.Errors_SyncEnded2, LogTexts.Errors_SyncEnded1), _syncFinish, _syncErrors.Failed))
+                    Case FtSyncStatus.SyncStopped
+                        FTLog.Information(String.Format(LogTexts.Errors_SyncEnded3, _syncFinish))
+                    Case Else
+                        FTLog.Error(String.Format(LogTexts.Errors_SyncEnded4, _syncFinish, _syncStatus))
+                End Select
+                e.Result = New Data.Classes.ConvertResult(_syncStatus) With {.FileNamesList = created}
+            End Try
+        End Sub
+
+        Private Sub _worker_RunWorkerCompleted(ByVal sender As Object, ByVal e As System.ComponentModel.RunWorkerCompletedEventArgs) Handles _worker.RunWorkerCompleted
+            _syncCommon.SyncStatus = _syncStatus
+            _syncCommon.SyncErrors = _syncErrors
+            _syncCommon.SyncScheduledResult = _scheduledSync
+            _syncCommon.SyncResultRecieved = True
+            FTSyncCommon.Synchronizing = False
         End Sub
 
         ''' <summary>
@@ -199,17 +338,17 @@ Namespace Synchronization
                 ByVal backgroundWorker As System.ComponentModel.BackgroundWorker,
                 ByVal e As System.ComponentModel.DoWorkEventArgs,
                 ByRef notFoundSourceFiles As List(Of String), ByRef createdFileNames As ArrayList)
-            Dim stores As Collections.Specialized.StringCollection = CType(_settings.Item(OstToPstSettings.CustomStorePathList.ToString).Value, Collections.Specialized.StringCollection)
+            Dim stores As Collections.Specialized.StringCollection = CType(_settings.Item(OstToPstSettings.OSTToConvert.ToString).Value, Collections.Specialized.StringCollection)
             Dim scanForProfileStore As Boolean = CType(_settings.Item(OstToPstSettings.ScanProfile.ToString).DefaultValue, Boolean)
 
             If backgroundWorker.CancellationPending Then
                 e.Cancel = True
-                _syncStatus = FtSyncStatus.Stopped
+                _syncStatus = FtSyncStatus.SyncStopped
             End If
 
             ' This map is what CloseOutlook later releases and hashes.
             syncBeRdoStores = _storeHelper.GetBEProfileStores(rightPath, scanForProfileStore, stores, False,
-                                    CType(_settings.Item(OstToPstSettings.DeleteMissingFiles.ToString).Value, Boolean), notFoundSourceFiles, createdFileNames)
+                                    CType(_settings.Item(OstToPstSettings.DeleteDeletedPSTFiles.ToString).Value, Boolean), notFoundSourceFiles, createdFileNames)
         End Sub
 
 #Region "IDisposable"
@@ -234,7 +373,7 @@ Namespace Synchronization
                 FTLog.Information(String.Format(LogTexts.Errors_SyncStarted, _syncStart))
 
                 Dim pe As JaldaRel.FileSystem.PathHelper.PathErrors
-                If Not PathHelper.DirectoryExists(CType(_settings.Item(OstToPstSettings.SecondaryDirPath.ToString).Value, String), pe) Then
+                If Not PathHelper.DirectoryExists(CType(_settings.Item(OstToPstSettings.DestinationPath.ToString).Value, String), pe) Then
                     ' A nonzero value means PathHelper reported a specific path error. Invalid and
                     ' empty paths are never created.
                     If pe <> 0 Then
@@ -248,24 +387,24 @@ Namespace Synchronization
                                 ' destination folder.
                                 _syncCommon.ConfigureLocalLog()
                                 _syncCommon.ConfigureServerLog()
-                                FTLog.TruncateLogs(FTLog.LogFolder, CType(_settings.Item(OstToPstSettings.LogDaysCount.ToString).DefaultValue, Long), CType(_settings.Items(OstToPstSettings.LogMaxSize.ToString).DefaultValue, Long))
-                                FTLog.TruncateLogs(CType(_settings.Item(OstToPstSettings.SecondaryDirPath.ToString).Value, String), CType(_settings.Item(OstToPstSettings.LogDaysCount.ToString).DefaultValue, Long), CType(_settings.Items(OstToPstSettings.LogMaxSize.ToString).DefaultValue, Long))
-                                _syncStatus = FtSyncStatus.InProgress
+                                FTLog.TruncateLogs(FTLog.LogFolder, CType(_settings.Item(OstToPstSettings.TruncateLogsTo.ToString).DefaultValue, Long), CType(_settings.Items(OstToPstSettings.TruncateLogsWhenExceed.ToString).DefaultValue, Long))
+                                FTLog.TruncateLogs(CType(_settings.Item(OstToPstSettings.DestinationPath.ToString).Value, String), CType(_settings.Item(OstToPstSettings.TruncateLogsTo.ToString).DefaultValue, Long), CType(_settings.Items(OstToPstSettings.TruncateLogsWhenExceed.ToString).DefaultValue, Long))
+                                _syncStatus = FtSyncStatus.SyncStarted
                             End If
                         End If
                     End If
                 Else
                     _syncCommon.ConfigureLocalLog()
                     _syncCommon.ConfigureServerLog()
-                    FTLog.TruncateLogs(FTLog.LogFolder, CType(_settings.Item(OstToPstSettings.LogDaysCount.ToString).DefaultValue, Long), CType(_settings.Items(OstToPstSettings.LogMaxSize.ToString).DefaultValue, Long))
-                    FTLog.TruncateLogs(CType(_settings.Item(OstToPstSettings.SecondaryDirPath.ToString).Value, String), CType(_settings.Item(OstToPstSettings.LogDaysCount.ToString).DefaultValue, Long), CType(_settings.Items(OstToPstSettings.LogMaxSize.ToString).DefaultValue, Long))
+                    FTLog.TruncateLogs(FTLog.LogFolder, CType(_settings.Item(OstToPstSettings.TruncateLogsTo.ToString).DefaultValue, Long), CType(_settings.Items(OstToPstSettings.TruncateLogsWhenExceed.ToString).DefaultValue, Long))
+                    FTLog.TruncateLogs(CType(_settings.Item(OstToPstSettings.DestinationPath.ToString).Value, String), CType(_settings.Item(OstToPstSettings.TruncateLogsTo.ToString).DefaultValue, Long), CType(_settings.Items(OstToPstSettings.TruncateLogsWhenExceed.ToString).DefaultValue, Long))
                 End If
 
                 ' Any status other than InProgress here aborts the run with the destination path
                 ' in the message.
-                If _syncStatus <> FtSyncStatus.InProgress Then
+                If _syncStatus <> FtSyncStatus.SyncStarted Then
                     Throw New DestinationNotAvailableException(String.Format(LogTexts.Errors_DestFldNotAvail,
-                                                                             _settings.Item(OstToPstSettings.SecondaryDirPath.ToString).Value))
+                                                                             _settings.Item(OstToPstSettings.DestinationPath.ToString).Value))
                 End If
 
                 ' CloseOutlook sets these collections to Nothing, so they must be recreated before
@@ -279,7 +418,7 @@ Namespace Synchronization
                 _outlookFoldersSync.DeletesRightCollection = New Collection
 
                 ' Passwords are saved only when the setting is exactly "AskAndStore".
-                _savePassword = (_settings.Item(OstToPstSettings.AskingPassword.ToString).Value.Equals("AskAndStore"))
+                _savePassword = (_settings.Item(OstToPstSettings.PasswordMode.ToString).Value.Equals("AskAndStore"))
 
                 If backgroundWorker.CancellationPending Then
                     e.Cancel = True
@@ -299,7 +438,7 @@ Namespace Synchronization
                 Throw
             Catch ex As Exception
                 FTLog.Error(ex.Message)
-                _syncStatus = FtSyncStatus.Error
+                _syncStatus = FtSyncStatus.SyncFailed
             End Try
         End Sub
 

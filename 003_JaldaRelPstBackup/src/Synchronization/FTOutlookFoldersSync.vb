@@ -130,7 +130,7 @@ Namespace Synchronization
                 ' Custom forms are copied before any item work. Direction 2 copies right to left,
                 ' 1 copies left to right, and any other value copies both ways. A failure returns
                 ' False and skips the item comparison for this pair.
-                If (CType(_settings.Items(Enums.OstToPstSettings.IsSyncCustomFormField.ToString()).DefaultValue, Boolean)) Then
+                If (CType(_settings.Items(Enums.OstToPstSettings.SyncCustomForms.ToString()).DefaultValue, Boolean)) Then
                     If (SyncDirection = 2) Then
                         If Not SyncCustomForms(RdoFolderRight, RdoFolderLeft, StoreGUID, worker, e) Then
                             Return False
@@ -2394,10 +2394,10 @@ Namespace Synchronization
         Public Function GetFilterSettings(ByVal DefaultItemType As Integer) As Object
             Try
                 Dim ignoreFlagInNewProfile As Boolean = Not (CType(_settings.Items(
-                                                                 Enums.OstToPstSettings.ignoreFlagInNewProfile.
+                                                                 Enums.OstToPstSettings.SyncPrivateItems.
                                                                  ToString()).Value, Boolean))
                 Dim DefaultDate As Integer = _
-                    CType(_settings.Items(Enums.OstToPstSettings.filters_GeneralFilterDate.ToString()).Value, Integer)
+                    CType(_settings.Items(Enums.OstToPstSettings.SyncInLastMonths.ToString()).Value, Integer)
                 Select Case DefaultItemType
                     Case 1
                         Dim appointmentsFilter As FTAppointmentsFilter = Nothing
@@ -2408,10 +2408,10 @@ Namespace Synchronization
                         ' to the general one.
                         Dim appointmentDate As Integer = _
                             CType(
-                                IIf((CType(_settings.Items(Enums.OstToPstSettings.filters_AppointmentsFilterDate.ToString()).
+                                IIf((CType(_settings.Items(Enums.OstToPstSettings.SyncInLastMonthsCalendar.ToString()).
                                                       Value, Integer) > 0),
                                     _settings.Items(
-                                        Enums.OstToPstSettings.filters_AppointmentsFilterDate.ToString()).Value,
+                                        Enums.OstToPstSettings.SyncInLastMonthsCalendar.ToString()).Value,
                                     DefaultDate), Integer)
                         Dim useAppointmentsFilter As Boolean
                         If appointmentDate = 0 Then
@@ -2436,9 +2436,9 @@ Namespace Synchronization
                         Dim tasksFilter As FTTasksFilter = Nothing
                         Dim taskDate As Integer = _
                             CType(
-                                IIf((CType(_settings.Items(Enums.OstToPstSettings.filters_TasksFilterDate.ToString()).
+                                IIf((CType(_settings.Items(Enums.OstToPstSettings.SyncInLastMonthsTasks.ToString()).
                                       Value, Integer) > 0),
-                                    _settings.Items(Enums.OstToPstSettings.filters_TasksFilterDate.ToString()).Value,
+                                    _settings.Items(Enums.OstToPstSettings.SyncInLastMonthsTasks.ToString()).Value,
                                     DefaultDate), Integer)
                         Dim useTasksFilter As Boolean
                         If taskDate = 0 Then
@@ -2454,9 +2454,9 @@ Namespace Synchronization
                         Dim journalFilter As FTJournalFilter = Nothing
                         Dim journalDate As Integer = _
                             CType(
-                                IIf((CType(_settings.Items(Enums.OstToPstSettings.filters_JournalFilterDate.ToString()).
+                                IIf((CType(_settings.Items(Enums.OstToPstSettings.SyncInLastMonthsJournal.ToString()).
                                       Value, Integer) > 0),
-                                    _settings.Items(Enums.OstToPstSettings.filters_JournalFilterDate.ToString()).Value,
+                                    _settings.Items(Enums.OstToPstSettings.SyncInLastMonthsJournal.ToString()).Value,
                                     DefaultDate), Integer)
                         Dim useJournalFilter As Boolean
                         If journalDate = 0 Then
@@ -2473,9 +2473,9 @@ Namespace Synchronization
 
                         Dim mailsDate As Integer = _
                             CType(
-                                IIf((CType(_settings.Items(Enums.OstToPstSettings.filters_MailsFilterDate.ToString()).
+                                IIf((CType(_settings.Items(Enums.OstToPstSettings.SyncInLastMonthsMails.ToString()).
                                       Value, Integer) > 0),
-                                    _settings.Items(Enums.OstToPstSettings.filters_MailsFilterDate.ToString()).Value,
+                                    _settings.Items(Enums.OstToPstSettings.SyncInLastMonthsMails.ToString()).Value,
                                     DefaultDate), Integer)
                         Dim useMailsFilter As Boolean
                         If mailsDate = 0 Then

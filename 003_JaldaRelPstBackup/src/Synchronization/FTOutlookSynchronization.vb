@@ -104,14 +104,14 @@ Namespace Synchronization
                             ' Only the left store feeds the progress total (updatePrgCounter
                             ' True). Both stores add to _itemsCount. A failure while counting is
                             ' swallowed, so a store that can't be counted is still synced.
-                            If Not GetFoldersCount(beStore.LeftStore.IPMRootFolder.Folders, _itemsCount, worker, e, True) Then Return FtSyncStatus.STOPPED
-                            If Not GetFoldersCount(beStore.RightStore.IPMRootFolder.Folders, _itemsCount, worker, e, False) Then Return FtSyncStatus.STOPPED
+                            If Not GetFoldersCount(beStore.LeftStore.IPMRootFolder.Folders, _itemsCount, worker, e, True) Then Return FtSyncStatus.SyncStopped
+                            If Not GetFoldersCount(beStore.RightStore.IPMRootFolder.Folders, _itemsCount, worker, e, False) Then Return FtSyncStatus.SyncStopped
                         Catch
                         End Try
 
                         If worker.CancellationPending Then
                             e.Cancel = True
-                            Return FtSyncStatus.STOPPED
+                            Return FtSyncStatus.SyncStopped
                         End If
                     Next
 
@@ -148,7 +148,7 @@ Namespace Synchronization
 
                             ' Right folders whose left counterpart no longer exists are removed
                             ' before copying starts.
-                            If CBool(_settings(OstToPstSettings.SyncDeleted.ToString).DefaultValue) Then
+                            If CBool(_settings(OstToPstSettings.DeleteDeletedFolders.ToString).DefaultValue) Then
                                 foldersCount = beStore.RightStore.IPMRootFolder.Folders.Count
                                 For k As Integer = 1 To CInt(foldersCount)
 
@@ -165,10 +165,10 @@ Namespace Synchronization
                                         ' Children are checked even when the top folder itself is
                                         ' ignored, so a filter protects only that one folder, not
                                         ' its subtree.
-                                        If Not SyncDeletedFolderChildren(currentFolder, beStore, worker, e) Then Return FtSyncStatus.STOPPED
+                                        If Not SyncDeletedFolderChildren(currentFolder, beStore, worker, e) Then Return FtSyncStatus.SyncStopped
                                         If worker.CancellationPending Then
                                             e.Cancel = True
-                                            Return FtSyncStatus.STOPPED
+                                            Return FtSyncStatus.SyncStopped
                                         End If
 
                                         ' A pause between top-level folders, taken from the system
@@ -183,10 +183,10 @@ Namespace Synchronization
                                         ' An unavailable store only skips the rest of that store.
                                         If FTLog.ConsecutiveErrCountReached Then
                                             Dim result As PathHelper.PathErrors
-                                            If Not PathHelper.DirectoryExists(_settings(OstToPstSettings.SaveFolder.ToString).Value, result) AndAlso result <> PathHelper.PathErrors.FldrIsEmpty Then
-                                                FTLog.Error(String.Format(LogTexts.Errors_DestFldNotAvail2, _settings(OstToPstSettings.SaveFolder.ToString).Value))
-                                                _syncCommon.IncreaseErrorCounter(FTErrorCounter.Default.DestinationFolder, String.Format(LogTexts.Errors_DestFldNotAvail2, _settings(OstToPstSettings.SaveFolder.ToString).Value))
-                                                Return FtSyncStatus.ERRORS
+                                            If Not PathHelper.DirectoryExists(_settings(OstToPstSettings.DestinationPath.ToString).Value, result) AndAlso result <> PathHelper.PathErrors.EmptyPath Then
+                                                FTLog.Error(String.Format(LogTexts.Errors_DestFldNotAvail2, _settings(OstToPstSettings.DestinationPath.ToString).Value))
+                                                _syncCommon.IncreaseErrorCounter(FTErrorCounter.Default.DestinationFolder, String.Format(LogTexts.Errors_DestFldNotAvail2, _settings(OstToPstSettings.DestinationPath.ToString).Value))
+                                                Return FtSyncStatus.SyncFailed
                                             End If
 
                                             Dim storeFailure As String = String.Empty
@@ -218,10 +218,10 @@ Namespace Synchronization
                             ' copied.
                             If FilterManager.Filters((beStore.LeftStorePath)) IsNot Nothing Then
                                 If Not FilterManager.Filters((beStore.LeftStorePath)).ContainsRoot Then
-                                    If Not SyncRootFolder(beStore.LeftStore.IPMRootFolder, beStore, False, worker, e) Then Return FtSyncStatus.STOPPED
+                                    If Not SyncRootFolder(beStore.LeftStore.IPMRootFolder, beStore, False, worker, e) Then Return FtSyncStatus.SyncStopped
                                 End If
                             Else
-                                If Not SyncRootFolder(beStore.LeftStore.IPMRootFolder, beStore, False, worker, e) Then Return FtSyncStatus.STOPPED
+                                If Not SyncRootFolder(beStore.LeftStore.IPMRootFolder, beStore, False, worker, e) Then Return FtSyncStatus.SyncStopped
                             End If
                             foldersCount = beStore.LeftStore.IPMRootFolder.Folders.Count
                             For j As Integer = 1 To CInt(foldersCount)
@@ -232,7 +232,7 @@ Namespace Synchronization
                                     ' The last argument is computed in floating point before
                                     ' conversion. With 2 stores and 4 files it is 30 * 2 / 4 = 15.
                                     If FTSyncCommon.CalculateProgressBarValue(_prgTotalItemsCount, _prgProcessedItemsCount, 12, 30 * syncBeStores.Count / totalFiles, percent) Then
-                                        worker.ReportProgress(percent, New ProgressReport(ProgressStages.[Starting], IO.Path.GetFileName(beStore.LeftStorePath)))
+                                        worker.ReportProgress(percent, New ProgressReport(ProgressStages.ConvertingItems, IO.Path.GetFileName(beStore.LeftStorePath)))
                                     End If
 
                                     If FTOutlookProvider.IsFolderHidden(currentFolder) Then
@@ -246,19 +246,19 @@ Namespace Synchronization
                                     End If
 
                                     If Not IsFolderIgnored(FTOutlookProvider.PathWithoutTopName(CType(currentFolder, RDOFolder2).FolderPath)) Then
-                                        If Not SyncFolder(currentFolder, beStore, False, allowedFolderCopyList, worker, e) Then Return FtSyncStatus.STOPPED
+                                        If Not SyncFolder(currentFolder, beStore, False, allowedFolderCopyList, worker, e) Then Return FtSyncStatus.SyncStopped
                                     End If
 
                                     If FTSyncCommon.CalculateProgressBarValue(_prgTotalItemsCount, _prgProcessedItemsCount, 12, 30 * syncBeStores.Count / totalFiles, percent) Then
-                                        worker.ReportProgress(percent, New ProgressReport(ProgressStages.[Starting], IO.Path.GetFileName(beStore.LeftStorePath)))
+                                        worker.ReportProgress(percent, New ProgressReport(ProgressStages.ConvertingItems, IO.Path.GetFileName(beStore.LeftStorePath)))
                                     End If
 
                                     ' Children are walked even when the parent is ignored, because
                                     ' a filter entry excludes one folder, not its descendants.
-                                    If Not SyncChildren(currentFolder, beStore, False, allowedFolderCopyList, worker, e) Then Return FtSyncStatus.STOPPED
+                                    If Not SyncChildren(currentFolder, beStore, False, allowedFolderCopyList, worker, e) Then Return FtSyncStatus.SyncStopped
                                     If worker.CancellationPending Then
                                         e.Cancel = True
-                                        Return FtSyncStatus.STOPPED
+                                        Return FtSyncStatus.SyncStopped
                                     End If
 
                                     System.Threading.Thread.Sleep(FTSystemTimeMonitor.Delay)
@@ -275,10 +275,10 @@ Namespace Synchronization
                                         ' Same escalation as the deletion pass: a lost destination
                                         ' folder ends the run, and a lost store skips just this
                                         ' store.
-                                        If Not PathHelper.DirectoryExists(_settings(OstToPstSettings.SaveFolder.ToString).Value, result) AndAlso result <> PathHelper.PathErrors.FldrIsEmpty Then
-                                            FTLog.Error(String.Format(LogTexts.Errors_DestFldNotAvail2, _settings(OstToPstSettings.SaveFolder.ToString).Value))
-                                            _syncCommon.IncreaseErrorCounter(FTErrorCounter.Default.DestinationFolder, String.Format(LogTexts.Errors_DestFldNotAvail2, _settings(OstToPstSettings.SaveFolder.ToString).Value))
-                                            Return FtSyncStatus.ERRORS
+                                        If Not PathHelper.DirectoryExists(_settings(OstToPstSettings.DestinationPath.ToString).Value, result) AndAlso result <> PathHelper.PathErrors.EmptyPath Then
+                                            FTLog.Error(String.Format(LogTexts.Errors_DestFldNotAvail2, _settings(OstToPstSettings.DestinationPath.ToString).Value))
+                                            _syncCommon.IncreaseErrorCounter(FTErrorCounter.Default.DestinationFolder, String.Format(LogTexts.Errors_DestFldNotAvail2, _settings(OstToPstSettings.DestinationPath.ToString).Value))
+                                            Return FtSyncStatus.SyncFailed
                                         End If
 
                                         Dim storeFailure As String = String.Empty
@@ -299,7 +299,7 @@ Namespace Synchronization
                             ' This final report uses the counts from both stores and the
                             ' statistics totals rather than the processed-item counter.
                             If FTSyncCommon.CalculateProgressBarValue(ItemsCount, FTStatistics.Totals.TotalFoldersCount + FTStatistics.Totals.TotalItemsFoundCount, 12, 30 * syncBeStores.Count / totalFiles - 1, percent) Then
-                                worker.ReportProgress(percent, New ProgressReport(ProgressStages.[Starting], IO.Path.GetFileName(beStore.LeftStorePath)))
+                                worker.ReportProgress(percent, New ProgressReport(ProgressStages.ConvertingItems, IO.Path.GetFileName(beStore.LeftStorePath)))
                             End If
 
                             ' A skipped store counts as neither succeeded nor failed, and no sync
@@ -347,7 +347,7 @@ Namespace Synchronization
                     Throw dex
                 Catch ex As Exception
                     FTLog.Error(ex.Message)
-                    Return FtSyncStatus.ERRORS
+                    Return FtSyncStatus.SyncFailed
                 End Try
 
             Finally
@@ -367,7 +367,7 @@ Namespace Synchronization
                 End Try
             End Try
 
-            Return FtSyncStatus.OK
+            Return FtSyncStatus.SubActionSucceed
         End Function
 
 #End Region

@@ -146,7 +146,7 @@ namespace Ost2Pst.Manager.FolderList
             // the tree nodes are only touched on the UI thread.
             if (tvOutlookFolders.InvokeRequired)
             {
-                Invoke(new AddFolderNodeDelegate(AddFolderNode), new object[] { folder, node });
+                tvOutlookFolders.Invoke(new AddFolderNodeDelegate(AddFolderNode), new object[] { folder, node });
                 return;
             }
 
@@ -182,7 +182,7 @@ namespace Ost2Pst.Manager.FolderList
         {
             if (tvOutlookFolders.InvokeRequired)
             {
-                Invoke(new AddMainNodeDelegate(AddMainNode), new object[] { storeRoot });
+                tvOutlookFolders.Invoke(new AddMainNodeDelegate(AddMainNode), new object[] { storeRoot });
                 return;
             }
 
