@@ -38,8 +38,17 @@ namespace Redemption
         public void Logon(object profileName = null, object password = null, object showDialog = null, object newSession = null, object parentWindowHandle = null, object noMailbox = null)
         {
             stores = new RDOStores(this);
+            // A store whose file can't be opened (missing, corrupt, locked) is left out of the session.
             foreach (string path in Profile.StorePaths())
-                stores.List.Add(RDOStore.For(Store.Open(path)));
+            {
+                try
+                {
+                    stores.List.Add(RDOStore.For(Store.Open(path)));
+                }
+                catch (Exception ex) when (ex is IOException || ex is UnauthorizedAccessException)
+                {
+                }
+            }
         }
 
         /// <summary>

@@ -20,15 +20,27 @@ Imports JaldaRel.StoreProvider
 ''' </summary>
 <Collection("StubProfile")>
 Public Class BackupEngineTests
+    Implements IDisposable
 
     Private ReadOnly _dir As String = Path.Combine(Path.GetTempPath(), "ost2-backup-" & Guid.NewGuid().ToString("N"))
     Private ReadOnly _dest As String
     Private ReadOnly _source As String
 
     Public Sub New()
+        ' The engine's forced collections wait for finalizers, which under Mono stalls for many
+        ' seconds at times while the indexing thread runs; NoGC turns them off.
+        FTSyncCommon.NoGC = True
         Directory.CreateDirectory(_dir)
         _dest = Path.Combine(_dir, "dest")
         _source = Path.Combine(_dir, "mailbox.ost")
+    End Sub
+
+    Public Sub Dispose() Implements IDisposable.Dispose
+        Profile.Save(New String() {})
+        Try
+            Directory.Delete(_dir, True)
+        Catch
+        End Try
     End Sub
 
 #Region "Helpers"
