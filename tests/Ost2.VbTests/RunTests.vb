@@ -114,10 +114,11 @@ Public Class RunTests
         Dim corrupt = Path.Combine(_dir, "in", "corrupt.ost")
         IO.File.WriteAllText(corrupt, "not a store")
         Dim dest = Path.Combine(_dir, "dest")
-        settings = WriteSettings("<DestinationPath>" & dest & "</DestinationPath>", corrupt, Path.Combine(_dir, "in", "offline.ost"))
+        settings = WriteSettings("<DestinationPath>" & dest & "</DestinationPath>", corrupt, Path.Combine(_dir, "in", "offline.ost"), MakeStore("other.ost"))
         Assert.Equal(0, RunStart(settings, {}, output))
         Assert.Contains("corrupt.ost is corrupted", ReadLog())
-        Assert.Equal({"offline.pst"}, Directory.GetFiles(dest).Select(Function(f) Path.GetFileName(f)).ToArray())
+        Assert.Equal({"offline.pst", "other.pst"}, Directory.GetFiles(dest).Select(Function(f) Path.GetFileName(f)).OrderBy(Function(f) f).ToArray())
+        Assert.Equal(4, Subjects(Path.Combine(dest, "other.pst")).Length)
     End Sub
 
     <Fact>

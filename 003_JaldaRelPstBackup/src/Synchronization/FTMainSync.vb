@@ -196,10 +196,11 @@ Namespace Synchronization
                     Else
                         _ostManager.OstConverter.DoConvert(_worker, e, CStr(_settings.Item(OstToPstSettings.DestinationPath.ToString).Value), created, totalFiles, lastProgress,
                                                            CBool(_settings.Item(OstToPstSettings.SyncPrivateItems.ToString).Value))
+                        ' Each file gets its own PST: the converter logs on anew only after Close.
+                        _ostManager.OstConverter.Close()
                     End If
                     _ostManager.CloseStorage()
                 Next
-                If notConnected.Count > 0 Then _ostManager.OstConverter.Close()
                 If e.Cancel Then _syncStatus = FtSyncStatus.SyncStopped
             Catch destEx As Exception When TypeOf destEx Is DestinationNotAvailableException OrElse TypeOf destEx Is IO.DirectoryNotFoundException
                 FTLog.Error(destEx.Message)
