@@ -143,7 +143,7 @@ namespace Ost2.Tests
             string corrupt = Path.Combine(dir, "corrupt.ost");
             File.WriteAllText(corrupt, "not a store");
 
-            DialogResult result = RunDialog(new OstManager(new FolderFilterManager(dir)), corrupt, form => Assert.True(false, "loaded"));
+            DialogResult result = RunDialog(new OstManager(new FolderFilterManager(dir)), corrupt, form => Assert.Fail("loaded"));
 
             Assert.Equal(DialogResult.Cancel, result);
         }

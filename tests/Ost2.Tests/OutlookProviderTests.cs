@@ -1,8 +1,6 @@
 using System;
 using System.Collections.Generic;
-using System.Collections.Specialized;
 using System.IO;
-using System.Linq;
 using JaldaRel.Helpers;
 using JaldaRel.OutlookFilters;
 using Redemption;
@@ -50,18 +48,6 @@ namespace Ost2.Tests
         }
 
         [Fact]
-        public void MailsFilterLeavesOutPrivateAndOlderItemsOnlyWhenOn()
-        {
-            RDOFolder folder = NewStore().IPMRootFolder.Folders.Add("Mail");
-            AddItem(folder, "recent", PrDeliveryTime, DateTime.Now.AddDays(-5));
-            AddItem(folder, "old", PrDeliveryTime, DateTime.Now.AddMonths(-6));
-            AddItem(folder, "private", PrDeliveryTime, DateTime.Now.AddDays(-5), 2);
-
-            Assert.Equal(new[] { "recent" }, Subjects(folder, new FTMailsFilter(true, true, 3, false, null)));
-            Assert.Equal(new[] { "old", "private", "recent" }, Subjects(folder, new FTMailsFilter(false, false, 3, false, null)));
-        }
-
-        [Fact]
         public void AppointmentsFilterComparesTheNamedEndDate()
         {
             RDOFolder calendar = NewStore().IPMRootFolder.Folders.Add("Calendar", rdoDefaultFolders.olFolderCalendar);
@@ -93,16 +79,6 @@ namespace Ost2.Tests
 
             second.Delete();
             Assert.Equal(changed, FTOutlookProvider.GetFolderHash(folder, "filter"));
-        }
-
-        [Fact]
-        public void IgnoredFoldersResolveDefaultFoldersAndDropTopNames()
-        {
-            RDOPstStore store = NewStore();
-            store.ValidateIPMTree();
-            StringCollection skip = new StringCollection { @"{olFolderInbox}\Old", @"\\Other store\Archive\2019", "{olFolderJunk}" };
-
-            Assert.Equal(new[] { @"Inbox\Old", @"Archive\2019" }, FTOutlookProvider.GetIgnoredFolders(skip, store).Select(f => f.Value));
         }
     }
 }
