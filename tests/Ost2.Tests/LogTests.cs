@@ -5,6 +5,9 @@ using System.Linq;
 using JaldaRel.Log;
 using Xunit;
 
+// FTLog is one per process: the tests run one at a time, so no other test's errors reach the counts asserted here.
+[assembly: CollectionBehavior(DisableTestParallelization = true)]
+
 namespace Ost2.Tests
 {
     public class LogTests

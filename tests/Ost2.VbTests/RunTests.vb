@@ -8,6 +8,9 @@ Imports JaldaRel.SettingsProvider.Settings
 Imports Ost2Pst.Data.Classes
 Imports Ost2Pst.Data.Enums
 
+' The log, the settings of FTSyncCommon and the stand-in profile are one per process: the tests run one at a time.
+<Assembly: CollectionBehavior(DisableTestParallelization:=True)>
+
 ''' <summary>
 ''' The run (FTMainSync.Synchronize) and the start (Sub Main). The start runs as its own process,
 ''' with its own application-data folder holding the stand-in profile.
