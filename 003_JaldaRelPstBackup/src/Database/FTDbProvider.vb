@@ -198,16 +198,8 @@ Namespace Global.JaldaRel.Database
         ''' the right) store; 0 when there is none.
         ''' </summary>
         Public Shared Function GetSyncID(ByVal storeGuid As Guid, ByVal left As Boolean) As Integer
-            Using connection As SQLiteConnection = GetSQLConnection()
-                connection.Open()
-                Using command As SQLiteCommand = connection.CreateCommand()
-                    command.CommandText = If(left, "SELECT MAX(ID) FROM tblSync WHERE Guid1 = @guid", "SELECT MAX(ID) FROM tblSync WHERE Guid2 = @guid")
-                    command.Parameters.AddWithValue("@guid", storeGuid.ToString)
-                    Dim value As Object = command.ExecuteScalar()
-                    If value Is Nothing OrElse IsDBNull(value) Then Return 0
-                    Return CInt(value)
-                End Using
-            End Using
+            Dim value As Object = ReadScalar(If(left, "SELECT MAX(ID) FROM tblSync WHERE Guid1 = @key", "SELECT MAX(ID) FROM tblSync WHERE Guid2 = @key"), storeGuid.ToString)
+            Return If(value Is Nothing, 0, CInt(value))
         End Function
 
         Public Shared Sub SetStorePath(ByVal storeGuid As Guid, ByVal path As String)
@@ -218,16 +210,8 @@ Namespace Global.JaldaRel.Database
         ''' How many runs in a row the store has failed, as last recorded.
         ''' </summary>
         Public Shared Function GetPstErrorCount(ByVal storeGuid As Guid) As Integer
-            Using connection As SQLiteConnection = GetSQLConnection()
-                connection.Open()
-                Using command As SQLiteCommand = connection.CreateCommand()
-                    command.CommandText = "SELECT ErrorCount FROM tblStores WHERE Guid = @guid"
-                    command.Parameters.AddWithValue("@guid", storeGuid.ToString)
-                    Dim value As Object = command.ExecuteScalar()
-                    If value Is Nothing OrElse IsDBNull(value) Then Return 0
-                    Return CInt(value)
-                End Using
-            End Using
+            Dim value As Object = ReadScalar("SELECT ErrorCount FROM tblStores WHERE Guid = @key", storeGuid.ToString)
+            Return If(value Is Nothing, 0, CInt(value))
         End Function
 
         Friend Shared Sub SetPstErrorCount(ByVal storeGuid As Guid, ByVal errorCount As Integer)
@@ -245,14 +229,7 @@ Namespace Global.JaldaRel.Database
         ''' The file-time hash stored for a store file, or "" when there is none.
         ''' </summary>
         Friend Shared Function GetStoreHash(ByVal storePath As String) As String
-            Using connection As SQLiteConnection = GetSQLConnection()
-                connection.Open()
-                Using command As SQLiteCommand = connection.CreateCommand()
-                    command.CommandText = "SELECT Hash FROM tblStores WHERE Path = @path AND Hash IS NOT NULL"
-                    command.Parameters.AddWithValue("@path", storePath)
-                    Return GetString(command.ExecuteScalar())
-                End Using
-            End Using
+            Return GetString(ReadScalar("SELECT Hash FROM tblStores WHERE Path = @key AND Hash IS NOT NULL", storePath))
         End Function
 
         ''' <summary>
@@ -260,16 +237,7 @@ Namespace Global.JaldaRel.Database
         ''' or Nothing.
         ''' </summary>
         Friend Shared Function GetPairedStorePath(ByVal leftGuid As Guid) As String
-            Using connection As SQLiteConnection = GetSQLConnection()
-                connection.Open()
-                Using command As SQLiteCommand = connection.CreateCommand()
-                    command.CommandText = "SELECT s.Path FROM tblSync y JOIN tblStores s ON s.Guid = y.Guid2 WHERE y.Guid1 = @guid AND s.Path IS NOT NULL ORDER BY y.ID DESC"
-                    command.Parameters.AddWithValue("@guid", leftGuid.ToString)
-                    Dim value As Object = command.ExecuteScalar()
-                    If value Is Nothing OrElse IsDBNull(value) Then Return Nothing
-                    Return CStr(value)
-                End Using
-            End Using
+            Return CStr(ReadScalar("SELECT s.Path FROM tblSync y JOIN tblStores s ON s.Guid = y.Guid2 WHERE y.Guid1 = @key AND s.Path IS NOT NULL ORDER BY y.ID DESC", leftGuid.ToString))
         End Function
 
         ''' <summary>
@@ -296,6 +264,22 @@ Namespace Global.JaldaRel.Database
 #End Region
 
 #Region "Helpers"
+
+        ''' <summary>
+        ''' The first value that sql gives with @key set to key, or Nothing (also for DBNull).
+        ''' </summary>
+        Private Shared Function ReadScalar(ByVal sql As String, ByVal key As String) As Object
+            Using connection As SQLiteConnection = GetSQLConnection()
+                connection.Open()
+                Using command As SQLiteCommand = connection.CreateCommand()
+                    command.CommandText = sql
+                    command.Parameters.AddWithValue("@key", key)
+                    Dim value As Object = command.ExecuteScalar()
+                    If IsDBNull(value) Then Return Nothing
+                    Return value
+                End Using
+            End Using
+        End Function
 
         Private Shared Function ReadValue(ByVal sql As String, ByVal entryID As String, ByVal guid1 As Guid, ByVal guid2 As Guid) As String
             Using connection As SQLiteConnection = GetSQLConnection()
