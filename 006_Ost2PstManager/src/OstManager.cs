@@ -463,7 +463,7 @@ namespace Ost2Pst.Manager
                 rootFolder.Name = this.Name;
                 rootFolder.ParentId = 0;
                 rootFolder.IndependentSoftFolder = this.storageFile.MailboxRoot;
-                rootFolder.Name = this.Name;
+                rootFolder.Path = this.Name;
                 rootFolder.Parent = null;
             }
             else

@@ -56,12 +56,13 @@ namespace Ost2.Tests
             return names;
         }
 
-        /// <summary>A filter saved before the dialog opens: Calendar left out.</summary>
+        /// <summary>A filter saved before the dialog opens: Calendar and Inbox\Sub left out.</summary>
         private static void SaveCalendarFilter(string settings, string path)
         {
             FolderFilterManager filters = new FolderFilterManager(settings);
             filters.Filters.StoreFilters.Add(new StoreFilters { StorageID = path });
             filters.Filters[path].Add("Calendar", false);
+            filters.Filters[path].Add(@"Inbox\Sub", false);
             filters.Save();
         }
 
@@ -98,21 +99,26 @@ namespace Ost2.Tests
         {
             string dir = OstManagerTests.NewFolder();
             string ost = OstManagerTests.MakeStore(dir, ".ost");
+            // A hidden folder that holds a subfolder (id 8): both are left out of the tree.
+            File.WriteAllText(ost, File.ReadAllText(ost).Replace("hidden='true'>", "hidden='true'><folder id='8' name='Sync Settings' class='IPF.Note'/>"));
             string settings = Path.Combine(dir, "Settings");
             SaveCalendarFilter(settings, ost);
             string file = Path.Combine(settings, FolderFilterManager.FileName);
             string before = File.ReadAllText(file);
             bool calendarTicked = true;
+            int hiddenNodes = -1;
 
             DialogResult result = RunDialog(new OstManager(new FolderFilterManager(settings)), ost, form =>
             {
                 calendarTicked = Node(form, "Calendar").Checked;
+                hiddenNodes = Root(form).Nodes.Find("6", true).Length + Root(form).Nodes.Find("8", true).Length;
                 Node(form, "Inbox").Checked = false;
                 Find<Button>(form, "btnCancel").PerformClick();
             });
 
             Assert.Equal(DialogResult.Cancel, result);
             Assert.False(calendarTicked);
+            Assert.Equal(0, hiddenNodes);
             Assert.Equal(before, File.ReadAllText(file));
         }
 
@@ -125,8 +131,10 @@ namespace Ost2.Tests
             SaveCalendarFilter(settings, ost);
             OstManager manager = new OstManager(new FolderFilterManager(settings));
 
+            // Inbox's subfolder is already unticked, so unticking Inbox changes no node below it.
             DialogResult result = RunDialog(manager, ost, form =>
             {
+                Node(form, "Inbox").Checked = false;
                 Root(form).Checked = false;
                 Find<Button>(form, "btnOk").PerformClick();
             });

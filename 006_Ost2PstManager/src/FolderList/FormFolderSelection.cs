@@ -79,7 +79,7 @@ namespace Ost2Pst.Manager.FolderList
                 }
                 else
                 {
-                    ignoreCheckEvent = true;
+                    ignoreCheckEvent = parent.Checked != value;
                     parent.Checked = value;
                 }
                 Application.DoEvents();
@@ -92,7 +92,7 @@ namespace Ost2Pst.Manager.FolderList
             {
                 try
                 {
-                    ignoreCheckEvent = true;
+                    ignoreCheckEvent = child.Checked != value;
                     child.Checked = value;
                     SetChildrenCheckBoxState(child, value);
                 }
@@ -104,8 +104,9 @@ namespace Ost2Pst.Manager.FolderList
         }
 
         /// <summary>
-        /// Setting Checked in code raises AfterCheck again, synchronously. Each cascade step sets
-        /// ignoreCheckEvent just before its assignment, so that event is swallowed here and the
+        /// Setting Checked in code to a new value raises AfterCheck again, synchronously (an
+        /// unchanged value raises none under Mono). Each cascade step sets ignoreCheckEvent just
+        /// before an assignment that changes the value, so that event is swallowed here and the
         /// flag clears, and only a user click starts a new cascade down the subtree.
         /// </summary>
         private void TvOutlookFoldersAfterCheck(object sender, TreeViewEventArgs e)
@@ -217,11 +218,16 @@ namespace Ost2Pst.Manager.FolderList
             else rootNode.Checked = true;
 
             IDictionary<long, RecoveredFolder> storeFolders = ostManager.GetFolderList();
+            HashSet<long> leftOut = new HashSet<long>();
 
             foreach (RecoveredFolder folder in storeFolders.Values)
             {
-                if (folder.Hidden)
+                // A hidden folder is left out with every folder below it (parents come first).
+                if (folder.Hidden || leftOut.Contains(folder.ParentId))
+                {
+                    leftOut.Add(folder.Id);
                     continue;
+                }
 
                 AddFolderNode(folder, rootNode);
             }
