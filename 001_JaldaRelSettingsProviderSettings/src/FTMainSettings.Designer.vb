@@ -306,7 +306,7 @@ Public NotInheritable Partial Class FTMainSettings
     
     <Global.System.Configuration.UserScopedSettingAttribute(),  _
      Global.System.Diagnostics.DebuggerNonUserCodeAttribute(),  _
-     Global.System.Configuration.DefaultSettingValueAttribute("0")>  _
+     Global.System.Configuration.DefaultSettingValueAttribute("10")>  _
     Public Property TruncateLogsWhenExceed() As Long
         Get
             Return CType(Me("TruncateLogsWhenExceed"),Long)
@@ -318,7 +318,7 @@ Public NotInheritable Partial Class FTMainSettings
     
     <Global.System.Configuration.UserScopedSettingAttribute(),  _
      Global.System.Diagnostics.DebuggerNonUserCodeAttribute(),  _
-     Global.System.Configuration.DefaultSettingValueAttribute("0")>  _
+     Global.System.Configuration.DefaultSettingValueAttribute("30")>  _
     Public Property TruncateLogsTo() As Long
         Get
             Return CType(Me("TruncateLogsTo"),Long)

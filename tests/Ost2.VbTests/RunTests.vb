@@ -90,8 +90,15 @@ Public Class RunTests
         Dim dest = Path.Combine(_dir, "dest")
         Dim settings = WriteSettings("<DestinationPath>" & dest & "</DestinationPath>", profileStore, offline, Path.Combine(_dir, "in", "missing.ost"))
         Dim output As String = Nothing
+        ' A local log over 10 MB: the run keeps only its lines of the last 30 days.
+        Directory.CreateDirectory(Path.Combine(_dir, "appdata", "braveBex", "Ost2", "Logs"))
+        IO.File.WriteAllText(Path.Combine(_dir, "appdata", "braveBex", "Ost2", "Logs", "Ost2_Free.log"),
+                             String.Concat(Enumerable.Repeat("2020-01-01 10:00:00 INFO old line " & New String("x"c, 80) & vbLf, 120000)) &
+                             DateTime.Now.AddDays(-1).ToString("yyyy-MM-dd HH:mm:ss", Globalization.CultureInfo.InvariantCulture) & " INFO recent line" & vbLf)
 
         Assert.Equal(0, RunStart(settings, {profileStore}, output))
+        Assert.DoesNotContain("old line", ReadLog())
+        Assert.Contains("recent line", ReadLog())
         Dim lines = output.Split({vbLf}, StringSplitOptions.RemoveEmptyEntries)
         Assert.Equal({"SyncComplete", Path.Combine(dest, "mailbox.pst"), Path.Combine(dest, "offline.pst")}, lines)
         Dim expected = {"Hello", "Meeting", "Nested", "Second"}
