@@ -142,8 +142,8 @@ namespace Independentsoft.Pst
         public int Size => (int?)model.Get(PropTags.PR_MESSAGE_SIZE)
             ?? model.Props.Values.Sum(v => v is byte[] b ? b.Length : Encoding.UTF8.GetByteCount(Convert.ToString(v)) + 8);
 
-        /// <summary>The attachments (the stand-in store keeps none).</summary>
-        public IList<object> Attachments => new List<object>();
+        /// <summary>The attachments, each a pair of file name and content.</summary>
+        public IList<object> Attachments => model.Attachments.Cast<object>().ToList();
 
         /// <summary>The flags set in PR_MESSAGE_FLAGS; associated items carry Associated.</summary>
         public MessageFlag[] MessageFlags

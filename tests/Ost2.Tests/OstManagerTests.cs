@@ -43,7 +43,7 @@ namespace Ost2.Tests
                 "<store guid='" + Guid.NewGuid() + "' name='mail'><folder id='1' name='Root'>" +
                 "<folder id='2' name='" + ipmRoot + "' ipmRoot='true' class='IPF.Note'>" +
                 "<folder id='3' name='Inbox' class='IPF.Note'>" +
-                Item(10, "IPM.Note", "Hello", 1, "<prop tag='0C1A001F'>Ann</prop><prop tag='0E060040'>2024-01-02T03:04:05Z</prop><prop tag='0E080003'>1234</prop>") +
+                Item(10, "IPM.Note", "Hello", 1, "<prop tag='0C1A001F'>Ann</prop><prop tag='0E060040'>2024-01-02T03:04:05Z</prop><prop tag='0E080003'>1234</prop><attachment name='a.txt'>6869</attachment>") +
                 Item(11, "IPM.Note", "Private", 1, "<prop tag='00360003'>2</prop>") +
                 Item(12, "IPM.Configuration.View", "Assoc", 1, "", true) +
                 Item(13, "IPM.Configuration.Rule", "Rule", 1) +
@@ -92,7 +92,7 @@ namespace Ost2.Tests
             Assert.Equal("Hello", hello.Subject);
             Assert.Equal(new DateTime(2024, 1, 2, 3, 4, 5, DateTimeKind.Utc).ToLocalTime(), hello.Received);
             Assert.Equal(1234, hello.Size);
-            Assert.False(hello.HasAttachement);
+            Assert.True(hello.HasAttachement);
 
             Assert.True(manager.FolderIsIgnored(@"mail\Skipped"));
             Assert.False(manager.FolderIsIgnored(@"mail\Inbox"));
@@ -106,7 +106,7 @@ namespace Ost2.Tests
             manager.LoadStorage(Worker(), new DoWorkEventArgs(null), pst, 1, ref lastProgress, Skip("Skipped"));
             Assert.False(manager.ErrorLoading || manager.CorruptOst || manager.LockedOst);
             Assert.Equal(30, lastProgress);
-            Assert.Equal(new[] { "Inbox", "Sub", "Calendar" }, manager.GetConvertList().Values.Cast<RecoveredFolder>().Select(f => f.Name));
+            Assert.Equal(new[] { @"mail\Inbox", @"mail\Inbox\Sub", @"mail\Calendar" }, manager.GetConvertList().Values.Cast<RecoveredFolder>().Select(f => f.Path));
             manager.Dispose();
         }
 
@@ -183,6 +183,8 @@ namespace Ost2.Tests
             StoreFolder inbox = pst.IpmRoot.Folders.Single(f => f.Name == "Inbox");
             StoreItem hello = inbox.Items.Single();
             Assert.Equal("Hello", hello.Get(PropTags.PR_SUBJECT));
+            Assert.Equal("a.txt", hello.Attachments.Single().Key);
+            Assert.Equal(new byte[] { 0x68, 0x69 }, hello.Attachments.Single().Value);
             Assert.Equal(PropTags.MsgFlagRead, (int)hello.Get(PropTags.PR_MESSAGE_FLAGS) & PropTags.MsgFlagRead);
             Assert.Equal("IPM.Configuration.Rule", inbox.HiddenItems.Single().Get(PropTags.PR_MESSAGE_CLASS));
             StoreItem deep = inbox.Folders.Single(f => f.Name == "Sub").Items.Single();
@@ -194,10 +196,23 @@ namespace Ost2.Tests
             manager.LoadStorage(ost, Skip("Skipped"));
             manager.OstConverter.DoConvert(worker, new DoWorkEventArgs(null), dest, ref created, 1, ref lastProgress, true);
             manager.OstConverter.Close();
+            manager.CloseStorage();
             Assert.Equal(Path.Combine(dest, "mail0.pst"), created[1]);
             Assert.Equal(5, converter.ProcessedItemsCount);
             Assert.Equal(new[] { "Hello", "Private" },
                 Store.Open((string)created[1]).IpmRoot.Folders.Single(f => f.Name == "Inbox").Items.Select(i => (string)i.Get(PropTags.PR_SUBJECT)));
+
+            // A .pst whose top folder's name begins with the file's name: that folder stays a folder.
+            string archive = Path.Combine(dir, "Archive.pst");
+            File.WriteAllText(archive, "<store guid='" + Guid.NewGuid() + "' name='Archive'><folder id='1' name='Root'><folder id='2' name='Top' ipmRoot='true'>" +
+                "<folder id='3' name='Archive 2023' class='IPF.Note'>" + Item(10, "IPM.Note", "Year", 1) +
+                "<folder id='4' name='Q4' class='IPF.Note'>" + Item(11, "IPM.Note", "Quarter", 1) + "</folder></folder></folder></folder></store>");
+            manager.LoadStorage(archive, Skip());
+            manager.OstConverter.DoConvert(worker, new DoWorkEventArgs(null), dest, ref created, 1, ref lastProgress, false);
+            manager.OstConverter.Close();
+            StoreFolder year = Store.Open(Path.Combine(dest, "Archive.pst")).IpmRoot.Folders.Single(f => f.Name == "Archive 2023");
+            Assert.Equal("Year", year.Items.Single().Get(PropTags.PR_SUBJECT));
+            Assert.Equal("Quarter", year.Folders.Single(f => f.Name == "Q4").Items.Single().Get(PropTags.PR_SUBJECT));
         }
     }
 }

@@ -8,7 +8,9 @@
 //         <folder id="3" name="Inbox" class="IPF.Note" itemType="0" default="6" hidden="false">
 //           <item id="4">                                          a message; associated="true" for a hidden item
 //             <prop tag="0037001F">Subject text</prop>             MAPI property, tag in hex; value by the tag's type:
-//           </item>                                                number, true/false, UTC date (ISO 8601), hex bytes, text
+//                                                                  number, true/false, UTC date (ISO 8601), hex bytes, text
+//             <attachment name="file name">content as hex</attachment>   an attachment; it travels with the item
+//           </item>
 //           <folder .../>                                          subfolders
 // Ids are unique in the file; an EntryID is the store GUID (32 hex digits) followed by the id (16 hex digits),
 // the store's own EntryID is the GUID alone. itemType and class are optional (each follows from the other);
@@ -129,6 +131,8 @@ namespace Redemption.StubStore
         /// <summary>The folder holding the item; null until the item is first saved.</summary>
         public StoreFolder Folder { get; internal set; }
         public Dictionary<int, object> Props { get; } = new Dictionary<int, object>();
+        /// <summary>The attachments: file name and content.</summary>
+        public List<KeyValuePair<string, byte[]>> Attachments { get; } = new List<KeyValuePair<string, byte[]>>();
 
         public string EntryID => Store.EntryIdOf(Id);
 
@@ -168,11 +172,13 @@ namespace Redemption.StubStore
                 Props[tag] = value;
         }
 
-        /// <summary>Copies every property to another item, mapping named properties into its store.</summary>
+        /// <summary>Copies every property to another item, mapping named properties into its store; the attachments replace the target's.</summary>
         public void CopyPropsTo(StoreItem target)
         {
             foreach (var p in Props.ToList())
                 target.Set(Store.MapTag(p.Key, target.Store), p.Value);
+            target.Attachments.Clear();
+            target.Attachments.AddRange(Attachments);
         }
 
         /// <summary>Writes the item alone to a file (an exported message).</summary>
@@ -184,7 +190,7 @@ namespace Redemption.StubStore
             new XDocument(x).Save(path);
         }
 
-        /// <summary>Reads the properties of an exported message into this item.</summary>
+        /// <summary>Reads the properties and attachments of an exported message into this item.</summary>
         public void Import(string path)
         {
             XElement x = XDocument.Load(path).Root;
@@ -198,6 +204,13 @@ namespace Redemption.StubStore
                     tag = (names[propId] << 16) | (tag & 0xFFFF);
                 Set(tag, PropTags.FromText(tag, p.Value));
             }
+            ReadAttachments(x);
+        }
+
+        internal void ReadAttachments(XElement x)
+        {
+            foreach (XElement a in x.Elements("attachment"))
+                Attachments.Add(new KeyValuePair<string, byte[]>((string)a.Attribute("name"), PropTags.HexToBytes(a.Value.Trim())));
         }
 
         internal XElement ToXml()
@@ -207,6 +220,8 @@ namespace Redemption.StubStore
                 x.Add(new XAttribute("associated", "true"));
             foreach (var p in Props)
                 x.Add(new XElement("prop", new XAttribute("tag", p.Key.ToString("X8", CultureInfo.InvariantCulture)), PropTags.ToText(p.Value)));
+            foreach (var a in Attachments)
+                x.Add(new XElement("attachment", new XAttribute("name", a.Key ?? ""), PropTags.BytesToHex(a.Value)));
             return x;
         }
 
@@ -316,6 +331,7 @@ namespace Redemption.StubStore
                     int tag = StoreItem.ParseHex(p.Attribute("tag").Value);
                     item.Props[tag] = PropTags.FromText(tag, p.Value);
                 }
+                item.ReadAttachments(i);
                 (item.Associated ? f.HiddenItems : f.Items).Add(item);
             }
             foreach (XElement c in x.Elements("folder"))
