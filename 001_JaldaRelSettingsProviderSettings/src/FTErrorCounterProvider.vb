@@ -104,10 +104,11 @@ Public Class FTErrorCounterProvider
                 SetValue(propval)
             Next
             Try
-                ' Save failures are not logged. The new values stay in the cached document and
+                ' A failed save is logged. The new values stay in the cached document and
                 ' are written again on the next successful save.
                 SettingsXML.Save(Path.Combine(GetAppSettingsPath(), GetAppSettingsFilename))
             Catch ex As Exception
+                FTLog.Error(ex.Message)
             End Try
 
         Catch ex As Exception
@@ -166,7 +167,8 @@ Public Class FTErrorCounterProvider
             Dim dec As XmlDeclaration
             Dim node As XmlNode
             ' The declaration is added before the root element so that it comes first in the
-            ' saved file.
+            ' saved file. A file that failed to load may have left part of its nodes behind.
+            _settingsXML.RemoveAll()
             dec = _settingsXML.CreateXmlDeclaration("1.0", "utf-8", String.Empty)
             _settingsXML.AppendChild(dec)
             node = _settingsXML.CreateNode(XmlNodeType.Element, FTErrorCounterProvider.SETTINGSROOT, "")

@@ -133,7 +133,7 @@ Public Class FTSettingsProvider
                             ' The item's Name is the first child's element name (for example
                             ' "OST"), while its dictionary key is the setting name.
                             Dim sett As New SettingItem(configVal.FirstChild.Name, col, FTMainSettings.Default(configVal.Name), False, SettingItem.ConfigFile.User)
-                            valuesCollection.Add(configVal.Name, sett)
+                            valuesCollection(configVal.Name) = sett
                             sett = Nothing
 
                         Else
@@ -147,7 +147,7 @@ Public Class FTSettingsProvider
                                     End If
                                 Next
                                 Dim sett As New SettingItem(configVal.Name, col, FTMainSettings.Default(configVal.Name), False, SettingItem.ConfigFile.User)
-                                valuesCollection.Add(configVal.Name, sett)
+                                valuesCollection(configVal.Name) = sett
                                 sett = Nothing
                             Else
                                 Dim value1 As Object
@@ -162,10 +162,8 @@ Public Class FTSettingsProvider
 
 
                                 Dim sett As New SettingItem(configVal.Name, value1, FTMainSettings.Default(configVal.Name), False, SettingItem.ConfigFile.User)
-                                ' Add throws on a repeated element name. The outer Try
-                                ' swallows that and ends the walk, so later nodes are skipped
-                                ' and take their defaults below.
-                                valuesCollection.Add(configVal.Name, sett)
+                                ' A repeated element name takes the value of its last node.
+                                valuesCollection(configVal.Name) = sett
 
                             End If
 
@@ -274,7 +272,8 @@ Public Class FTSettingsProvider
 
     Private Sub CreateNewDocument()
         Try
-
+            ' A file that failed to load may have left part of its nodes behind.
+            m_SettingsXML.RemoveAll()
             Dim settingsDefinition As XmlDeclaration = m_SettingsXML.CreateXmlDeclaration("1.0", "utf-8", String.Empty)
             m_SettingsXML.AppendChild(settingsDefinition)
 
@@ -299,6 +298,7 @@ Public Class FTSettingsProvider
 
         Try
             NodeRoot = SettingsXml.SelectSingleNode("Settings/MainSettings")
+            If NodeRoot Is Nothing Then Throw New XmlException("Settings/MainSettings")
         Catch ex As Exception
             NodeRoot = SettingsXml.CreateElement("MainSettings")
             Dim root As XmlNode = SettingsXml.SelectSingleNode(SETTINGSROOT)
