@@ -295,7 +295,7 @@ namespace Ost2Pst.Manager
                 lastProgress = lastProgress + (62 / totalFilesCount);
             }
             else
-                lastProgress = lastProgress + (((processedItems + errorItems) * (62 / totalFilesCount)) / totalItems);
+                lastProgress = lastProgress + (((processedItems + errorItems + skippedItems) * (62 / totalFilesCount)) / totalItems);
         }
 
         /// <summary>
@@ -498,6 +498,7 @@ namespace Ost2Pst.Manager
             catch (Exception exc)
             {
                 FTLog.Error("ImportMsg (ln:480) " + exc.Message + Environment.NewLine + "StackTrace: " + exc.StackTrace);
+                throw;
             }
             finally
             {

@@ -665,26 +665,24 @@ namespace Ost2Pst.Manager
         /// </summary>
         private void GetIgnoredFolders(StringCollection ignoredFoldersCollection)
         {
-            if (this.ignoredFolders == null)
+            // Built anew for each file loaded, from the collection it is loaded with.
+            this.ignoredFolders = new List<string>();
+            string pathBuilder;
+            foreach (string item in ignoredFoldersCollection)
             {
-                this.ignoredFolders = new List<string>();
-                string pathBuilder;
-                foreach (string item in ignoredFoldersCollection)
-                {
-                    pathBuilder = item;
+                pathBuilder = item;
 
-                    // Some special Folders doesn't support. Remove it from ignoredlist
-                    if (FolderSupported(pathBuilder))
+                // Some special Folders doesn't support. Remove it from ignoredlist
+                if (FolderSupported(pathBuilder))
+                {
+                    // remove OST name: "\Name\Inbox" gives "Inbox", as FolderIsIgnored compares
+                    if (pathBuilder.StartsWith('\\'.ToString(System.Globalization.CultureInfo.InvariantCulture)))
                     {
-                        // remove OST name
-                        if (pathBuilder.StartsWith('\\'.ToString(System.Globalization.CultureInfo.InvariantCulture)))
-                        {
-                            pathBuilder = pathBuilder.Substring(item.IndexOf('\\'));
-                        }
-                        if (!this.ignoredFolders.Contains(pathBuilder))
-                        {
-                            this.ignoredFolders.Add(pathBuilder);
-                        }
+                        pathBuilder = pathBuilder.Substring(item.IndexOf('\\', 1) + 1);
+                    }
+                    if (!this.ignoredFolders.Contains(pathBuilder))
+                    {
+                        this.ignoredFolders.Add(pathBuilder);
                     }
                 }
             }

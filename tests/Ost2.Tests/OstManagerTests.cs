@@ -107,6 +107,11 @@ namespace Ost2.Tests
             Assert.False(manager.ErrorLoading || manager.CorruptOst || manager.LockedOst);
             Assert.Equal(30, lastProgress);
             Assert.Equal(new[] { @"mail\Inbox", @"mail\Inbox\Sub", @"mail\Calendar" }, manager.GetConvertList().Values.Cast<RecoveredFolder>().Select(f => f.Path));
+
+            // Loaded again with other folders to skip, named from the store's name down.
+            manager.LoadStorage(ost, Skip(@"\mail\Inbox\Sub"));
+            Assert.True(manager.FolderIsIgnored(@"mail\Inbox\Sub"));
+            Assert.False(manager.FolderIsIgnored(@"mail\Skipped"));
             manager.Dispose();
         }
 

@@ -199,13 +199,13 @@ namespace Ost2Pst.Manager.FolderList
             ostManager.LoadStorage(((KeyValuePair<string, StringCollection>)e.Argument).Key, ((KeyValuePair<string, StringCollection>)e.Argument).Value);
 
             if (ostManager.CorruptOst)
-                throw new Exception(string.Format("OST file: {1} is corrupted, skipping.{0}Error: {2}{0}StackTrace: {3}", Environment.NewLine, e.Argument, string.Empty, string.Empty));
+                throw new Exception(string.Format("OST file: {1} is corrupted, skipping.{0}Error: {2}{0}StackTrace: {3}", Environment.NewLine, ((KeyValuePair<string, StringCollection>)e.Argument).Key, string.Empty, string.Empty));
 
             if (ostManager.ErrorLoading)
-                throw new Exception(string.Format("OST file: {0} failed to load.", e.Argument));
+                throw new Exception(string.Format("OST file: {0} failed to load.", ((KeyValuePair<string, StringCollection>)e.Argument).Key));
 
             if (ostManager.LockedOst)
-                throw new Exception(string.Format("OST file: {1} is used by another process, skipping.{0}Error: {2}{0}StackTrace: {3}", Environment.NewLine, e.Argument, string.Empty, string.Empty));
+                throw new Exception(string.Format("OST file: {1} is used by another process, skipping.{0}Error: {2}{0}StackTrace: {3}", Environment.NewLine, ((KeyValuePair<string, StringCollection>)e.Argument).Key, string.Empty, string.Empty));
 
             RecoveredFolder storeRoot = ostManager.GetStorageRoot();
             TreeNode rootNode = new TreeNode(storeRoot.Name);
@@ -243,6 +243,8 @@ namespace Ost2Pst.Manager.FolderList
             if (e.Error != null)
             {
                 FTLog.Error(e.Error.Message);
+                // The load stopped before DoWork closed the file.
+                ostManager.CloseStorage();
 
                 DialogResult = DialogResult.Cancel;
                 Close();
@@ -343,7 +345,12 @@ namespace Ost2Pst.Manager.FolderList
                         filterManager.Save();
                     }
                 }
-                catch (Exception) { }
+                catch (Exception ex)
+                {
+                    // The filters were not all saved: the dialog closes with Cancel, not OK.
+                    FTLog.Error(ex.Message);
+                    DialogResult = DialogResult.Cancel;
+                }
                 finally
                 {
                     tvOutlookFolders.Enabled = true;
