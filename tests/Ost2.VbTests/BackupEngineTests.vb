@@ -143,6 +143,15 @@ Public Class BackupEngineTests
         End Try
     End Function
 
+    ''' <summary>Saves a folder filter of the source store that leaves the folder out.</summary>
+    Private Sub LeaveOut(ByVal settingsFile As String, ByVal folderPath As String)
+        Dim filters As New FolderFilterManager(New FTSettingsProvider(settingsFile, "Ost2").GetSettingsFolder())
+        Dim storeFilter As New StoreFilters With {.StorageID = _source}
+        storeFilter.Add(folderPath, False)
+        filters.Filters.StoreFilters.Add(storeFilter)
+        filters.Save()
+    End Sub
+
     Private Function RunBackup(Optional ByVal settingsFile As String = Nothing, Optional ByRef copied As Integer = 0) As FtSyncStatus
         Return RunBackup(If(settingsFile, WriteSettings()), Nothing, Nothing, copied)
     End Function
@@ -241,6 +250,18 @@ Public Class BackupEngineTests
 
         ' DeleteDeletedFolders is off by default, so the backup keeps the deleted Tasks folder.
         Assert.Equal({"Archive: Old", "Calendar: Meeting", "Contacts: Ann", "Inbox: Hello", "Tasks: Call back", "Work: Plan"}, BackupTree())
+
+        ' With it on, folders deleted in the source (here side by side) leave the backup, but not an ignored one.
+        AddFolder(inbox, "Kept", "IPF.Note", 0)
+        RunBackup()
+        Dim settingsFile = WriteSettings("<DeleteDeletedFolders>True</DeleteDeletedFolders>")
+        LeaveOut(settingsFile, "Inbox\Kept")
+        For Each name In {"Archive", "Work"}
+            root.Folders(name).Delete()
+        Next
+        inbox.Folders("Kept").Delete()
+        RunBackup(settingsFile)
+        Assert.Equal({"Calendar: Meeting", "Contacts: Ann", "Inbox: Hello", "Inbox\Kept: ", "Tasks: Call back"}, BackupTree())
     End Sub
 
     <Fact>
@@ -255,19 +276,19 @@ Public Class BackupEngineTests
         Dim fresh = AddItem(inbox, "IPM.Note", "Fresh news")
         fresh.Fields(PropTags.PR_MESSAGE_DELIVERY_TIME) = Date.Now.AddDays(-1)
         fresh.Save()
-        Dim settingsFile = WriteSettings("<SyncPrivateItems>False</SyncPrivateItems><SyncInLastMonthsMails>1</SyncInLastMonthsMails>")
-
-        Dim filters As New FolderFilterManager(New FTSettingsProvider(settingsFile, "Ost2").GetSettingsFolder())
-        Dim storeFilter As New StoreFilters With {.StorageID = _source}
-        storeFilter.Add("Inbox\Projects", False)
-        filters.Filters.StoreFilters.Add(storeFilter)
-        filters.Save()
+        Dim form = inbox.HiddenItems.Add("IPM.Microsoft.FolderDesign.FormsDescription")
+        form.MessageClass = "IPM.Microsoft.FolderDesign.FormsDescription"
+        form.Fields(805371934) = "Custom form"
+        form.Save()
+        Dim settingsFile = WriteSettings("<SyncPrivateItems>False</SyncPrivateItems><SyncInLastMonthsMails>1</SyncInLastMonthsMails><SyncCustomForms>False</SyncCustomForms>")
+        LeaveOut(settingsFile, "Inbox\Projects")
         RunBackup(settingsFile)
 
         Dim tree = BackupTree()
         Assert.Contains("Inbox: Fresh news,Hello,Report", tree)
         Assert.DoesNotContain(tree, Function(f) f.StartsWith("Inbox\Projects"))
         Assert.Contains("Contacts: Ann", tree)
+        Assert.Empty(Redemption.StubStore.Store.Open(Path.Combine(_dest, "mailbox.pst")).DefaultFolder(rdoDefaultFolders.olFolderInbox).HiddenItems)
     End Sub
 
     <Fact>

@@ -130,7 +130,7 @@ Namespace Synchronization
                 ' Custom forms are copied before any item work. Direction 2 copies right to left,
                 ' 1 copies left to right, and any other value copies both ways. A failure returns
                 ' False and skips the item comparison for this pair.
-                If (CType(_settings.Items(Enums.OstToPstSettings.SyncCustomForms.ToString()).DefaultValue, Boolean)) Then
+                If (CType(_settings.Items(Enums.OstToPstSettings.SyncCustomForms.ToString()).Value, Boolean)) Then
                     If (SyncDirection = 2) Then
                         If Not SyncCustomForms(RdoFolderRight, RdoFolderLeft, StoreGUID, worker, e) Then
                             Return False
@@ -1829,7 +1829,7 @@ Namespace Synchronization
                                     .LeftSubject = LeftSubject
                                     .LeftCompanyName = LeftCompanyName
                                     .RightSubject = RightSubject1
-                                    .LeftCompanyName = LeftCompanyName1
+                                    .RightCompanyName = LeftCompanyName1
                                     .LastModified = LeftLastModTime
                                     .FolderID = FolderID
                                     .FolderLeftEntryID = FolderLeftEntryID
@@ -1890,7 +1890,7 @@ Namespace Synchronization
                                 .FolderID = FolderID
                                 .FolderLeftEntryID = FolderLeftEntryID
                                 .FolderRightEntryID = FolderRightEntryID
-                                .MessageClass = MessageClassLeft
+                                .MessageClass = MessageClassRight
                                 .StoreGuid = StoreGUID
                             End With
                         Else

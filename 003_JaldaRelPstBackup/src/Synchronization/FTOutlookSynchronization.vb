@@ -143,14 +143,15 @@ Namespace Synchronization
                                 FolderFilters = FilterManager.Filters((beStore.LeftStorePath)).Folders
                             Else
                                 FolderFilters = New List(Of Folder)
-                                FolderFilters = FTOutlookProvider.GetIgnoredFolders(CType(_settings(OstToPstSettings.SkipFolders.ToString).DefaultValue, Specialized.StringCollection), beStore.LeftStore)
+                                FolderFilters = FTOutlookProvider.GetIgnoredFolders(CType(_settings(OstToPstSettings.SkipFolders.ToString).Value, Specialized.StringCollection), beStore.LeftStore)
                             End If
 
                             ' Right folders whose left counterpart no longer exists are removed
                             ' before copying starts.
-                            If CBool(_settings(OstToPstSettings.DeleteDeletedFolders.ToString).DefaultValue) Then
+                            If CBool(_settings(OstToPstSettings.DeleteDeletedFolders.ToString).Value) Then
                                 foldersCount = beStore.RightStore.IPMRootFolder.Folders.Count
-                                For k As Integer = 1 To CInt(foldersCount)
+                                ' Backwards, so a deleted folder doesn't shift the ones still to come.
+                                For k As Integer = CInt(foldersCount) To 1 Step -1
 
                                     Try
                                         currentFolder = beStore.RightStore.IPMRootFolder.Folders.Item(k)
@@ -402,27 +403,35 @@ Namespace Synchronization
                             If IsFolderIgnored(FTOutlookProvider.PathWithoutTopName(CType(childFolder, RDOFolder2).FolderPath)) Then
                                 Try
                                     ' An ignored child still has its subtree visited. Errors from
-                                    ' that subtree are swallowed here, so one bad branch doesn't
-                                    ' stop its siblings.
+                                    ' that subtree are swallowed here, except running out of disk
+                                    ' space, so one bad branch doesn't stop its siblings.
                                     If childFolder.Folders.Count > 0 AndAlso Not SyncChildren(childFolder, beStore, Swap, allowedFolderCopyList, worker, e) Then Return False
+                                Catch diskEx As FTDiskSpaceException
+                                    Throw
                                 Catch
                                 End Try
                             Else
                                 If Not SyncFolder(childFolder, beStore, Swap, allowedFolderCopyList, worker, e) Then Return False
                                 Try
                                     If childFolder.Folders.Count > 0 AndAlso Not SyncChildren(childFolder, beStore, Swap, allowedFolderCopyList, worker, e) Then Return False
+                                Catch diskEx As FTDiskSpaceException
+                                    Throw
                                 Catch
                                 End Try
                             End If
+                        Catch diskEx As FTDiskSpaceException
+                            Throw
                         Catch ex As Exception
-                            ' Any error leaving a child, whatever its type, is rethrown as a plain
-                            ' Exception that carries only the message.
+                            ' Any other error leaving a child is rethrown as a plain Exception
+                            ' that carries only the message.
                             Throw New Exception(ex.Message)
                         End Try
                         ' Cleared after each child so the Finally block releases only a child
                         ' still held on an early return or error.
                         childFolder = Nothing
                     Next
+                Catch diskEx As FTDiskSpaceException
+                    Throw
                 Catch ex As Exception
                     Throw New Exception(ex.Message)
                 End Try
@@ -543,7 +552,7 @@ Namespace Synchronization
 
                                     For i = 1 To 19
                                         Try
-                                            NewFolder.Name = SourceFolder.Name
+                                            If i = 1 Then NewFolder.Name = SourceFolder.Name
                                             NewFolder.MoveTo(actualSourceFolderParent)
                                             Exit For
                                         Catch
@@ -559,8 +568,8 @@ Namespace Synchronization
                             End If
 
                             Dim j As Integer = 0
-                            ' The loop restores the source name and stops as soon as the plain
-                            ' name has been accepted.
+                            ' The loop restores the source name, or a numbered one where the plain
+                            ' name clashes, and stops as soon as a name has been accepted.
                             If NewFolder.Name <> SourceFolder.Name Then
                                 While j <= 19
                                     Try
@@ -570,9 +579,7 @@ Namespace Synchronization
                                             NewFolder.Name = SourceFolder.Name & j.ToString
                                         End If
 
-                                        If NewFolder.Name = SourceFolder.Name Then
-                                            Exit While
-                                        End If
+                                        Exit While
                                     Catch
                                     End Try
                                     j += 1
@@ -741,6 +748,7 @@ Namespace Synchronization
                         FTDbProvider.RemoveFolderMetadata(RefFolderEntryID, LeftStoreGUID, RightStoreGUID, SyncID, swap)
                         Return True
                     Else
+                        NewFolder = FTOutlookProvider.CreateFolder(rightStore, leftStore, folderPath, FTOutlookProvider.GetRdoFolderTypeFromItemType(SourceFolder.DefaultMessageClass))
                         sameType = FTOutlookProvider.GetRdoFolderTypeFromItemType(NewFolder.DefaultMessageClass) = FTOutlookProvider.GetRdoFolderTypeFromItemType(SourceFolder.DefaultMessageClass)
                         If Not sameType Then
                             Return True
@@ -1153,7 +1161,7 @@ Namespace Synchronization
                     End If
 
                     foldercount = rightFolder.Folders.Count
-                    For k = 1 To foldercount
+                    For k = foldercount To 1 Step -1
 
                         Try
                             childFolder = rightFolder.Folders.Item(k)
@@ -1175,16 +1183,10 @@ Namespace Synchronization
                                 End Try
                             End If
 
-                            SyncDeletedFolder(childFolder, beStore)
                             If worker.CancellationPending Then
                                 e.Cancel = True
                                 Return False
                             End If
-
-                            Try
-                                If childFolder.Folders.Count > 0 AndAlso Not SyncDeletedFolderChildren(childFolder, beStore, worker, e) Then Return False
-                            Catch
-                            End Try
                         Catch ex As Exception
                             FTLog.Error(String.Format(LogTexts.Errors_SyncDeletedFolderFailed, ex.Message))
                         End Try
