@@ -566,7 +566,7 @@ Public Class FTApplySyncChanges
                 Dim leftStoreNotAvailable As String = String.Empty
                 ' Both checks add the same GUID, because a pair's store is identified only by
                 ' the pair's StoreGuid.
-                If Not FTStoreAgent.CheckStoreAvailable(beStoreNI.LeftStore,
+                If Not FTStoreAgent.CheckStoreAvailable(beStoreNI?.LeftStore,
                                                         leftStoreNotAvailable) Then
                     If Not skipStores.Contains(prevStoreSrcGUID_NI) Then
                         skipStores.Add(prevStoreSrcGUID_NI)
@@ -575,7 +575,7 @@ Public Class FTApplySyncChanges
                     FTLog.Error(String.Format(LogTexts.Errors_StoreNotAvail, leftStoreNotAvailable))
                 End If
 
-                If Not FTStoreAgent.CheckStoreAvailable(beStoreNI.RightStore,
+                If Not FTStoreAgent.CheckStoreAvailable(beStoreNI?.RightStore,
                                                         leftStoreNotAvailable) Then
                     If Not skipStores.Contains(prevStoreSrcGUID_NI) Then
                         skipStores.Add(prevStoreSrcGUID_NI)
@@ -1474,6 +1474,7 @@ Public Class FTApplySyncChanges
 
                             Threading.Thread.Sleep(FTSystemTimeMonitor.Delay)
                             currentItemDeleted = Nothing
+                            processedItems += 1
                             If (processedItems >= GarbageInterval) Then
 
                                 processedItems = 0
@@ -1669,7 +1670,9 @@ Public Class FTApplySyncChanges
                                             .Parameters.AddWithValue("@EntryID", curEntryID.EntryID)
                                             .Parameters.AddWithValue("@FolderID", curEntryID.FolderID)
 
-
+                                            ' Nothing of the previous item is kept when no row is found.
+                                            LastSync = -1
+                                            curRightEntryID2 = ""
                                             Using dataReader As SQLiteDataReader = command.ExecuteReader
                                                 With dataReader
 
@@ -1684,6 +1687,8 @@ Public Class FTApplySyncChanges
                                         ' A message that cannot be opened leaves its variable
                                         ' Nothing, which makes the check below skip the copy
                                         ' and the database update.
+                                        currentLeftMail = Nothing
+                                        currentRightMail = Nothing
                                         Try
                                             currentLeftMail =
                                                 prevStoreRight.GetMessageFromID(curEntryID.EntryID)
@@ -1834,6 +1839,7 @@ Public Class FTApplySyncChanges
                                     currentLeftMail = Nothing
                                     currentRightMail = Nothing
 
+                                    processedItems += 1
                                     If (processedItems >= GarbageInterval) Then
 
                                         processedItems = 0

@@ -57,7 +57,7 @@ Public Class FTSyncCommon
 
     Public ReadOnly Property IsBusy() As Boolean
         Get
-            If MainSynchronizer IsNot Nothing Then Return False
+            If _mainSynchronizer Is Nothing Then Return False
 
             Return Synchronizing
         End Get

@@ -21,16 +21,18 @@ Public Class PstFileAddToOutlookManager
         Try
             Dim oRdoSession As New Redemption.RDOSession
             oRdoSession.Logon()
-            ' Files are added in order; a failure stops the loop and skips the logoff below.
-            For Each pstFullNameItem As String In fullNames
-                oRdoSession.Stores.AddPSTStore(pstFullNameItem)
-            Next
-
-            ' The Redemption session is closed and released before Outlook automation starts; the
-            ' forced collection also frees wrappers created implicitly above, such as the Stores
-            ' collection.
-            oRdoSession.Logoff()
-            If Marshal.IsComObject(oRdoSession) Then System.Runtime.InteropServices.Marshal.FinalReleaseComObject(oRdoSession)
+            ' Files are added in order; a failure stops the loop, and the session is still closed.
+            Try
+                For Each pstFullNameItem As String In fullNames
+                    oRdoSession.Stores.AddPSTStore(pstFullNameItem)
+                Next
+            Finally
+                ' The Redemption session is closed and released before Outlook automation starts;
+                ' the forced collection also frees wrappers created implicitly above, such as the
+                ' Stores collection.
+                oRdoSession.Logoff()
+                If Marshal.IsComObject(oRdoSession) Then System.Runtime.InteropServices.Marshal.FinalReleaseComObject(oRdoSession)
+            End Try
             GC.Collect()
             GC.WaitForPendingFinalizers()
 
@@ -49,6 +51,11 @@ Public Class PstFileAddToOutlookManager
 
                 olNS = app.GetNamespace("MAPI")
                 explorer = app.ActiveExplorer()
+                ' Outlook may run with no window open: an explorer is then opened on the inbox.
+                If explorer Is Nothing Then
+                    olFolder = olNS.GetDefaultFolder(Outlook.OlDefaultFolders.olFolderInbox)
+                    explorer = olFolder.GetExplorer()
+                End If
             Else
                 app = New Outlook.ApplicationClass
                 olNS = app.GetNamespace("MAPI")
@@ -60,10 +67,11 @@ Public Class PstFileAddToOutlookManager
 
             End If
 
+            ' The explorer is shown first, so that it is the active one that the expansion uses.
+            explorer.Activate()
             If expandConectedFile Then
                 ExpandAllFolders(app, olNS)
             End If
-            explorer.Activate()
             ''naznačim namespace - netreba uvolnujme pamat
             olNS = Nothing
 

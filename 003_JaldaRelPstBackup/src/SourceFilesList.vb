@@ -107,8 +107,8 @@ Public Class SourceFilesList
         Next
 
         ' Rounding with CByte can leave the final total at 99 or 101, so the last file is always
-        ' set to end at exactly 100.
-        If (intAllFilesSum < 100) Or (intAllFilesSum > 100) Then
+        ' set to end at exactly 100. An empty list has no last file.
+        If Me.Count > 0 AndAlso ((intAllFilesSum < 100) Or (intAllFilesSum > 100)) Then
             'Set the percentage of the last element to 100%
             Me.Item(Me.Dictionary.Count - 1).PercentageValue = 100
         End If

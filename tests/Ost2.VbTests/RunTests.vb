@@ -186,10 +186,12 @@ Public Class RunTests
         End SyncLock
 
         common.MainSynchronizer.Synchronize(False)
+        Assert.True(common.IsBusy)
         worker.CancelAsync()
         Assert.True(finished.WaitOne(120000))
         Assert.Equal(FtSyncStatus.SyncStopped, common.SyncStatus)
         Assert.False(FTSyncCommon.Synchronizing)
+        Assert.False(common.IsBusy)
     End Sub
 
     Private Class InlineContext

@@ -42,7 +42,10 @@ Public Class SourceFilesTests
 
     <Fact>
     Public Sub EmptyListGivesEmptyString()
-        Assert.Equal(String.Empty, New SourceFilesList().ToString())
+        Dim list As New SourceFilesList()
+        Assert.Equal(String.Empty, list.ToString())
+        list.CalculatePercentageValues()
+        Assert.Equal(0, list.GetAllFilesSizesInKb)
     End Sub
 
     <Fact>

@@ -319,9 +319,13 @@ Namespace Synchronization
                 ' the restored times.
                 Dim hash As String
                 For Each rdoStore As FTSyncBEStore In syncBeRdoStores.Values
-                    FileTimeUtils.RestoreFileTimes(rdoStore.LeftStorePath)
-                    hash = FileTimeUtils.GetFileTimeHash(rdoStore.LeftStorePath)
-                    FTDbProvider.SetStoreHash(rdoStore.LeftStorePath, hash)
+                    Try
+                        FileTimeUtils.RestoreFileTimes(rdoStore.LeftStorePath)
+                        hash = FileTimeUtils.GetFileTimeHash(rdoStore.LeftStorePath)
+                        FTDbProvider.SetStoreHash(rdoStore.LeftStorePath, hash)
+                    Catch ex As Exception
+                        FTLog.Error(ex.Message)
+                    End Try
                 Next rdoStore
                 syncBeRdoStores.Clear()
 
@@ -340,11 +344,12 @@ Namespace Synchronization
                 ByVal e As System.ComponentModel.DoWorkEventArgs,
                 ByRef notFoundSourceFiles As List(Of String), ByRef createdFileNames As ArrayList)
             Dim stores As Collections.Specialized.StringCollection = CType(_settings.Item(OstToPstSettings.OSTToConvert.ToString).Value, Collections.Specialized.StringCollection)
-            Dim scanForProfileStore As Boolean = CType(_settings.Item(OstToPstSettings.ScanProfile.ToString).DefaultValue, Boolean)
+            Dim scanForProfileStore As Boolean = CType(_settings.Item(OstToPstSettings.ScanProfile.ToString).Value, Boolean)
 
             If backgroundWorker.CancellationPending Then
                 e.Cancel = True
                 _syncStatus = FtSyncStatus.SyncStopped
+                Return
             End If
 
             ' This map is what CloseOutlook later releases and hashes.

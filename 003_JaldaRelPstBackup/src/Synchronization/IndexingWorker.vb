@@ -46,7 +46,7 @@ Public Class IndexingWorker
 
     Public ReadOnly Property IsRunning() As Boolean
         Get
-            Return Me.m_workerCompletedIndexing
+            Return Not Me.m_workerCompletedIndexing
         End Get
     End Property
 
@@ -80,7 +80,9 @@ Public Class IndexingWorker
     Public Sub AddToIndex(ByVal SyncDirection As Short, ByRef LeftFolder As RDOFolder, ByRef RightFolder As RDOFolder, ByVal syncID As Integer, ByVal LeftStoreGUID As Guid)
         ' A new worker starts only when none is running; otherwise the running loop picks up this
         ' pair.
-        queue.Enqueue(New IndexingItem(SyncDirection, LeftFolder, RightFolder, syncID, LeftStoreGUID))
+        SyncLock queue
+            queue.Enqueue(New IndexingItem(SyncDirection, LeftFolder, RightFolder, syncID, LeftStoreGUID))
+        End SyncLock
 
         Try
             ' The casts to RDOFolder2 exist only to get FolderPath for the log, so a failed cast
@@ -139,6 +141,8 @@ Public Class IndexingWorker
             Exit Sub
         Catch ex As Exception
             FTLog.Error(String.Format(LogTexts.Errors_IndexingCriticalFailure, ex.Message))
+            RaiseEvent indexingWorkerCompleted(ex)
+            Exit Sub
         End Try
         FTLog.Debug("Indexing Thread: All queue items have been processed. Quiting...")
 
