@@ -13,7 +13,7 @@ namespace Redemption
     {
         olFolderDeletedItems = 3, olFolderOutbox = 4, olFolderSentMail = 5, olFolderInbox = 6, olFolderCalendar = 9,
         olFolderContacts = 10, olFolderJournal = 11, olFolderNotes = 12, olFolderTasks = 13, olFolderDrafts = 16,
-        olFolderLocalFailures = 21, olFolderRssFeeds = 25,
+        olFolderLocalFailures = 21, olFolderJunk = 23, olFolderRssFeeds = 25,
     }
 
     /// <summary>What kind of store: a personal folders file or an Exchange (.ost) store.</summary>

@@ -48,7 +48,7 @@ namespace JaldaRel.Helpers
         /// The item columns that <see cref="GetFolderHash"/> covers: PR_ENTRYID, PR_LAST_MODIFICATION_TIME
         /// and PR_MESSAGE_FLAGS (the read state).
         /// </summary>
-        private static readonly int[] HashColumns = { 0x0FFF0102, 0x30080040, 0x0E070003 };
+        private static readonly int[] HashColumns = { 0x0FFF0102, FTFilter.PrLastModificationTime, 0x0E070003 };
 
         /// <summary>
         /// Property type PT_SYSTIME, added to a named property's tag.
@@ -57,14 +57,16 @@ namespace JaldaRel.Helpers
 
         /// <summary>
         /// The default folder names a SkipFolders entry may hold, e.g. "{olFolderInbox}\Old", with their
-        /// folder numbers.
+        /// default folder kinds.
         /// </summary>
-        private static readonly Dictionary<string, int> DefaultFolderTokens = new Dictionary<string, int>
+        private static readonly Dictionary<string, rdoDefaultFolders> DefaultFolderTokens = new Dictionary<string, rdoDefaultFolders>
         {
-            { "{olFolderCalendar}", 9 }, { "{olFolderContacts}", 10 }, { "{olFolderDrafts}", 16 },
-            { "{olFolderInbox}", 6 }, { "{olFolderJournal}", 11 }, { "{olFolderNotes}", 12 },
-            { "{olFolderOutbox}", 4 }, { "{olFolderSentMail}", 5 }, { "{olFolderTasks}", 13 },
-            { "{olFolderDeletedItems}", 3 }, { "{olFolderJunk}", 23 },
+            { "{olFolderCalendar}", rdoDefaultFolders.olFolderCalendar }, { "{olFolderContacts}", rdoDefaultFolders.olFolderContacts },
+            { "{olFolderDrafts}", rdoDefaultFolders.olFolderDrafts }, { "{olFolderInbox}", rdoDefaultFolders.olFolderInbox },
+            { "{olFolderJournal}", rdoDefaultFolders.olFolderJournal }, { "{olFolderNotes}", rdoDefaultFolders.olFolderNotes },
+            { "{olFolderOutbox}", rdoDefaultFolders.olFolderOutbox }, { "{olFolderSentMail}", rdoDefaultFolders.olFolderSentMail },
+            { "{olFolderTasks}", rdoDefaultFolders.olFolderTasks }, { "{olFolderDeletedItems}", rdoDefaultFolders.olFolderDeletedItems },
+            { "{olFolderJunk}", rdoDefaultFolders.olFolderJunk },
         };
 
         /// <summary>
@@ -178,7 +180,7 @@ namespace JaldaRel.Helpers
             foreach (string entry in skipFolders)
             {
                 string path = entry ?? string.Empty;
-                foreach (KeyValuePair<string, int> token in DefaultFolderTokens)
+                foreach (KeyValuePair<string, rdoDefaultFolders> token in DefaultFolderTokens)
                 {
                     if (path.IndexOf(token.Key, StringComparison.OrdinalIgnoreCase) < 0)
                     {
@@ -188,7 +190,7 @@ namespace JaldaRel.Helpers
                     string defaultPath;
                     try
                     {
-                        defaultPath = PathWithoutTopName(((RDOFolder2)store.GetDefaultFolder((rdoDefaultFolders)token.Value)).FolderPath);
+                        defaultPath = PathWithoutTopName(((RDOFolder2)store.GetDefaultFolder(token.Value)).FolderPath);
                     }
                     catch (Exception)
                     {

@@ -8,8 +8,8 @@ namespace JaldaRel.Log
     /// <summary>
     /// Plain text log: one line per entry, "yyyy-MM-dd HH:mm:ss LEVEL message", appended to the file
     /// that <see cref="Configure"/> names. Debug lines go to a second file once
-    /// <see cref="ConfigureDebug"/> is called, and the server log is a file in the folder given as the
-    /// server URL (the ServerLogPath setting). No member throws.
+    /// <see cref="ConfigureDebug"/> is called, and the server log is a file in the folder that the
+    /// ServerLogPath setting names. No member throws.
     /// </summary>
     public static class FTLog
     {
@@ -89,12 +89,12 @@ namespace JaldaRel.Log
         }
 
         /// <summary>
-        /// Sets the server log: &lt;serverUrl&gt;\&lt;productShortName&gt;_Server.log. An empty folder turns
+        /// Sets the server log: &lt;serverFolder&gt;\&lt;productShortName&gt;_Server.log. An empty folder turns
         /// it off. With allErrors every error line goes there too, else only <see cref="ServerError"/>.
         /// </summary>
-        public static void ConfigureServerListener(string serverUrl, string productShortName, bool allErrors)
+        public static void ConfigureServerListener(string serverFolder, string productShortName, bool allErrors)
         {
-            _serverFolder = string.IsNullOrWhiteSpace(serverUrl) ? null : serverUrl;
+            _serverFolder = string.IsNullOrWhiteSpace(serverFolder) ? null : serverFolder;
             _serverName = string.IsNullOrEmpty(productShortName) ? "Server" : productShortName + "_Server";
             _serverAllErrors = allErrors;
         }
@@ -136,11 +136,11 @@ namespace JaldaRel.Log
         }
 
         /// <summary>
-        /// Writes an error line, marked scheduled or manual, to the server log in the serverUrl folder.
+        /// Writes an error line, marked scheduled or manual, to the server log in serverFolder.
         /// </summary>
-        public static void ServerError(string message, string serverUrl, bool scheduled)
+        public static void ServerError(string message, string serverFolder, bool scheduled)
         {
-            Write(ServerFile(serverUrl), "ERROR", (scheduled ? "[scheduled] " : "[manual] ") + message);
+            Write(ServerFile(serverFolder), "ERROR", (scheduled ? "[scheduled] " : "[manual] ") + message);
         }
 
         /// <summary>
