@@ -6,6 +6,7 @@ using System.ComponentModel;
 using System.Globalization;
 using System.Runtime.InteropServices;
 using System.Threading;
+using Ost2Pst.Data;
 using Ost2Pst.Interfaces;
 using Redemption;
 using Independentsoft.Pst;
@@ -115,9 +116,9 @@ namespace Ost2Pst.Manager
         /// <param name="lastProgress">The last progress.</param>
         public void DoConvert(BackgroundWorker worker, DoWorkEventArgs e, string destinationPath, ref ArrayList createdFilenames, int totalFilesCount, ref int lastProgress, bool syncPrivateItems)
         {
-            string tempPath = Path.Combine(Environment.GetFolderPath(Environment.SpecialFolder.ApplicationData), "braveBex");
-            tempPath = Path.Combine(tempPath, "Ost2");
-            tempPath = Path.Combine(tempPath, "msg");
+            string tempPath = Path.Combine(Environment.GetFolderPath(Environment.SpecialFolder.ApplicationData), Consts.MainCompanyName);
+            tempPath = Path.Combine(tempPath, Consts.MainProductName);
+            tempPath = Path.Combine(tempPath, Consts.MsgFolderName);
             folders = null;
             Thread thread = new Thread(new ParameterizedThreadStart(ThreadProc));
             thread.IsBackground = true;
@@ -130,7 +131,7 @@ namespace Ost2Pst.Manager
             while (thread.IsAlive)
             {
                 Thread.Sleep(1000);
-                if (stepCount <= (15/totalFilesCount) && !worker.CancellationPending)
+                if (stepCount <= (Consts.PrgLoadItems / totalFilesCount) && !worker.CancellationPending)
                 {
                     stepCount++;
 
@@ -165,7 +166,7 @@ namespace Ost2Pst.Manager
             skippedItems = 0;
             // Moves the progress base past the loading stage; the same integer division as above,
             // e.g. 15/2 = 7 for two files.
-            lastProgress = lastProgress + (15 / totalFilesCount);
+            lastProgress = lastProgress + (Consts.PrgLoadItems / totalFilesCount);
             string logonPstPath = String.Empty;
 
             foreach (long folderKey in folders.Keys)
@@ -177,7 +178,7 @@ namespace Ost2Pst.Manager
                 // collects the number actually returned, which can differ from ChildrenCount.
                 for (int i = 0; i < folder.IndependentSoftFolder.ChildrenCount; i += 100)
                 {
-                    IList<Independentsoft.Pst.Item> items = (folder.IndependentSoftFolder).GetItems(i, i + 100);
+                    IList<Independentsoft.Pst.Item> items = folder.IndependentSoftFolder.GetItems(i, i + 100);
                     count += items.Count;
                     for (int j = 0; j < items.Count; j++)
                     {
@@ -199,7 +200,7 @@ namespace Ost2Pst.Manager
                             // one file.
                             if (newPath.Length > 244)
                                 newPath = newPath.Substring(0, 244);
-                            newPath += "-" + items[j].Id + ".msg";
+                            newPath += Consts.MsgFileNameSeparator + items[j].Id + Consts.MsgFileExtension;
 
                             if (!Directory.Exists(tempPath))
                                 Directory.CreateDirectory(tempPath);
@@ -258,7 +259,7 @@ namespace Ost2Pst.Manager
                         // lastProgress. Dividing by totalItems throws when it is zero, but that
                         // can only happen if no folder had children, in which case this loop never
                         // runs.
-                        worker.ReportProgress(lastProgress + ((((errorItems + processedItems + skippedItems) * (62/totalFilesCount)) / totalItems)), new ProgressReport(ProgressStages.CopyingNotConItems, Path.GetFileName(logonPstPath)));
+                        worker.ReportProgress(lastProgress + ((((errorItems + processedItems + skippedItems) * (Consts.PrgCopyItems / totalFilesCount)) / totalItems)), new ProgressReport(ProgressStages.CopyingNotConItems, Path.GetFileName(logonPstPath)));
                     }
 
                     // The temporary folder is removed after every page of 100, so the disk holds
@@ -292,10 +293,10 @@ namespace Ost2Pst.Manager
             if (totalItems == 0)
             {
                 FTLog.Debug("No items found in OST file, skipping.");
-                lastProgress = lastProgress + (62 / totalFilesCount);
+                lastProgress = lastProgress + (Consts.PrgCopyItems / totalFilesCount);
             }
             else
-                lastProgress = lastProgress + (((processedItems + errorItems + skippedItems) * (62 / totalFilesCount)) / totalItems);
+                lastProgress = lastProgress + (((processedItems + errorItems + skippedItems) * (Consts.PrgCopyItems / totalFilesCount)) / totalItems);
         }
 
         /// <summary>
@@ -326,16 +327,16 @@ namespace Ost2Pst.Manager
         {
             // Never overwrites an existing archive: name.pst, then name0.pst, name1.pst and so on
             // until a free name is found.
-            if (File.Exists(Path.Combine(destinationPath, name + ".pst")))
+            if (File.Exists(Path.Combine(destinationPath, name + Consts.PstFileExtension)))
             {
                 int i = 0;
-                while (File.Exists(Path.Combine(destinationPath, name + i.ToString(CultureInfo.InvariantCulture) + ".pst")))
+                while (File.Exists(Path.Combine(destinationPath, name + i.ToString(CultureInfo.InvariantCulture) + Consts.PstFileExtension)))
                     i++;
 
-                return Path.Combine(destinationPath, name + i.ToString(CultureInfo.InvariantCulture) + ".pst");
+                return Path.Combine(destinationPath, name + i.ToString(CultureInfo.InvariantCulture) + Consts.PstFileExtension);
             }
             else
-                return Path.Combine(destinationPath, name + ".pst");
+                return Path.Combine(destinationPath, name + Consts.PstFileExtension);
         }
 
         /// <summary>
@@ -378,7 +379,7 @@ namespace Ost2Pst.Manager
         private string GetFileName(string subject)
         {
             if (String.IsNullOrEmpty(subject))
-                return "NoSubject";
+                return Consts.NoSubjectName;
 
             String toReturn = String.Empty;
 
@@ -420,7 +421,7 @@ namespace Ost2Pst.Manager
                 // folders exist before any import. The path is recorded only after a successful
                 // logon, and the list is created if the caller passed null.
                 session.LogonPstStore(path, 2, displayName, System.Reflection.Missing.Value, System.Reflection.Missing.Value);
-                ((RDOPstStore)((RDOSession)session).Stores.DefaultStore).ValidateIPMTree();
+                ((RDOPstStore)session.Stores.DefaultStore).ValidateIPMTree();
 
                 if (createdFileNames != null)
                     createdFileNames.Add(path);
@@ -459,8 +460,8 @@ namespace Ost2Pst.Manager
             {
                 // The top IPM_SUBTREE folder is mapped to a named folder instead of the store
                 // root.
-                if (folderPath == "IPM_SUBTREE")
-                    folderPath = "Personal Folders";
+                if (folderPath == Consts.OstRootFolderName)
+                    folderPath = Consts.PstRootFolderName;
 
                 if (folderPath != this.ostManager.GetStorageRoot().Name)
                     this.CreateFolder(folderPath, folderType);
@@ -472,9 +473,9 @@ namespace Ost2Pst.Manager
                 // Message classes with these prefixes are configuration or rule items; they go
                 // into the hidden (associated) contents so they are not shown as normal mail. The
                 // match ignores case.
-                foreach (string tstr in ItemTypes)
+                foreach (string prefix in ItemTypes)
                 {
-                    if (itemType.StartsWith(tstr, true, CultureInfo.InvariantCulture))
+                    if (itemType.StartsWith(prefix, true, CultureInfo.InvariantCulture))
                     {
                         isSpecial = true;
                         break;

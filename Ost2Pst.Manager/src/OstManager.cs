@@ -15,6 +15,7 @@ namespace Ost2Pst.Manager
     using JaldaRel.Helpers;
     using JaldaRel.Log;
 
+    using Data;
     using Data.Classes;
     using Data.Enums;
 
@@ -87,7 +88,7 @@ namespace Ost2Pst.Manager
         private List<string> ignoredFolders;
         #endregion
 
-        #region ===================== Publicsx =========================
+        #region ===================== Publics =========================
         /// <summary>
         /// Initial OST Manager object
         /// </summary>
@@ -216,11 +217,11 @@ namespace Ost2Pst.Manager
                 }
 
                 string extention = Path.GetExtension(filePath);
-                if (!string.IsNullOrEmpty(extention) && extention.ToLower() == ".pst")
+                if (!string.IsNullOrEmpty(extention) && extention.ToLower() == Consts.PstFileExtension)
                 {
                     this.storageType = StorageType.Pst;
                 }
-                else if (!string.IsNullOrEmpty(extention) && extention.ToLower() == ".ost")
+                else if (!string.IsNullOrEmpty(extention) && extention.ToLower() == Consts.OstFileExtension)
                 {
                     this.storageType = StorageType.Ost;
                 }
@@ -246,7 +247,7 @@ namespace Ost2Pst.Manager
                 {
                     Thread.Sleep(1000);
 
-                    if (counter <= 10 / totalFilesCount && !worker.CancellationPending)
+                    if (counter <= Consts.PrgLoadFile / totalFilesCount && !worker.CancellationPending)
                     {
                         counter++;
 
@@ -280,7 +281,7 @@ namespace Ost2Pst.Manager
                     Application.DoEvents();
                 }
 
-                lastProgress = lastProgress + (10 / totalFilesCount);
+                lastProgress = lastProgress + (Consts.PrgLoadFile / totalFilesCount);
 
                 // Get ignored subfolders
                 this.OstPath = filePath;
@@ -289,7 +290,7 @@ namespace Ost2Pst.Manager
             catch (EndOfStreamException eosEx)
             {
                 this.corruptOst = true;
-                FTLog.Error(string.Format("OST file: {1} is corrupted, skipping.{0}Error: {2}{0}StackTrace: {3}", Environment.NewLine, filePath, eosEx.Message, eosEx.StackTrace));
+                FTLog.Error(string.Format(Consts.ErrorCorruptFile, Environment.NewLine, filePath, eosEx.Message, eosEx.StackTrace));
                 this.CloseStorage();
             }
             catch (Exception ex)
@@ -327,11 +328,11 @@ namespace Ost2Pst.Manager
                 }
                 
                 string extention = Path.GetExtension(filePath);
-                if (!string.IsNullOrEmpty(extention) && extention.ToLower() == ".pst")
+                if (!string.IsNullOrEmpty(extention) && extention.ToLower() == Consts.PstFileExtension)
                 {
                     this.storageType = StorageType.Pst;
                 }
-                else if (!string.IsNullOrEmpty(extention) && extention.ToLower() == ".ost")
+                else if (!string.IsNullOrEmpty(extention) && extention.ToLower() == Consts.OstFileExtension)
                 {
                     this.storageType = StorageType.Ost;
                 }
@@ -358,13 +359,13 @@ namespace Ost2Pst.Manager
             catch (EndOfStreamException eosEx)
             {
                 this.corruptOst = true;
-                FTLog.Error(string.Format("OST file: {1} is corrupted, skipping.{0}Error: {2}{0}StackTrace: {3}", Environment.NewLine, filePath, eosEx.Message, eosEx.StackTrace));
+                FTLog.Error(string.Format(Consts.ErrorCorruptFile, Environment.NewLine, filePath, eosEx.Message, eosEx.StackTrace));
                 this.CloseStorage();
             }
             catch (IOException ioEx)
             {
                 this.lockedOst = true;
-                FTLog.Error(string.Format("OST file: {1} is used by another process, skipping.{0}Error: {2}{0}StackTrace: {3}", Environment.NewLine, filePath, ioEx.Message, ioEx.StackTrace));
+                FTLog.Error(string.Format(Consts.ErrorLockedFile, Environment.NewLine, filePath, ioEx.Message, ioEx.StackTrace));
                 this.CloseStorage();
             }
             catch (Exception ex)
@@ -544,15 +545,15 @@ namespace Ost2Pst.Manager
 
             // Load folderitems
             RecoveredItem item;
-            foreach (Item newItem in this.itemsFromStorage)
+            foreach (Item storageItem in this.itemsFromStorage)
             {
                 item = new RecoveredItem();
-                item.Id = newItem.Id;
-                item.From = newItem.SenderName;
-                item.Subject = newItem.Subject;
-                item.Received = newItem.MessageDeliveryTime;
-                item.Size = newItem.Size;
-                item.HasAttachement = (newItem.Attachments != null && newItem.Attachments.Count > 0);
+                item.Id = storageItem.Id;
+                item.From = storageItem.SenderName;
+                item.Subject = storageItem.Subject;
+                item.Received = storageItem.MessageDeliveryTime;
+                item.Size = storageItem.Size;
+                item.HasAttachement = (storageItem.Attachments != null && storageItem.Attachments.Count > 0);
 
                 itemList.Add(item.Id, item);
             }
@@ -619,13 +620,13 @@ namespace Ost2Pst.Manager
             catch (EndOfStreamException eosEx)
             {
                 this.corruptOst = true;
-                FTLog.Error(string.Format("OST file: {1} is corrupted, skipping.{0}Error: {2}{0}StackTrace: {3}", Environment.NewLine, filePath, eosEx.Message, eosEx.StackTrace));
+                FTLog.Error(string.Format(Consts.ErrorCorruptFile, Environment.NewLine, filePath, eosEx.Message, eosEx.StackTrace));
                 this.CloseStorage();
             }
             catch (IOException ioEx)
             {
                 this.lockedOst = true;
-                FTLog.Error(string.Format("OST file: {1} is used by another process, skipping.{0}Error: {2}{0}StackTrace: {3}", Environment.NewLine, filePath, ioEx.Message, ioEx.StackTrace));
+                FTLog.Error(string.Format(Consts.ErrorLockedFile, Environment.NewLine, filePath, ioEx.Message, ioEx.StackTrace));
                 this.CloseStorage();
             }
             catch (Exception ex)
@@ -903,7 +904,7 @@ namespace Ost2Pst.Manager
                 // Find IPM_SUBTREE folder
                 foreach (Folder subFolder in currentFolder.GetFolders())
                 {
-                    if (subFolder.DisplayName == "IPM_SUBTREE" && subFolder.ChildrenCount > 0)
+                    if (subFolder.DisplayName == Consts.OstRootFolderName && subFolder.ChildrenCount > 0)
                     {
                         return subFolder;
                     }

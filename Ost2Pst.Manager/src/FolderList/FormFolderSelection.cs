@@ -6,6 +6,7 @@ using System.Diagnostics.CodeAnalysis;
 using System.Drawing;
 using System.Globalization;
 using System.Windows.Forms;
+using Ost2Pst.Data;
 using Ost2Pst.Data.Classes;
 using Ost2Pst.Interfaces;
 using JaldaRel.CustomUI;
@@ -37,7 +38,7 @@ namespace Ost2Pst.Manager.FolderList
 
         public void Initialize(string filePath, StringCollection ignoredFoldersCollection)
         {
-            tvOutlookFolders.PathSeparator = "\x0002".ToString(CultureInfo.InvariantCulture);
+            tvOutlookFolders.PathSeparator = "\x0002";
             // Read on the worker thread during loading, so it is computed here before
             // RunWorkerAsync starts.
             hasFilters = filterManager.Filters[filePath] != null;
@@ -152,11 +153,11 @@ namespace Ost2Pst.Manager.FolderList
             }
 
             FTNodeTag tag = (FTNodeTag)node.Tag;
-            TreeNode parent = node;
+            TreeNode folderNode = node;
             TreeNode[] folderNodesFound;
 
             if (folder.ParentId == tag.EntryId)
-                parent = parent.Nodes.Add(folder.Id.ToString(CultureInfo.InvariantCulture), folder.Name, (int)folder.DisplayIcon, (int)folder.DisplayIcon);
+                folderNode = folderNode.Nodes.Add(folder.Id.ToString(CultureInfo.InvariantCulture), folder.Name, (int)folder.DisplayIcon, (int)folder.DisplayIcon);
             else
             {
                 // Folders not directly under the root are found by key anywhere below it. The key
@@ -164,19 +165,19 @@ namespace Ost2Pst.Manager.FolderList
                 // before its child arrives. Otherwise Find returns an empty array, indexing it
                 // throws, and the load ends through e.Error.
                 folderNodesFound = node.Nodes.Find(folder.ParentId.ToString(CultureInfo.InvariantCulture), true);
-                parent = folderNodesFound[0].Nodes.Add(folder.Id.ToString(CultureInfo.InvariantCulture), folder.Name, (int)folder.DisplayIcon, (int)folder.DisplayIcon);
+                folderNode = folderNodesFound[0].Nodes.Add(folder.Id.ToString(CultureInfo.InvariantCulture), folder.Name, (int)folder.DisplayIcon, (int)folder.DisplayIcon);
             }
 
-            parent.Tag = new FTNodeTag(folder.Id);
-            string folderPath = parent.Text;
+            folderNode.Tag = new FTNodeTag(folder.Id);
+            string folderPath = folderNode.Text;
 
             // Builds the path from the root text down with "\" separators, e.g. "Store\Inbox\Sub".
             // This matches the FullPath that FillIgnoredFolders reads after switching
             // PathSeparator to "\".
-            for (TreeNode children = parent.Parent; children != null; children = children.Parent)
-                folderPath = children.Text + @"\" + folderPath;
+            for (TreeNode ancestor = folderNode.Parent; ancestor != null; ancestor = ancestor.Parent)
+                folderPath = ancestor.Text + @"\" + folderPath;
 
-            parent.Checked = !FolderIsIgnored(folderPath);
+            folderNode.Checked = !FolderIsIgnored(folderPath);
         }
 
         private void AddMainNode(ref TreeNode storeRoot)
@@ -199,13 +200,13 @@ namespace Ost2Pst.Manager.FolderList
             ostManager.LoadStorage(((KeyValuePair<string, StringCollection>)e.Argument).Key, ((KeyValuePair<string, StringCollection>)e.Argument).Value);
 
             if (ostManager.CorruptOst)
-                throw new Exception(string.Format("OST file: {1} is corrupted, skipping.{0}Error: {2}{0}StackTrace: {3}", Environment.NewLine, ((KeyValuePair<string, StringCollection>)e.Argument).Key, string.Empty, string.Empty));
+                throw new Exception(string.Format(Consts.ErrorCorruptFile, Environment.NewLine, ((KeyValuePair<string, StringCollection>)e.Argument).Key, string.Empty, string.Empty));
 
             if (ostManager.ErrorLoading)
-                throw new Exception(string.Format("OST file: {0} failed to load.", ((KeyValuePair<string, StringCollection>)e.Argument).Key));
+                throw new Exception(string.Format(Consts.ErrorLoadFile, ((KeyValuePair<string, StringCollection>)e.Argument).Key));
 
             if (ostManager.LockedOst)
-                throw new Exception(string.Format("OST file: {1} is used by another process, skipping.{0}Error: {2}{0}StackTrace: {3}", Environment.NewLine, ((KeyValuePair<string, StringCollection>)e.Argument).Key, string.Empty, string.Empty));
+                throw new Exception(string.Format(Consts.ErrorLockedFile, Environment.NewLine, ((KeyValuePair<string, StringCollection>)e.Argument).Key, string.Empty, string.Empty));
 
             RecoveredFolder storeRoot = ostManager.GetStorageRoot();
             TreeNode rootNode = new TreeNode(storeRoot.Name);
@@ -328,17 +329,16 @@ namespace Ost2Pst.Manager.FolderList
                         }
                         GetFoldersFilters(rootNode);
 
-                        string ostName = ostManager.OstPath;
+                        string ostPath = ostManager.OstPath;
 
                         // When the root and every folder are unticked, the whole filter entry for
                         // this file is deleted, fileEnabled is cleared, and Save is not reached.
                         if (AllUnchecked(rootNode))
                         {
-                            if (filterManager.Filters.Contains(ostName))
+                            if (filterManager.Filters.Contains(ostPath))
                             {
-                                filterManager.DeleteFilter(ostName);
+                                filterManager.DeleteFilter(ostPath);
                                 fileEnabled = false;
-                                break;
                             }
                             break;
                         }
