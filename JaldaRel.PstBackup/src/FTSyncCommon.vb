@@ -176,7 +176,7 @@ Public Class FTSyncCommon
             Dim value As Object = 0
             ' The debug log is added only when DebugLog reads as 1. A missing or non-numeric value
             ' is swallowed by the empty Catch.
-            RegistryHelper.ReadRegistryValue(1, "Software\braveBex\" & ProductShortName, "DebugLog", value)
+            RegistryHelper.ReadRegistryValue(RegistryHelper.CurrentUser, "Software\braveBex\" & ProductShortName, "DebugLog", value)
             If CInt(value) = 1 Then
                 FTLog.ConfigureDebug(_logFolder)
             End If
@@ -196,7 +196,7 @@ Public Class FTSyncCommon
         Const returnValueDefault As Integer = 1
         Dim returnValue As Object = returnValueDefault
         Try
-            If RegistryHelper.ReadRegistryValue(1, "Software\braveBex\" & ProductShortName, _
+            If RegistryHelper.ReadRegistryValue(RegistryHelper.CurrentUser, "Software\braveBex\" & ProductShortName, _
                                                 "IndexingThread", returnValue) Then
                 If CInt(returnValue) = 1 Then
                     Return True

@@ -51,13 +51,13 @@ Public Class NotConnectedOstManager
         End If
 
         Dim listCheckBox As CheckBox
-        Dim dialog As Button
-        Dim folderPath As String
+        Dim dialogButton As Button
+        Dim locationText As String
 
         For Each sourceFile In fileList
             ' For example, "mail.ost", a foldersListIn of "in" and "C:\Mail\mail.ost" give
             ' "mail.ost in C:\Mail".
-            folderPath = sourceFile.FileName & " " & foldersListIn & " " & Path.GetDirectoryName(sourceFile.FileFullPath)
+            locationText = sourceFile.FileName & " " & foldersListIn & " " & Path.GetDirectoryName(sourceFile.FileFullPath)
 
             listCheckBox = New CheckBox
             ' Three states let a filtered file show as Indeterminate; no row starts Unchecked.
@@ -80,18 +80,18 @@ Public Class NotConnectedOstManager
             ' The full path in Tag is what identifies the file behind this row.
             listViewItem.Tag = sourceFile.FileFullPath
             listViewItem.ToolTipText = sourceFile.FileFullPath
-            listViewItem.SubItems.Add(folderPath)
+            listViewItem.SubItems.Add(locationText)
 
-            dialog = New Button()
-            dialog.Text = String.Empty
+            dialogButton = New Button()
+            dialogButton.Text = String.Empty
             ' The same bitmap instance is placed on every button, so the caller keeps ownership
             ' and must not dispose it while the list is shown.
-            dialog.Image = dots1
-            dialog.UseVisualStyleBackColor = True
+            dialogButton.Image = dots1
+            dialogButton.UseVisualStyleBackColor = True
             'disable button if file is not exists. 
-            dialog.Enabled = File.Exists(sourceFile.FileFullPath)
-            dialog.TextAlign = ContentAlignment.MiddleCenter
-            listViewItem.SubItems.Add(dialog)
+            dialogButton.Enabled = File.Exists(sourceFile.FileFullPath)
+            dialogButton.TextAlign = ContentAlignment.MiddleCenter
+            listViewItem.SubItems.Add(dialogButton)
             _listViewItems.Add(listViewItem)
         Next
         Return _listViewItems

@@ -98,15 +98,15 @@ Public Class PstFileAddToOutlookManager
 
         'Initialize root folder only if calling procedure wants to
         If bRecursive Then
-            Dim MAPIFolders As Outlook.MAPIFolder
+            Dim MAPIFolder As Outlook.MAPIFolder
 
             'Get a reference to the mail store
-            MAPIFolders = olNameSpace.GetDefaultFolder(6)
+            MAPIFolder = olNameSpace.GetDefaultFolder(Outlook.OlDefaultFolders.olFolderInbox)
             Dim Folders As Outlook.Folders
 
-            'The folder returned by MAPIFolders.Parent is the mail store
-            MAPIFolders = MAPIFolders.Parent
-            Folders = MAPIFolders.Folders
+            'The folder returned by MAPIFolder.Parent is the mail store
+            MAPIFolder = MAPIFolder.Parent
+            Folders = MAPIFolder.Folders
             LoopFolders(Folders, False, application, olNameSpace)
         Else
             LoopFolders(olNameSpace.Folders, True, application, olNameSpace)
@@ -122,9 +122,9 @@ Public Class PstFileAddToOutlookManager
         Dim MAPIFolder As Outlook.MAPIFolder
 
         For Each MAPIFolder In Folders
-            ' 6 is OlDefaultFolders.olFolderInbox; every folder whose name matches the inbox name
+            ' Every folder whose name matches the inbox name
             ' is selected in turn, which expands its tree in the explorer.
-            If MAPIFolder.Name = olNameSpace.GetDefaultFolder(6).Name Then application.ActiveExplorer().CurrentFolder = MAPIFolder
+            If MAPIFolder.Name = olNameSpace.GetDefaultFolder(Outlook.OlDefaultFolders.olFolderInbox).Name Then application.ActiveExplorer().CurrentFolder = MAPIFolder
             'The Outlook enigine throws an error if you try to
             'get the .Folders collection of a deleted (no parent)
             'folder object.

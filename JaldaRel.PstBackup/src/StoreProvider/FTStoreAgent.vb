@@ -214,7 +214,7 @@ Namespace Global.JaldaRel.StoreProvider
         ''' </summary>
         Private Shared Function GetStoreGuid(ByVal store As RDOStore) As Guid
             Using md5 As MD5 = MD5.Create()
-                Return New Guid(md5.ComputeHash(Encoding.UTF8.GetBytes(CStr(store.EntryID).ToUpperInvariant())))
+                Return New Guid(md5.ComputeHash(Encoding.UTF8.GetBytes(store.EntryID.ToUpperInvariant())))
             End Using
         End Function
 
