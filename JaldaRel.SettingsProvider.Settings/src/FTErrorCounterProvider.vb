@@ -73,7 +73,7 @@ Public Class FTErrorCounterProvider
 
     Public Overridable Function GetAppSettingsPath() As String
         Try
-            Dim fi As System.IO.DirectoryInfo
+            Dim di As System.IO.DirectoryInfo
             ' For example, this gives %APPDATA%\braveBex\<ProductShortname>\Settings. If the
             ' short name was never set, Path.Combine throws, the error is logged and an empty
             ' path is returned.
@@ -81,12 +81,12 @@ Public Class FTErrorCounterProvider
             pathDirName = Path.Combine(pathDirName, FTErrorCounterProvider.ProductShortname)
             pathDirName = Path.Combine(pathDirName, SETTINGSROOT)
 
-            fi = New DirectoryInfo(pathDirName)
-            If Not fi.Exists Then
-                fi.Create()
+            di = New DirectoryInfo(pathDirName)
+            If Not di.Exists Then
+                di.Create()
             End If
 
-            Return fi.FullName
+            Return di.FullName
         Catch ex As Exception
             FTLog.Error(ex.Message)
             Return ""
@@ -138,16 +138,16 @@ Public Class FTErrorCounterProvider
         Get
             ' The document is read from disk once and then cached, so later changes to the
             ' file by another process are not seen by this instance.
-            If _settingsXML Is Nothing = True Then
+            If _settingsXML Is Nothing Then
                 _settingsXML = New XmlDocument()
                 ' With no resolver, external DTDs and entities are not fetched while the file
                 ' loads.
                 _settingsXML.XmlResolver = Nothing
 
                 Try
-                    Dim sets = Path.Combine(GetAppSettingsPath(), GetAppSettingsFilename())
-                    If File.Exists(sets) = True Then
-                        _settingsXML.Load(sets)
+                    Dim settingsFilePath = Path.Combine(GetAppSettingsPath(), GetAppSettingsFilename())
+                    If File.Exists(settingsFilePath) Then
+                        _settingsXML.Load(settingsFilePath)
                     Else
                         CreateNewDocument()
                     End If
@@ -183,17 +183,17 @@ Public Class FTErrorCounterProvider
         Dim returnValue As String = ""
 
         Try
-            If IsRoaming(setting) = True Then
+            If IsRoaming(setting) Then
                 snode = SettingsXML.SelectSingleNode("Settings/" & setting.Name)
             Else
                 snode = SettingsXML.SelectSingleNode("Settings/MainSettings/" & setting.Name)
             End If
-            If snode Is Nothing = False Then
+            If snode IsNot Nothing Then
                 returnValue = snode.InnerText
             Else
                 ' When the node is missing, the declared default is used, which is "0" for
                 ' every counter.
-                If setting.DefaultValue Is Nothing = False Then
+                If setting.DefaultValue IsNot Nothing Then
                     returnValue = setting.DefaultValue.ToString()
                 Else
                     returnValue = ""
@@ -209,7 +209,7 @@ Public Class FTErrorCounterProvider
         Dim newNode As XmlElement
         Dim parentNode As XmlElement
         Try
-            If IsRoaming(propVal.Property) = True Then
+            If IsRoaming(propVal.Property) Then
                 newNode = SettingsXML.SelectSingleNode("Settings/" & propVal.Name)
             Else
                 newNode = SettingsXML.SelectSingleNode("Settings/MainSettings/" & propVal.Name)
@@ -219,7 +219,7 @@ Public Class FTErrorCounterProvider
         End Try
 
         Try
-            If newNode Is Nothing = False Then
+            If newNode IsNot Nothing Then
                 newNode.InnerText = propVal.SerializedValue.ToString()
             Else
                 If IsRoaming(propVal.Property) Then
@@ -238,7 +238,7 @@ Public Class FTErrorCounterProvider
                     End Try
                     ' A missing MainSettings node gives Nothing here rather than an exception,
                     ' so it is created on first write.
-                    If parentNode Is Nothing = True Then
+                    If parentNode Is Nothing Then
                         parentNode = SettingsXML.CreateElement("MainSettings")
                         SettingsXML.SelectSingleNode(FTErrorCounterProvider.SETTINGSROOT).AppendChild(parentNode)
                     End If

@@ -116,7 +116,7 @@ Public Class FTSettingsProvider
                 For Each configVal As XmlNode In configVals.ChildNodes
 
                     ' Elements that don't name a FTMainSettings property are ignored.
-                    If FTMainSettings.Default.[GetType]().GetProperty(configVal.Name) IsNot Nothing Then
+                    If FTMainSettings.Default.GetType().GetProperty(configVal.Name) IsNot Nothing Then
                         Dim typeVal As Type
                         ' More than one child means a list. A list with a single entry has
                         ' only one child, so it is handled by the StringCollection check
@@ -137,7 +137,7 @@ Public Class FTSettingsProvider
                             sett = Nothing
 
                         Else
-                            typeVal = FTMainSettings.Default(configVal.Name).[GetType]()
+                            typeVal = FTMainSettings.Default(configVal.Name).GetType()
                             'tipo kastom setting
                             If (TypeOf FTMainSettings.Default(configVal.Name) Is StringCollection) Then
                                 Dim col As New StringCollection()
@@ -150,10 +150,10 @@ Public Class FTSettingsProvider
                                 valuesCollection(configVal.Name) = sett
                                 sett = Nothing
                             Else
-                                Dim value1 As Object
+                                Dim convertedValue As Object
 
                                 Try
-                                    value1 = Convert.ChangeType(configVal.InnerText.Trim(), typeVal)
+                                    convertedValue = Convert.ChangeType(configVal.InnerText.Trim(), typeVal)
                                 Catch ex As Exception
                                     ' A value that doesn't convert to the default's type is
                                     ' dropped, so the setting falls back to its default below.
@@ -161,7 +161,7 @@ Public Class FTSettingsProvider
                                 End Try
 
 
-                                Dim sett As New SettingItem(configVal.Name, value1, FTMainSettings.Default(configVal.Name), False, SettingItem.ConfigFile.User)
+                                Dim sett As New SettingItem(configVal.Name, convertedValue, FTMainSettings.Default(configVal.Name), False, SettingItem.ConfigFile.User)
                                 ' A repeated element name takes the value of its last node.
                                 valuesCollection(configVal.Name) = sett
 
@@ -527,7 +527,7 @@ Public Class FTSettingsProvider
             FTLog.Error(ex.Message)
             ' An empty result makes the settings path just the bare file name, resolved
             ' against the current directory.
-            Return [String].Empty
+            Return String.Empty
         End Try
 
     End Function
