@@ -12,7 +12,7 @@ using Xunit;
 namespace Ost2.Tests
 {
     /// <summary>
-    /// 006: the folder selection dialog (OstManager.DisplayFolders), driven through its own controls under Xvfb.
+    /// The folder selection dialog (OstManager.DisplayFolders), driven through its own controls under Xvfb.
     /// </summary>
     public class FormFolderSelectionTests
     {

@@ -15,13 +15,13 @@ using Xunit;
 namespace Ost2.Tests
 {
     /// <summary>
-    /// 006: open and browse an OST/PST file, convert it into a new PST (stand-in store files).
+    /// Open and browse an OST/PST file, convert it into a new PST (stand-in store files).
     /// </summary>
     public class OstManagerTests
     {
         internal static string NewFolder()
         {
-            string dir = Path.Combine(Path.GetTempPath(), "ost2-006-" + Guid.NewGuid().ToString("N"));
+            string dir = Path.Combine(Path.GetTempPath(), "ost2-manager-" + Guid.NewGuid().ToString("N"));
             Directory.CreateDirectory(dir);
             return dir;
         }

@@ -15,7 +15,7 @@ Imports JaldaRel.SettingsProvider.Settings
 Imports JaldaRel.StoreProvider
 
 ''' <summary>
-''' The backup engine (003) driven the way FTMainSync drives it: PrepareSynchronization,
+''' The backup engine driven the way FTMainSync drives it: PrepareSynchronization,
 ''' LoadStores, Sync, Apply and CloseOutlook, on stores of the Redemption stand-in.
 ''' </summary>
 <Collection("StubProfile")>
