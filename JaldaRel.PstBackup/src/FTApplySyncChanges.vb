@@ -170,7 +170,6 @@ Public Class FTApplySyncChanges
                 Return False
             End If
 
-            With worker
                 ' Must run before every Process step. Those steps look up FolderPairs by
                 ' FolderID and decrement ItemsCount; a missing key is silently ignored, and
                 ' that folder's hashes are then never refreshed.
@@ -226,7 +225,6 @@ Public Class FTApplySyncChanges
                     Return False
                 End If
 
-            End With
 
 
         Catch dex As FTDiskSpaceException
@@ -287,8 +285,7 @@ Public Class FTApplySyncChanges
                                                               CInt(.FolderID)))
                         End If
 
-                        Dim tmpFolderPair = FolderPairs(CInt(.FolderID))
-                        tmpFolderPair.ItemsCount += 1
+                        FolderPairs(CInt(.FolderID)).ItemsCount += 1
                     End With
                 Next
             End If
@@ -314,8 +311,7 @@ Public Class FTApplySyncChanges
                                                               CInt(.FolderID)))
                         End If
 
-                        Dim tmpFolderPair = FolderPairs(CInt(.FolderID))
-                        tmpFolderPair.ItemsCount += 1
+                        FolderPairs(CInt(.FolderID)).ItemsCount += 1
                     End With
                 Next
             End If
@@ -347,8 +343,7 @@ Public Class FTApplySyncChanges
                             End If
                         End If
 
-                        Dim tmpFolderPair = FolderPairs(CInt(.FolderID))
-                        tmpFolderPair.ItemsCount += 1
+                        FolderPairs(CInt(.FolderID)).ItemsCount += 1
                     End With
                 Next
             End If
@@ -383,8 +378,8 @@ Public Class FTApplySyncChanges
     Public Sub ProcessNewPairs()
         Dim dbFactory As SQLiteFactory = New SQLiteFactory()
 
-        Dim prevStoreSrcGUID_NI As Guid = Guid.Empty
-        Dim beStoreNI As FTSyncBEStore = Nothing
+        Dim prevStoreSrcGUID As Guid = Guid.Empty
+        Dim beStore As FTSyncBEStore = Nothing
         Dim item As ClassPair
 
         Try
@@ -437,20 +432,20 @@ Public Class FTApplySyncChanges
 
 
                                                 ' The store is looked up only when the GUID changes,
-                                                ' so runs of pairs from one store reuse beStoreNI. A
+                                                ' so runs of pairs from one store reuse beStore. A
                                                 ' store that is absent or listed in skipStores skips
                                                 ' the pair without recording its GUID, so the next
                                                 ' pair of that store is checked again.
-                                                If prevStoreSrcGUID_NI <> item.StoreGuid Then
+                                                If prevStoreSrcGUID <> item.StoreGuid Then
                                                     Try
                                                         If syncBeStores.ContainsKey(item.StoreGuid) Then
                                                             If skipStores.Contains(item.StoreGuid) Then
                                                                 Continue For
                                                             End If
 
-                                                            beStoreNI = syncBeStores.Item(item.StoreGuid)
+                                                            beStore = syncBeStores.Item(item.StoreGuid)
 
-                                                            prevStoreSrcGUID_NI = item.StoreGuid
+                                                            prevStoreSrcGUID = item.StoreGuid
                                                         Else
                                                             Continue For
                                                         End If
@@ -507,9 +502,9 @@ Public Class FTApplySyncChanges
                                             ' The connection is passed so the hash update runs
                                             ' on the connection already open here.
                                             If FolderPair IsNot Nothing AndAlso FolderPair.ItemsCount <= 0 AndAlso
-                                                beStoreNI IsNot Nothing Then
-                                                FlushHashCodes(FolderPair, beStoreNI.LeftStore,
-                                                               beStoreNI.RightStore,
+                                                beStore IsNot Nothing Then
+                                                FlushHashCodes(FolderPair, beStore.LeftStore,
+                                                               beStore.RightStore,
                                                                item.FilterHash, connection)
                                             End If
 
@@ -563,25 +558,25 @@ Public Class FTApplySyncChanges
                 End If
 
 
-                Dim leftStoreNotAvailable As String = String.Empty
+                Dim storeFailureText As String = String.Empty
                 ' Both checks add the same GUID, because a pair's store is identified only by
                 ' the pair's StoreGuid.
-                If Not FTStoreAgent.CheckStoreAvailable(beStoreNI?.LeftStore,
-                                                        leftStoreNotAvailable) Then
-                    If Not skipStores.Contains(prevStoreSrcGUID_NI) Then
-                        skipStores.Add(prevStoreSrcGUID_NI)
+                If Not FTStoreAgent.CheckStoreAvailable(beStore?.LeftStore,
+                                                        storeFailureText) Then
+                    If Not skipStores.Contains(prevStoreSrcGUID) Then
+                        skipStores.Add(prevStoreSrcGUID)
                     End If
 
-                    FTLog.Error(String.Format(LogTexts.Errors_StoreNotAvail, leftStoreNotAvailable))
+                    FTLog.Error(String.Format(LogTexts.Errors_StoreNotAvail, storeFailureText))
                 End If
 
-                If Not FTStoreAgent.CheckStoreAvailable(beStoreNI?.RightStore,
-                                                        leftStoreNotAvailable) Then
-                    If Not skipStores.Contains(prevStoreSrcGUID_NI) Then
-                        skipStores.Add(prevStoreSrcGUID_NI)
+                If Not FTStoreAgent.CheckStoreAvailable(beStore?.RightStore,
+                                                        storeFailureText) Then
+                    If Not skipStores.Contains(prevStoreSrcGUID) Then
+                        skipStores.Add(prevStoreSrcGUID)
                     End If
 
-                    FTLog.Error(String.Format(LogTexts.Errors_StoreNotAvail, leftStoreNotAvailable))
+                    FTLog.Error(String.Format(LogTexts.Errors_StoreNotAvail, storeFailureText))
                 End If
             End If
 
@@ -604,7 +599,7 @@ Public Class FTApplySyncChanges
         Dim currentMail As RDOMail = Nothing
         Dim targetMail As RDOMail = Nothing
 
-        Dim LeftEntryID As String = String.Empty
+        Dim targetFolderEntryID As String = String.Empty
 
         Dim prevStore As RDOFolder = Nothing
 
@@ -694,7 +689,6 @@ Public Class FTApplySyncChanges
                                                         If skipStores.Contains(beStore.SRCGuid) Or
                                                             skipStores.Contains(beStore.DESTGuid) Then Continue For
 
-                                                        With item
                                                             ' Unchecked items are neither copied nor written to
                                                             ' tblItems and do not lower the folder count, but
                                                             ' are still counted as new items below.
@@ -721,7 +715,7 @@ Public Class FTApplySyncChanges
                                                                         targetFolder =
                                                                             prevStoreRight.GetFolderFromID(.FolderRightEntryID)
 
-                                                                        LeftEntryID = targetFolder.EntryID
+                                                                        targetFolderEntryID = targetFolder.EntryID
                                                                         targetFolderCollection.Add(
                                                                             .FolderRightEntryID,
                                                                             targetFolder)
@@ -813,10 +807,7 @@ Public Class FTApplySyncChanges
                                                                             e.Cancel = True
                                                                             Return False
                                                                         End If
-                                                                        Dim tickCnt2 = Environment.TickCount -
-                                                                                       tickCnt
-
-                                                                        totalProgress += tickCnt2
+                                                                        totalProgress += Environment.TickCount - tickCnt
                                                                     Else
                                                                         Throw New Exception(
                                                                                 "tmpNewRdoItem Is Nothing 2")
@@ -899,7 +890,6 @@ Public Class FTApplySyncChanges
                                                                 Threading.Thread.Sleep(FTSystemTimeMonitor.Delay)
                                                                 processedHashes += 1
                                                             End If
-                                                        End With
                                                     Else
                                                         Throw New Exception("tmpItem Is Nothing")
                                                     End If
@@ -944,30 +934,30 @@ Public Class FTApplySyncChanges
                                                     End If
 
 
-                                                    Dim leftStoreNotAvailable As String = String.Empty
+                                                    Dim storeFailureText As String = String.Empty
 
 
                                                     ' A failing left store puts SRCGuid on the skip list
                                                     ' and a failing right store puts DESTGuid on it; the
                                                     ' test before each copy checks both.
                                                     If Not FTStoreAgent.CheckStoreAvailable(beStore.LeftStore,
-                                                        leftStoreNotAvailable) Then
+                                                        storeFailureText) Then
                                                         If Not skipStores.Contains(beStore.SRCGuid) Then
                                                             skipStores.Add(beStore.SRCGuid)
                                                         End If
 
                                                         FTLog.Error(String.Format(LogTexts.Errors_StoreNotAvail,
-                                                                                  leftStoreNotAvailable))
+                                                                                  storeFailureText))
                                                     End If
 
                                                     If Not FTStoreAgent.CheckStoreAvailable(beStore.RightStore,
-                                                                                            leftStoreNotAvailable) Then
+                                                                                            storeFailureText) Then
                                                         If Not skipStores.Contains(beStore.DESTGuid) Then
                                                             skipStores.Add(beStore.DESTGuid)
                                                         End If
 
                                                         FTLog.Error(String.Format(LogTexts.Errors_StoreNotAvail,
-                                                                                  leftStoreNotAvailable))
+                                                                                  storeFailureText))
                                                     End If
                                                 End If
 
@@ -1110,14 +1100,14 @@ Public Class FTApplySyncChanges
     Private Sub SyncNewItem(ByVal params As Object)
 
         Dim leftStore As RDOStore
-        Dim SourceFolder As RDOFolder
+        Dim targetFolder As RDOFolder
         Dim currentItem As ClassItem
 
         Dim currentDataTable As DataTable = Nothing
 
         Dim params2 As Object() = CType(params, Object())
         leftStore = DirectCast(params2(0), RDOStore)
-        SourceFolder = DirectCast(params2(1), RDOFolder)
+        targetFolder = DirectCast(params2(1), RDOFolder)
         currentItem = DirectCast(params2(2), ClassItem)
 
         'reset event
@@ -1143,9 +1133,9 @@ Public Class FTApplySyncChanges
 
             ''''create new item
             Dim mailRight As RDOMail
-            If Not (SourceFolder Is Nothing Or mailLeft Is Nothing) Then
-                SyncLock SourceFolder.Items
-                    mailRight = SourceFolder.Items.Add("IPM.Note")
+            If Not (targetFolder Is Nothing Or mailLeft Is Nothing) Then
+                SyncLock targetFolder.Items
+                    mailRight = targetFolder.Items.Add("IPM.Note")
                 End SyncLock
 
                 Threading.Thread.Sleep(FTSyncCommon.ThreadSleepTime)
@@ -1186,7 +1176,7 @@ Public Class FTApplySyncChanges
                 currentDtRow.Item(5) = DBNull.Value
                 currentDtRow.Item(6) = mailRight.EntryID
                 If mailRight IsNot Nothing Then
-                    currentDtRow.Item(7) = If(mailRight.Subject Is Nothing, "", CStr(mailRight.Subject))
+                    currentDtRow.Item(7) = If(mailRight.Subject Is Nothing, "", mailRight.Subject)
                 End If
 
                 If mailRight IsNot Nothing Then
@@ -1234,7 +1224,7 @@ Public Class FTApplySyncChanges
         End If
 
         Dim currentItemDeleted As ClassItemDelete
-        Dim DeletedItemEntryID As String = ""
+        Dim partnerEntryID As String = ""
         Dim DeletedItemDBID As Long = -1
 
         Dim paramStoreGUID As New SQLiteParameter
@@ -1263,7 +1253,6 @@ Public Class FTApplySyncChanges
 
                             Try
 
-                                With currentItemDeleted
 
                                     ' FromSource deletes in beStore.LeftStore under SRCGuid;
                                     ' FromDestination deletes in beStore.RightStore under
@@ -1329,7 +1318,7 @@ Public Class FTApplySyncChanges
                                                     ' Only the first matching row is used.
                                                     If dataReader.Read Then
                                                         DeletedItemDBID = .GetInt64(0)
-                                                        DeletedItemEntryID = .GetString(1)
+                                                        partnerEntryID = .GetString(1)
                                                     End If
                                                 End With
                                             End Using
@@ -1343,8 +1332,8 @@ Public Class FTApplySyncChanges
 
                                                 If _outlookFoldersSync.ModifiedItemsLeftCollection IsNot Nothing Then
                                                     Try
-                                                        If _outlookFoldersSync.ModifiedItemsLeftCollection.Contains(DeletedItemEntryID) Then
-                                                            _outlookFoldersSync.ModifiedItemsLeftCollection.Remove(DeletedItemEntryID)
+                                                        If _outlookFoldersSync.ModifiedItemsLeftCollection.Contains(partnerEntryID) Then
+                                                            _outlookFoldersSync.ModifiedItemsLeftCollection.Remove(partnerEntryID)
                                                         End If
                                                     Catch
                                                     End Try
@@ -1355,8 +1344,8 @@ Public Class FTApplySyncChanges
 
                                                 If _outlookFoldersSync.ModifiedItemsRightCollection IsNot Nothing Then
                                                     Try
-                                                        If _outlookFoldersSync.ModifiedItemsRightCollection.Contains(DeletedItemEntryID) Then
-                                                            _outlookFoldersSync.ModifiedItemsRightCollection.Remove(DeletedItemEntryID)
+                                                        If _outlookFoldersSync.ModifiedItemsRightCollection.Contains(partnerEntryID) Then
+                                                            _outlookFoldersSync.ModifiedItemsRightCollection.Remove(partnerEntryID)
                                                         End If
                                                     Catch
                                                     End Try
@@ -1368,10 +1357,10 @@ Public Class FTApplySyncChanges
 
                                             ' An empty partner entry ID skips the store delete,
                                             ' but the row delete below is still attempted.
-                                            If DeletedItemEntryID <> "" Then
+                                            If partnerEntryID <> "" Then
                                                 Try
                                                     deletedMail =
-                                                        prevStoreSource.GetMessageFromID(DeletedItemEntryID)
+                                                        prevStoreSource.GetMessageFromID(partnerEntryID)
                                                 Catch
                                                 End Try
 
@@ -1396,7 +1385,6 @@ Public Class FTApplySyncChanges
 
                                             ' Errors deleting the row are swallowed, so the item
                                             ' still counts as deleted.
-                                            With command
                                                 Try
                                                     .Parameters.Clear()
                                                     .CommandText = "DELETE FROM tblItems WHERE ID = " & CStr(DeletedItemDBID)
@@ -1405,7 +1393,6 @@ Public Class FTApplySyncChanges
 
                                                 Catch
                                                 End Try
-                                            End With
                                         End With
 
                                     End If
@@ -1415,7 +1402,6 @@ Public Class FTApplySyncChanges
 
                                     statItm.DeletedItemsCount += 1
 
-                                End With
                             Catch ex As Exception
                                 ' A failed delete is counted both as a deleted item and as an
                                 ' error. The item's own StoreGUID is used here because
@@ -1447,16 +1433,16 @@ Public Class FTApplySyncChanges
                                     End If
 
 
-                                    Dim leftStoreNotAvailable As String = String.Empty
+                                    Dim storeFailureText As String = String.Empty
 
                                     ' Only the store that deletions were applied to is
                                     ' checked, and only its GUID is added to skipStores.
-                                    If Not FTStoreAgent.CheckStoreAvailable(prevStoreSource, leftStoreNotAvailable) Then
+                                    If Not FTStoreAgent.CheckStoreAvailable(prevStoreSource, storeFailureText) Then
                                         If Not skipStores.Contains(prevStoreSrcGUID) Then
                                             skipStores.Add(prevStoreSrcGUID)
                                         End If
 
-                                        FTLog.Error(String.Format(LogTexts.Errors_StoreNotAvail, leftStoreNotAvailable))
+                                        FTLog.Error(String.Format(LogTexts.Errors_StoreNotAvail, storeFailureText))
                                     End If
                                 End If
 
@@ -1531,8 +1517,8 @@ Public Class FTApplySyncChanges
         Dim paramLeftEntryID As New SQLiteParameter
 
         Dim util As New MAPIUtilsClass
-        Dim LastSync As Long = -1
-        Dim curRightEntryID2 As String = ""
+        Dim modifiedItemDBID As Long = -1
+        Dim partnerEntryID As String = ""
         Dim curRightDefaultMsgClassType As Integer = -1
         Dim sensitivity As Long
         Dim taskStatus As Integer = -1
@@ -1561,16 +1547,16 @@ Public Class FTApplySyncChanges
                 Using transaction As SQLiteTransaction = connection.BeginTransaction
                     Using command As SQLiteCommand = connection.CreateCommand
 
-                        Dim prevStoreRight As RDOStore = Nothing
-                        Dim prevStoreLeft As RDOStore = Nothing
+                        Dim itemStore As RDOStore = Nothing
+                        Dim partnerStore As RDOStore = Nothing
                         Dim processedItems As Int64 = 0
-                        For Each curEntryID As ClassItem In ModifiedItems
+                        For Each modifiedItem As ClassItem In ModifiedItems
 
                             Dim FolderPair As FTFoldersPair = Nothing
 
                             Try
 
-                                With curEntryID
+                                With modifiedItem
 
                                     ' The comment on the Try below refers to the pair counts;
                                     ' new pairs are processed earlier in Apply, so their share
@@ -1579,18 +1565,18 @@ Public Class FTApplySyncChanges
 
                                         Try 'Assume New Pairs are Already Subtracted
 
-                                            FolderPair = FolderPairs(CInt(curEntryID.FolderID))
+                                            FolderPair = FolderPairs(CInt(modifiedItem.FolderID))
 
                                             FolderPair.ItemsCount -= 1
 
                                         Catch
                                         End Try
                                         '' items of SOURCE Folder
-                                        curLeftEntryID = curEntryID.EntryID
+                                        curLeftEntryID = modifiedItem.EntryID
                                         curLeftSubject = .LeftSubject
                                         curLeftLastModificationDate = .LastModified
                                         '' items of TARGET folder
-                                        curRightEntryID = curEntryID.PairEntryID
+                                        curRightEntryID = modifiedItem.PairEntryID
                                         curRightMessageClass = .Tag
                                         curRightSubject = .RightSubject
 
@@ -1607,16 +1593,14 @@ Public Class FTApplySyncChanges
 
                                             ' Chose 0 opens the lookup store as RightStore and
                                             ' the message store as LeftStore; Chose -1 does the
-                                            ' reverse. The variable names do not follow the
-                                            ' store sides, so trace them through before changing
-                                            ' either branch.
+                                            ' reverse.
                                             If Chose = 0 Then
-                                                prevStoreLeft = beStore.RightStore
-                                                prevStoreRight = beStore.LeftStore
+                                                partnerStore = beStore.RightStore
+                                                itemStore = beStore.LeftStore
 
                                             Else
-                                                prevStoreLeft = beStore.LeftStore
-                                                prevStoreRight = beStore.RightStore
+                                                partnerStore = beStore.LeftStore
+                                                itemStore = beStore.RightStore
 
                                             End If
                                             prevStoreSrcGUID = .StoreGuid
@@ -1638,9 +1622,9 @@ Public Class FTApplySyncChanges
                                             End If
                                         Else
                                             If Chose = 0 Then
-                                                targetFolder = prevStoreLeft.GetFolderFromID(.FolderRightEntryID)
+                                                targetFolder = partnerStore.GetFolderFromID(.FolderRightEntryID)
                                             Else
-                                                targetFolder = prevStoreLeft.GetFolderFromID(.FolderLeftEntryID)
+                                                targetFolder = partnerStore.GetFolderFromID(.FolderLeftEntryID)
                                             End If
 
 
@@ -1667,18 +1651,18 @@ Public Class FTApplySyncChanges
                                                 .CommandText = "SELECT ID, EntryID1 FROM tblItems WHERE EntryID2 = @EntryID AND FolderID = @FolderID"
                                             End If
 
-                                            .Parameters.AddWithValue("@EntryID", curEntryID.EntryID)
-                                            .Parameters.AddWithValue("@FolderID", curEntryID.FolderID)
+                                            .Parameters.AddWithValue("@EntryID", modifiedItem.EntryID)
+                                            .Parameters.AddWithValue("@FolderID", modifiedItem.FolderID)
 
                                             ' Nothing of the previous item is kept when no row is found.
-                                            LastSync = -1
-                                            curRightEntryID2 = ""
+                                            modifiedItemDBID = -1
+                                            partnerEntryID = ""
                                             Using dataReader As SQLiteDataReader = command.ExecuteReader
                                                 With dataReader
 
                                                     If dataReader.Read Then
-                                                        LastSync = .GetInt64(0)
-                                                        curRightEntryID2 = .GetString(1)
+                                                        modifiedItemDBID = .GetInt64(0)
+                                                        partnerEntryID = .GetString(1)
                                                     End If
                                                 End With
                                             End Using
@@ -1691,13 +1675,13 @@ Public Class FTApplySyncChanges
                                         currentRightMail = Nothing
                                         Try
                                             currentLeftMail =
-                                                prevStoreRight.GetMessageFromID(curEntryID.EntryID)
+                                                itemStore.GetMessageFromID(modifiedItem.EntryID)
                                         Catch
                                         End Try
 
                                         Try
                                             currentRightMail =
-                                                prevStoreLeft.GetMessageFromID(curRightEntryID2)
+                                                partnerStore.GetMessageFromID(partnerEntryID)
 
                                         Catch
                                         End Try
@@ -1717,7 +1701,7 @@ Public Class FTApplySyncChanges
                                                 ' other Tag copies currentLeftMail over
                                                 ' currentRightMail. With Chose 0 the same happens
                                                 ' for Tag 2.
-                                                If curEntryID.Tag + Chose = 2 Then
+                                                If modifiedItem.Tag + Chose = 2 Then
                                                     currentRightMail.CopyTo(currentLeftMail)
 
                                                     With currentRightMail
@@ -1753,7 +1737,7 @@ Public Class FTApplySyncChanges
                                                 Throw New Exception("(tmpRdoItemLeft Is Nothing) Or (tmpRdoItemRight Is Nothing) Is Nothing")
                                             End If
 
-                                            arrCategories = curEntryID.Categories
+                                            arrCategories = modifiedItem.Categories
 
                                             With command
 
@@ -1825,9 +1809,7 @@ Public Class FTApplySyncChanges
                                                 ' carry the same UnRead and either side could supply
                                                 ' this column.
                                                 .Parameters.AddWithValue("@UnRead", IIf(currentLeftMail.UnRead, 1, 0))
-                                                ' LastSync holds the tblItems ID read by the SELECT
-                                                ' above, not a time.
-                                                .Parameters.AddWithValue("@ID", LastSync)
+                                                .Parameters.AddWithValue("@ID", modifiedItemDBID)
 
                                                 .ExecuteNonQuery()
                                             End With
@@ -1890,28 +1872,28 @@ Public Class FTApplySyncChanges
                                     End If
 
 
-                                    Dim leftStoreNotAvailable As String = String.Empty
+                                    Dim storeFailureText As String = String.Empty
 
                                     ' Both stores are checked here; an unavailable side puts
                                     ' its own GUID on the skip list.
                                     If Not FTStoreAgent.CheckStoreAvailable(beStore.LeftStore,
-                                                                            leftStoreNotAvailable) Then
+                                                                            storeFailureText) Then
                                         If Not skipStores.Contains(beStore.SRCGuid) Then
                                             skipStores.Add(beStore.SRCGuid)
                                         End If
 
                                         FTLog.Error(String.Format(LogTexts.Errors_StoreNotAvail,
-                                                                  leftStoreNotAvailable))
+                                                                  storeFailureText))
                                     End If
 
                                     If Not FTStoreAgent.CheckStoreAvailable(beStore.RightStore,
-                                                                            leftStoreNotAvailable) Then
+                                                                            storeFailureText) Then
                                         If Not skipStores.Contains(beStore.DESTGuid) Then
                                             skipStores.Add(beStore.DESTGuid)
                                         End If
 
                                         FTLog.Error(String.Format(LogTexts.Errors_StoreNotAvail,
-                                                                  leftStoreNotAvailable))
+                                                                  storeFailureText))
                                     End If
                                 End If
 
@@ -1921,10 +1903,10 @@ Public Class FTApplySyncChanges
                                 ' zero.
                                 If FolderPair IsNot Nothing AndAlso FolderPair.ItemsCount <= 0 AndAlso
                                         beStore IsNot Nothing Then
-                                    FlushHashCodes(FolderPair, beStore.LeftStore, beStore.RightStore, curEntryID.FilterHash, connection)
+                                    FlushHashCodes(FolderPair, beStore.LeftStore, beStore.RightStore, modifiedItem.FilterHash, connection)
                                 End If
                             End Try
-                            curEntryID = Nothing
+                            modifiedItem = Nothing
                             Threading.Thread.Sleep(FTSystemTimeMonitor.Delay)
 
                         Next
