@@ -24,7 +24,7 @@ Namespace Synchronization
         Private ReadOnly _ostManager As Ost2Pst.Interfaces.IOstManager
         Private _settings As FTSettingsProvider
 
-        Private _syncStatus As FtSyncStatus = CType(0, FtSyncStatus)
+        Private _syncStatus As FtSyncStatus
         Private _syncErrors As New FTSyncErrors
         Private _savePassword As Boolean
         Private _storeHelper As FTStoreAgent
@@ -242,24 +242,23 @@ Namespace Synchronization
         Private Function ConvertToString(ByVal files As List(Of String)) As String
             If files.Count = 0 Then Return String.Empty
 
-            Dim errors As New StringBuilder
+            Dim joined As New StringBuilder
 
             For Each file As String In files
-                If errors.Length > 0 Then errors.Append("; ")
-                errors.Append(file)
+                If joined.Length > 0 Then joined.Append("; ")
+                joined.Append(file)
             Next
 
-            Return errors.ToString
+            Return joined.ToString
         End Function
 
         ''' <summary>
-        ''' Nothing converts to False for a Boolean return, so one changed store makes the result
-        ''' False; an empty dictionary gives True.
+        ''' One changed store makes the result False; an empty dictionary gives True.
         ''' </summary>
         Private Function AllStoresUnchanged(ByRef syncBeStores As Dictionary(Of Guid, FTSyncBEStore)) As Boolean
             For Each pair As KeyValuePair(Of Guid, FTSyncBEStore) In syncBeStores
                 If Not pair.Value.NothingChanged Then
-                    Return Nothing
+                    Return False
                 End If
             Next
             Return True
@@ -276,8 +275,8 @@ Namespace Synchronization
                 End If
             Next
 
-            For Each profileName As Guid In toRemove
-                syncBeStores.Remove(profileName)
+            For Each storeKey As Guid In toRemove
+                syncBeStores.Remove(storeKey)
             Next
         End Sub
 
@@ -289,8 +288,8 @@ Namespace Synchronization
         Private Sub CloseOutlook()
             Try
                 If syncBeRdoStores Is Nothing Then Exit Sub
-                For Each rdoStore As FTSyncBEStore In syncBeRdoStores.Values
-                    rdoStore.Release()
+                For Each beStore As FTSyncBEStore In syncBeRdoStores.Values
+                    beStore.Release()
                 Next
 
                 _outlookFoldersSync.NewItemsLeftCollection = Nothing
@@ -318,15 +317,15 @@ Namespace Synchronization
                 ' The hash is taken after the file times are restored, so the stored hash matches
                 ' the restored times.
                 Dim hash As String
-                For Each rdoStore As FTSyncBEStore In syncBeRdoStores.Values
+                For Each beStore As FTSyncBEStore In syncBeRdoStores.Values
                     Try
-                        FileTimeUtils.RestoreFileTimes(rdoStore.LeftStorePath)
-                        hash = FileTimeUtils.GetFileTimeHash(rdoStore.LeftStorePath)
-                        FTDbProvider.SetStoreHash(rdoStore.LeftStorePath, hash)
+                        FileTimeUtils.RestoreFileTimes(beStore.LeftStorePath)
+                        hash = FileTimeUtils.GetFileTimeHash(beStore.LeftStorePath)
+                        FTDbProvider.SetStoreHash(beStore.LeftStorePath, hash)
                     Catch ex As Exception
                         FTLog.Error(ex.Message)
                     End Try
-                Next rdoStore
+                Next beStore
                 syncBeRdoStores.Clear()
 
                 FileTimeUtils.ClearFileTimes()
@@ -369,7 +368,7 @@ Namespace Synchronization
 
         ''' <summary>
         ''' DirectoryNotFoundException and DestinationNotAvailableException reach the caller. Any
-        ''' other failure is only logged and leaves the status at Error, so the caller must check
+        ''' other failure is only logged and leaves the status at SyncFailed, so the caller must check
         ''' the status.
         ''' </summary>
         Private Sub PrepareSynchronization(ByVal backgroundWorker As ComponentModel.BackgroundWorker,
@@ -382,7 +381,7 @@ Namespace Synchronization
                 If Not PathHelper.DirectoryExists(CType(_settings.Item(OstToPstSettings.DestinationPath.ToString).Value, String), pe) Then
                     ' A nonzero value means PathHelper reported a specific path error. Invalid and
                     ' empty paths are never created.
-                    If pe <> 0 Then
+                    If pe <> PathHelper.PathErrors.Success Then
                         _syncStatus = FtSyncStatus.DestinationNotAvailable
                         If Not pe = PathHelper.PathErrors.InvalidPath And Not pe = PathHelper.PathErrors.EmptyPath Then
                             If Not CreateDirs() Then
@@ -406,7 +405,7 @@ Namespace Synchronization
                     FTLog.TruncateLogs(CType(_settings.Item(OstToPstSettings.DestinationPath.ToString).Value, String), CType(_settings.Item(OstToPstSettings.TruncateLogsTo.ToString).DefaultValue, Long), CType(_settings.Items(OstToPstSettings.TruncateLogsWhenExceed.ToString).DefaultValue, Long))
                 End If
 
-                ' Any status other than InProgress here aborts the run with the destination path
+                ' Any status other than SyncStarted here aborts the run with the destination path
                 ' in the message.
                 If _syncStatus <> FtSyncStatus.SyncStarted Then
                     Throw New DestinationNotAvailableException(String.Format(LogTexts.Errors_DestFldNotAvail,

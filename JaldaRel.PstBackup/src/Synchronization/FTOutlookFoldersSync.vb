@@ -90,7 +90,7 @@ Namespace Synchronization
             Dim tmpRowLeft As Array = Nothing
             Dim tmpRowRight As Array = Nothing
             Dim SortOrders() As Boolean = {False}
-            Dim IsEqualsItemm As Boolean
+            Dim isColumnEqual As Boolean
             ' Placeholder arrays. DefineFolderType ReDims all three through ByRef for item types 0
             ' to 6.
             Dim SortCriterias() As Integer = {268370178}
@@ -102,14 +102,14 @@ Namespace Synchronization
             Dim Sensitivity1 As Long
             Dim Sensitivity2 As Long
             ' These stay Nothing in this method. They are passed as the categories, and
-            ' MessageFlags1 <> 0 is False for Nothing, so every IfConflict passed below is False.
-            Dim MessageFlags1 As [Object] = Nothing
-            Dim MessageFlags2 As [Object] = Nothing
+            ' categoriesLeft <> 0 is False for Nothing, so every IfConflict passed below is False.
+            Dim categoriesLeft As [Object] = Nothing
+            Dim categoriesRight As [Object] = Nothing
             Dim prevCompanyNameLeft As String = String.Empty
             Dim prevCompanyNameRight As String = String.Empty
-            Dim FolderType As Dictionary(Of String, Integer)
+            Dim columnIndexes As Dictionary(Of String, Integer)
 
-            Dim good_id As Long = -1
+            Dim leftItemType As Long = -1
 
             Dim WhileElapsed As Long = Environment.TickCount
             Dim EqualsItemsElapsed As Integer = 0
@@ -234,7 +234,7 @@ Namespace Synchronization
 
                     ' Builds the left layout. It has to be applied to the left table before the
                     ' right folder's call below replaces it.
-                    FolderType = DefineFolderType(RdoFolderLeft, Columns, SortCriterias, SortOrders, IsLeftExchangeFolder)
+                    columnIndexes = DefineFolderType(RdoFolderLeft, Columns, SortCriterias, SortOrders, IsLeftExchangeFolder)
                 Else
                     Throw New Exception("RdoFolderLeft is Nothing")
                 End If
@@ -269,12 +269,12 @@ Namespace Synchronization
                             Return False
                         End If
                     End If
-                    ' This second call overwrites FolderType, Columns, SortCriterias and
+                    ' This second call overwrites columnIndexes, Columns, SortCriterias and
                     ' SortOrders, which is why the left table was configured in between. The walk
-                    ' reads both rows through the right folder's FolderType positions, so both
+                    ' reads both rows through the right folder's columnIndexes positions, so both
                     ' folders are expected to share a default item type.
-                    FolderType = DefineFolderType(RdoFolderRight, Columns, SortCriterias, SortOrders,
-                                                  IsRightExchangeFolder)
+                    columnIndexes = DefineFolderType(RdoFolderRight, Columns, SortCriterias, SortOrders,
+                                                     IsRightExchangeFolder)
                 Else
                     Throw New Exception("RdoFolderRight is Nothing")
                 End If
@@ -300,10 +300,10 @@ Namespace Synchronization
                     Return False
                 End If
 
-                ' good_id is the left folder's item type, while FolderType and the columns came
+                ' leftItemType is the left folder's item type, while columnIndexes and the columns came
                 ' from the right folder.
-                good_id = RdoFolderLeft.DefaultItemType
-                Dim ColumnsIterator As Integer
+                leftItemType = RdoFolderLeft.DefaultItemType
+                Dim lastComparedColumn As Integer
                 If (worker.CancellationPending) Then
                     e.Cancel = True
                     Return False
@@ -332,10 +332,10 @@ Namespace Synchronization
                     ' 3 and 4) gives 11 - 7 = 4, so indices 2 to 4 are compared. Type 2 has 16
                     ' columns, giving 16 - 7 - 1 = 8. Type 5 has 9 columns, so only the subject at
                     ' index 2 is compared.
-                    ColumnsIterator = Columns.Length - 7
+                    lastComparedColumn = Columns.Length - 7
 
-                    If (good_id = 2 Or good_id = 7) Then
-                        ColumnsIterator -= 1
+                    If (leftItemType = 2 Or leftItemType = 7) Then
+                        lastComparedColumn -= 1
                     End If
                 Else
                     Throw New Exception("Columns is Nothing")
@@ -347,7 +347,7 @@ Namespace Synchronization
 
                 Dim BigWhile As Long = Environment.TickCount
 
-                ' Merge walk over two tables sorted on the same keys. Columns 2 to ColumnsIterator
+                ' Merge walk over two tables sorted on the same keys. Columns 2 to lastComparedColumn
                 ' are compared in order, and the first unequal column decides which row is behind.
                 ' If the left value is greater, the right row has no counterpart here: it goes to
                 ' LeftBigger and only the right table advances. If it is smaller, the left row
@@ -358,13 +358,13 @@ Namespace Synchronization
                     AllItemsCount += 1
 
                     'MAPITable Circle
-                    For i As Integer = 2 To ColumnsIterator ' i = 2 => pass entryID and Last Modification Time
-                        IsEqualsItemm = False
+                    For i As Integer = 2 To lastComparedColumn ' i = 2 => pass entryID and Last Modification Time
+                        isColumnEqual = False
 
                         ' Equals on the boxed values needs the same type and the same value. An
                         ' Integer 5 and a Long 5 are not equal here.
                         If tmpRowLeft(i).Equals(tmpRowRight(i)) Then
-                            IsEqualsItemm = True
+                            isColumnEqual = True
                         Else
 
                             ' The integer -2147221233 on one side counts as equal to an empty
@@ -372,87 +372,87 @@ Namespace Synchronization
                             ' on the other side. Those combinations are therefore not treated as a
                             ' difference.
                             If TypeName(tmpRowLeft(i)).ToLower = "integer" Then
-                                If tmpRowLeft(i) = -2147221233 Then
+                                If tmpRowLeft(i) = Consts.MAPIENOTFOUND Then
 
                                     Select Case TypeName(tmpRowRight(i)).ToLower
                                         Case "string"
                                             If (tmpRowRight(i) = String.Empty) Then
-                                                IsEqualsItemm = True
+                                                isColumnEqual = True
                                             End If
                                         Case "datetime"
-                                            If (tmpRowRight(i) = New Date(4501, 1, 1)) Then IsEqualsItemm = True
+                                            If (tmpRowRight(i) = New Date(4501, 1, 1)) Then isColumnEqual = True
                                         Case "integer"
-                                            If (tmpRowRight(i) = 0) Then IsEqualsItemm = True
+                                            If (tmpRowRight(i) = 0) Then isColumnEqual = True
                                     End Select
                                 End If
                             End If
 
                             If TypeName(tmpRowRight(i)).ToLower = "integer" Then
-                                If tmpRowRight(i) = -2147221233 Then
+                                If tmpRowRight(i) = Consts.MAPIENOTFOUND Then
                                     Select Case TypeName(tmpRowLeft(i)).ToLower
                                         Case "string"
                                             If (tmpRowLeft(i) = String.Empty) Then
-                                                IsEqualsItemm = True
+                                                isColumnEqual = True
                                             End If
                                         Case "datetime"
-                                            If (tmpRowLeft(i) = New Date(4501, 1, 1)) Then IsEqualsItemm = True
+                                            If (tmpRowLeft(i) = New Date(4501, 1, 1)) Then isColumnEqual = True
                                         Case "integer"
-                                            If (tmpRowLeft(i) = 0) Then IsEqualsItemm = True
+                                            If (tmpRowLeft(i) = 0) Then isColumnEqual = True
                                     End Select
                                 End If
                             End If
                         End If
 
-                        If IsEqualsItemm Then
+                        If isColumnEqual Then
                             ' Reached only after every compared column matched. Earlier equal
                             ' columns just move on to the next one.
-                            If (i = ColumnsIterator) Then
+                            If (i = lastComparedColumn) Then
                                 ' Company names are filled only for item types 2 and 7. For other
                                 ' types, prevCompanyNameLeft and prevCompanyNameRight stay empty
                                 ' for the whole call.
-                                SetCompanyName(good_id, tmpRowLeft(FolderType.Item("CompanyName")),
-                                               tmpRowRight(FolderType.Item("CompanyName")), prevCompanyNameLeft,
+                                SetCompanyName(leftItemType, tmpRowLeft(columnIndexes.Item("CompanyName")),
+                                               tmpRowRight(columnIndexes.Item("CompanyName")), prevCompanyNameLeft,
                                                prevCompanyNameRight)
                                 ' The sensitivity placeholder becomes 0, and an Integer subject
                                 ' becomes empty, before the values are handed on.
-                                NormalizeValues(Sensitivity1, tmpRowLeft(FolderType.Item("Sensitivity")),
-                                                tmpRowLeft(FolderType.Item("Subject")))
-                                NormalizeValues(Sensitivity2, tmpRowRight(FolderType.Item("Sensitivity")),
-                                                tmpRowRight(FolderType.Item("Subject")))
+                                NormalizeValues(Sensitivity1, tmpRowLeft(columnIndexes.Item("Sensitivity")),
+                                                tmpRowLeft(columnIndexes.Item("Subject")))
+                                NormalizeValues(Sensitivity2, tmpRowRight(columnIndexes.Item("Sensitivity")),
+                                                tmpRowRight(columnIndexes.Item("Subject")))
 
-                                Dim getRowReturn As Integer
+                                Dim equalsResult As Integer
                                 If MAPIUtils IsNot Nothing Then
-                                    Dim equalsElapsed As Integer = Environment.TickCount
+                                    Dim equalsStart As Integer = Environment.TickCount
 
                                     ' The UnRead arguments are 0 when bit 0 of the UnRead column
                                     ' is set and 1 otherwise. For example, 9 (binary 1001) gives 0
                                     ' and 8 gives 1. LastModificationTime values that are not
                                     ' dates become the NormalizeDate placeholder.
-                                    getRowReturn = EqualsItems(StoreGUID, SyncDirection,
+                                    equalsResult = EqualsItems(StoreGUID, SyncDirection,
                                                                MAPIUtils.HrArrayToString(
-                                                                   tmpRowLeft(FolderType.Item("EntryID"))),
+                                                                   tmpRowLeft(columnIndexes.Item("EntryID"))),
                                                                NormalizeDate(
-                                                                   tmpRowLeft(FolderType.Item("LastModificationTime"))),
+                                                                   tmpRowLeft(columnIndexes.Item("LastModificationTime"))),
                                                                MAPIUtils.HrArrayToString(
-                                                                   tmpRowRight(FolderType.Item("EntryID"))),
+                                                                   tmpRowRight(columnIndexes.Item("EntryID"))),
                                                                NormalizeDate(
-                                                                   tmpRowRight(FolderType.Item("LastModificationTime"))),
-                                                               tmpRowLeft(FolderType.Item("Subject")),
-                                                               tmpRowRight(FolderType.Item("Subject")),
+                                                                   tmpRowRight(columnIndexes.Item("LastModificationTime"))),
+                                                               tmpRowLeft(columnIndexes.Item("Subject")),
+                                                               tmpRowRight(columnIndexes.Item("Subject")),
                                                                FolderID,
                                                                RdoFolderLeft.EntryID, RdoFolderRight.EntryID,
                                                                Sensitivity1, Sensitivity2,
-                                                               MessageFlags1, MessageFlags2,
-                                                               (MessageFlags1 <> 0),
+                                                               categoriesLeft, categoriesRight,
+                                                               (categoriesLeft <> 0),
                                                                prevCompanyNameLeft, prevCompanyNameRight,
                                                                NormalizeMessageClass(
-                                                                   tmpRowLeft(FolderType.Item("MessageClass"))),
+                                                                   tmpRowLeft(columnIndexes.Item("MessageClass"))),
                                                                NormalizeMessageClass(
-                                                                   tmpRowRight(FolderType.Item("MessageClass"))),
-                                                               IIf(((tmpRowLeft(FolderType.Item("UnRead")) And 1) = 1), 0, 1),
-                                                               IIf(((tmpRowRight(FolderType.Item("UnRead")) And 1) = 1), 0, 1))
+                                                                   tmpRowRight(columnIndexes.Item("MessageClass"))),
+                                                               IIf(((tmpRowLeft(columnIndexes.Item("UnRead")) And 1) = 1), 0, 1),
+                                                               IIf(((tmpRowRight(columnIndexes.Item("UnRead")) And 1) = 1), 0, 1))
 
-                                    EqualsItemsElapsed += (Environment.TickCount - equalsElapsed)
+                                    EqualsItemsElapsed += (Environment.TickCount - equalsStart)
                                 Else
                                     Throw New Exception("MAPIUtils Is Nothing")
                                 End If
@@ -461,26 +461,26 @@ Namespace Synchronization
                                 ' in tblItems. The left row is then new, and the right row stays
                                 ' for the next comparison. 2 is the mirror case. 0 (both paired)
                                 ' and 3 (neither paired, or an error) advance both tables.
-                                If getRowReturn = 1 Then
-                                    Dim leftGetRowElapsed As Integer = Environment.TickCount
+                                If equalsResult = 1 Then
+                                    Dim leftGetRowStart As Integer = Environment.TickCount
 
                                     GetRowLeft(tmpTableLeft, tmpRowLeft)
-                                    GetRowLeftElapsed += (Environment.TickCount - leftGetRowElapsed)
-                                ElseIf getRowReturn = 2 Then
-                                    Dim rightGetRowElapsed As Integer = Environment.TickCount
+                                    GetRowLeftElapsed += (Environment.TickCount - leftGetRowStart)
+                                ElseIf equalsResult = 2 Then
+                                    Dim rightGetRowStart As Integer = Environment.TickCount
 
                                     GetRowRight(tmpTableRight, tmpRowRight)
-                                    GetRowRightElapsed += (Environment.TickCount - rightGetRowElapsed)
+                                    GetRowRightElapsed += (Environment.TickCount - rightGetRowStart)
                                 Else
-                                    Dim leftGetRowElapsed As Integer = Environment.TickCount
+                                    Dim leftGetRowStart As Integer = Environment.TickCount
 
                                     GetRowLeft(tmpTableLeft, tmpRowLeft)
-                                    GetRowLeftElapsed += (Environment.TickCount - leftGetRowElapsed)
+                                    GetRowLeftElapsed += (Environment.TickCount - leftGetRowStart)
 
-                                    Dim rightGetRowElapsed As Integer = Environment.TickCount
+                                    Dim rightGetRowStart As Integer = Environment.TickCount
 
                                     GetRowRight(tmpTableRight, tmpRowRight)
-                                    GetRowRightElapsed += (Environment.TickCount - rightGetRowElapsed)
+                                    GetRowRightElapsed += (Environment.TickCount - rightGetRowStart)
                                 End If
                             End If
                         Else
@@ -497,35 +497,35 @@ Namespace Synchronization
                                         ' table advances either way.
                                         If SyncDirection <> 1 Then
                                             If (MAPIUtils IsNot Nothing) Then
-                                                SetCompanyName(good_id, "", tmpRowRight(FolderType("CompanyName")),
+                                                SetCompanyName(leftItemType, "", tmpRowRight(columnIndexes("CompanyName")),
                                                                prevCompanyNameLeft, prevCompanyNameRight)
-                                                NormalizeValues(Sensitivity2, tmpRowRight(FolderType.Item("Sensitivity")),
-                                                                tmpRowRight(FolderType.Item("Subject")))
+                                                NormalizeValues(Sensitivity2, tmpRowRight(columnIndexes.Item("Sensitivity")),
+                                                                tmpRowRight(columnIndexes.Item("Subject")))
 
-                                                Dim elapsed As Integer = Environment.TickCount
+                                                Dim biggerStart As Integer = Environment.TickCount
                                                 LeftBigger(StoreGUID,
                                                            MAPIUtils.HrArrayToString(
-                                                               tmpRowRight(FolderType.Item("EntryID"))),
+                                                               tmpRowRight(columnIndexes.Item("EntryID"))),
                                                            NormalizeDate(
-                                                               tmpRowRight(FolderType.Item("LastModificationTime"))),
-                                                           tmpRowRight(FolderType.Item("Subject")),
+                                                               tmpRowRight(columnIndexes.Item("LastModificationTime"))),
+                                                           tmpRowRight(columnIndexes.Item("Subject")),
                                                            FolderID, RdoFolderLeft.EntryID,
                                                            RdoFolderRight.EntryID, Sensitivity2,
-                                                           MessageFlags2,
-                                                           (MessageFlags1 <> 0),
+                                                           categoriesRight,
+                                                           (categoriesLeft <> 0),
                                                            prevCompanyNameRight,
                                                            NormalizeMessageClass(
-                                                               tmpRowRight(FolderType.Item("MessageClass"))),
-                                                           IIf(((tmpRowRight(FolderType.Item("UnRead")) And 1) = 1), 0, 1))
-                                                LeftBiggerElapsed += (Environment.TickCount - elapsed)
+                                                               tmpRowRight(columnIndexes.Item("MessageClass"))),
+                                                           IIf(((tmpRowRight(columnIndexes.Item("UnRead")) And 1) = 1), 0, 1))
+                                                LeftBiggerElapsed += (Environment.TickCount - biggerStart)
                                             Else
                                                 Throw New Exception("MAPIUtils Is Nothing")
                                             End If
                                         End If
-                                        Dim rightGetRowElapsed As Integer = Environment.TickCount
+                                        Dim rightGetRowStart As Integer = Environment.TickCount
 
                                         GetRowRight(tmpTableRight, tmpRowRight)
-                                        GetRowRightElapsed += (Environment.TickCount - rightGetRowElapsed)
+                                        GetRowRightElapsed += (Environment.TickCount - rightGetRowStart)
 
                                         ' Leaves the column loop so that the next comparison
                                         ' starts again at index 2 with the new row.
@@ -536,37 +536,37 @@ Namespace Synchronization
                                         ' way.
                                         If SyncDirection <> 2 Then
                                             If (MAPIUtils IsNot Nothing) Then
-                                                SetCompanyName(good_id, tmpRowLeft(FolderType.Item("CompanyName")), "",
+                                                SetCompanyName(leftItemType, tmpRowLeft(columnIndexes.Item("CompanyName")), "",
                                                                prevCompanyNameLeft, prevCompanyNameRight)
 
-                                                NormalizeValues(Sensitivity1, tmpRowLeft(FolderType.Item("Sensitivity")),
-                                                                tmpRowLeft(FolderType.Item("Subject")))
+                                                NormalizeValues(Sensitivity1, tmpRowLeft(columnIndexes.Item("Sensitivity")),
+                                                                tmpRowLeft(columnIndexes.Item("Subject")))
 
-                                                Dim elapsed As Integer = Environment.TickCount
+                                                Dim biggerStart As Integer = Environment.TickCount
 
                                                 RightBigger(StoreGUID,
                                                             MAPIUtils.HrArrayToString(
-                                                                tmpRowLeft(FolderType.Item("EntryID"))),
+                                                                tmpRowLeft(columnIndexes.Item("EntryID"))),
                                                             NormalizeDate(
-                                                                tmpRowLeft(FolderType.Item("LastModificationTime"))),
-                                                            tmpRowLeft(FolderType.Item("Subject")),
+                                                                tmpRowLeft(columnIndexes.Item("LastModificationTime"))),
+                                                            tmpRowLeft(columnIndexes.Item("Subject")),
                                                             FolderID, RdoFolderLeft.EntryID,
                                                             RdoFolderRight.EntryID, Sensitivity1,
-                                                            MessageFlags1,
-                                                            (MessageFlags1 <> 0),
+                                                            categoriesLeft,
+                                                            (categoriesLeft <> 0),
                                                             prevCompanyNameLeft,
                                                             NormalizeMessageClass(
-                                                                tmpRowLeft(FolderType.Item("MessageClass"))),
-                                                            IIf(((tmpRowLeft(FolderType.Item("UnRead")) And 1) = 1), 0, 1))
-                                                RightBiggerElapsed += (Environment.TickCount - elapsed)
+                                                                tmpRowLeft(columnIndexes.Item("MessageClass"))),
+                                                            IIf(((tmpRowLeft(columnIndexes.Item("UnRead")) And 1) = 1), 0, 1))
+                                                RightBiggerElapsed += (Environment.TickCount - biggerStart)
                                             Else
                                                 Throw New Exception("MAPIUtils Is Nothing")
                                             End If
                                         End If
-                                        Dim leftGetRowElapsed As Integer = Environment.TickCount
+                                        Dim leftGetRowStart As Integer = Environment.TickCount
 
                                         GetRowLeft(tmpTableLeft, tmpRowLeft)
-                                        GetRowLeftElapsed += (Environment.TickCount - leftGetRowElapsed)
+                                        GetRowLeftElapsed += (Environment.TickCount - leftGetRowStart)
 
                                         Exit For
                                     End If
@@ -576,75 +576,75 @@ Namespace Synchronization
                                     If tmpRowLeft(i) > tmpRowRight(i) Then
                                         If SyncDirection <> 1 Then
                                             If (MAPIUtils IsNot Nothing) Then
-                                                SetCompanyName(good_id, System.String.Empty,
-                                                               tmpRowRight(FolderType.Item("CompanyName")),
+                                                SetCompanyName(leftItemType, System.String.Empty,
+                                                               tmpRowRight(columnIndexes.Item("CompanyName")),
                                                                prevCompanyNameLeft, prevCompanyNameRight)
 
-                                                NormalizeValues(Sensitivity2, tmpRowRight(FolderType.Item("Sensitivity")),
-                                                                tmpRowRight(FolderType.Item("Subject")))
+                                                NormalizeValues(Sensitivity2, tmpRowRight(columnIndexes.Item("Sensitivity")),
+                                                                tmpRowRight(columnIndexes.Item("Subject")))
 
-                                                Dim elapsed As Integer = Environment.TickCount
+                                                Dim biggerStart As Integer = Environment.TickCount
 
                                                 LeftBigger(StoreGUID,
                                                            MAPIUtils.HrArrayToString(
-                                                               tmpRowRight(FolderType.Item("EntryID"))),
+                                                               tmpRowRight(columnIndexes.Item("EntryID"))),
                                                            NormalizeDate(
-                                                               tmpRowRight(FolderType.Item("LastModificationTime"))),
-                                                           tmpRowRight(FolderType.Item("Subject")),
+                                                               tmpRowRight(columnIndexes.Item("LastModificationTime"))),
+                                                           tmpRowRight(columnIndexes.Item("Subject")),
                                                            FolderID, RdoFolderLeft.EntryID,
                                                            RdoFolderRight.EntryID, Sensitivity2,
-                                                           MessageFlags2,
-                                                           (MessageFlags1 <> 0),
+                                                           categoriesRight,
+                                                           (categoriesLeft <> 0),
                                                            prevCompanyNameRight,
                                                            NormalizeMessageClass(
-                                                               tmpRowRight(FolderType.Item("MessageClass"))),
-                                                           IIf(((tmpRowRight(FolderType.Item("UnRead")) And 1) = 1), 0, 1))
-                                                LeftBiggerElapsed += (Environment.TickCount - elapsed)
+                                                               tmpRowRight(columnIndexes.Item("MessageClass"))),
+                                                           IIf(((tmpRowRight(columnIndexes.Item("UnRead")) And 1) = 1), 0, 1))
+                                                LeftBiggerElapsed += (Environment.TickCount - biggerStart)
                                             Else
                                                 Throw New Exception("MAPIUtils Is Nothing")
                                             End If
                                         End If
-                                        Dim rightGetRowElapsed As Integer = Environment.TickCount
+                                        Dim rightGetRowStart As Integer = Environment.TickCount
 
                                         GetRowRight(tmpTableRight, tmpRowRight)
-                                        GetRowRightElapsed += (Environment.TickCount - rightGetRowElapsed)
+                                        GetRowRightElapsed += (Environment.TickCount - rightGetRowStart)
                                         Exit For
                                     Else
                                         If SyncDirection <> 2 Then
                                             If ((MAPIUtils) IsNot Nothing) Then
-                                                SetCompanyName(good_id, tmpRowLeft(FolderType.Item("CompanyName")),
+                                                SetCompanyName(leftItemType, tmpRowLeft(columnIndexes.Item("CompanyName")),
                                                                System.String.Empty, prevCompanyNameLeft,
                                                                prevCompanyNameRight)
 
-                                                NormalizeValues(Sensitivity1, tmpRowLeft(FolderType.Item("Sensitivity")),
-                                                                tmpRowLeft(FolderType.Item("Subject")))
+                                                NormalizeValues(Sensitivity1, tmpRowLeft(columnIndexes.Item("Sensitivity")),
+                                                                tmpRowLeft(columnIndexes.Item("Subject")))
 
-                                                Dim elapsed As Integer = Environment.TickCount
+                                                Dim biggerStart As Integer = Environment.TickCount
 
                                                 RightBigger(StoreGUID,
                                                             MAPIUtils.HrArrayToString(
-                                                                tmpRowLeft(FolderType.Item("EntryID"))),
+                                                                tmpRowLeft(columnIndexes.Item("EntryID"))),
                                                             NormalizeDate(
-                                                                tmpRowLeft(FolderType.Item("LastModificationTime"))),
-                                                            tmpRowLeft(FolderType.Item("Subject")),
+                                                                tmpRowLeft(columnIndexes.Item("LastModificationTime"))),
+                                                            tmpRowLeft(columnIndexes.Item("Subject")),
                                                             FolderID,
                                                             RdoFolderLeft.EntryID,
                                                             RdoFolderRight.EntryID, Sensitivity1,
-                                                            MessageFlags1,
-                                                            (MessageFlags1 <> 0),
+                                                            categoriesLeft,
+                                                            (categoriesLeft <> 0),
                                                             prevCompanyNameLeft,
                                                             NormalizeMessageClass(
-                                                                tmpRowLeft(FolderType.Item("MessageClass"))),
-                                                            IIf(((tmpRowLeft(FolderType.Item("UnRead")) And 1) = 1), 0, 1))
-                                                RightBiggerElapsed += (Environment.TickCount - elapsed)
+                                                                tmpRowLeft(columnIndexes.Item("MessageClass"))),
+                                                            IIf(((tmpRowLeft(columnIndexes.Item("UnRead")) And 1) = 1), 0, 1))
+                                                RightBiggerElapsed += (Environment.TickCount - biggerStart)
                                             Else
                                                 Throw New Exception("MAPIUtils Is Nothing")
                                             End If
                                         End If
-                                        Dim leftGetRowElapsed As Integer = Environment.TickCount
+                                        Dim leftGetRowStart As Integer = Environment.TickCount
 
                                         GetRowLeft(tmpTableLeft, tmpRowLeft)
-                                        GetRowLeftElapsed += (Environment.TickCount - leftGetRowElapsed)
+                                        GetRowLeftElapsed += (Environment.TickCount - leftGetRowStart)
 
                                         Exit For
                                     End If
@@ -653,15 +653,15 @@ Namespace Synchronization
                             Else
                                 ' Values of different types cannot be ordered. Both rows are
                                 ' skipped without being recorded as new, changed or paired.
-                                Dim leftGetRowElapsed As Integer = Environment.TickCount
+                                Dim leftGetRowStart As Integer = Environment.TickCount
 
                                 GetRowLeft(tmpTableLeft, tmpRowLeft)
-                                GetRowLeftElapsed += (Environment.TickCount - leftGetRowElapsed)
+                                GetRowLeftElapsed += (Environment.TickCount - leftGetRowStart)
 
-                                Dim rightGetRowElapsed As Integer = Environment.TickCount
+                                Dim rightGetRowStart As Integer = Environment.TickCount
 
                                 GetRowRight(tmpTableRight, tmpRowRight)
-                                GetRowRightElapsed += (Environment.TickCount - rightGetRowElapsed)
+                                GetRowRightElapsed += (Environment.TickCount - rightGetRowStart)
 
                                 Exit For
                             End If
@@ -709,18 +709,18 @@ Namespace Synchronization
 
                         If SyncDirection <> 2 Then
                             If MAPIUtils IsNot Nothing Then
-                                SetCompanyName(good_id, tmpRowLeft(FolderType.Item("CompanyName")), "",
+                                SetCompanyName(leftItemType, tmpRowLeft(columnIndexes.Item("CompanyName")), "",
                                                prevCompanyNameLeft, prevCompanyNameRight)
-                                NormalizeValues(Sensitivity1, tmpRowLeft(FolderType.Item("Sensitivity")),
-                                                tmpRowLeft(FolderType.Item("Subject")))
+                                NormalizeValues(Sensitivity1, tmpRowLeft(columnIndexes.Item("Sensitivity")),
+                                                tmpRowLeft(columnIndexes.Item("Subject")))
                                 RightBigger(StoreGUID,
-                                            MAPIUtils.HrArrayToString(tmpRowLeft(FolderType.Item("EntryID"))),
-                                            NormalizeDate(tmpRowLeft(FolderType.Item("LastModificationTime"))),
-                                            tmpRowLeft(FolderType.Item("Subject")), FolderID,
-                                            RdoFolderLeft.EntryID, RdoFolderRight.EntryID, Sensitivity1, MessageFlags1,
-                                            (MessageFlags1 <> 0), prevCompanyNameLeft,
-                                            NormalizeMessageClass(tmpRowLeft(FolderType.Item("MessageClass"))),
-                                            IIf(((tmpRowLeft(FolderType.Item("UnRead")) And 1) = 1), 0, 1))
+                                            MAPIUtils.HrArrayToString(tmpRowLeft(columnIndexes.Item("EntryID"))),
+                                            NormalizeDate(tmpRowLeft(columnIndexes.Item("LastModificationTime"))),
+                                            tmpRowLeft(columnIndexes.Item("Subject")), FolderID,
+                                            RdoFolderLeft.EntryID, RdoFolderRight.EntryID, Sensitivity1, categoriesLeft,
+                                            (categoriesLeft <> 0), prevCompanyNameLeft,
+                                            NormalizeMessageClass(tmpRowLeft(columnIndexes.Item("MessageClass"))),
+                                            IIf(((tmpRowLeft(columnIndexes.Item("UnRead")) And 1) = 1), 0, 1))
                             Else
                                 Throw New Exception("MAPIUtils Is Nothing")
                             End If
@@ -737,20 +737,20 @@ Namespace Synchronization
                         AllItemsCount += 1
 
                         If (SyncDirection <> 1) Then
-                            If (TypeOf MAPIUtils Is Redemption.MAPIUtils) Then
-                                SetCompanyName(good_id, "",
-                                               tmpRowRight(FolderType.Item("CompanyName")), prevCompanyNameLeft,
+                            If MAPIUtils IsNot Nothing Then
+                                SetCompanyName(leftItemType, "",
+                                               tmpRowRight(columnIndexes.Item("CompanyName")), prevCompanyNameLeft,
                                                prevCompanyNameRight)
-                                NormalizeValues(Sensitivity2, tmpRowRight(FolderType.Item("Sensitivity")),
-                                                tmpRowRight(FolderType.Item("Subject")))
+                                NormalizeValues(Sensitivity2, tmpRowRight(columnIndexes.Item("Sensitivity")),
+                                                tmpRowRight(columnIndexes.Item("Subject")))
                                 LeftBigger(StoreGUID,
-                                           MAPIUtils.HrArrayToString(tmpRowRight(FolderType.Item("EntryID"))),
-                                           NormalizeDate(tmpRowRight(FolderType.Item("LastModificationTime"))),
-                                           tmpRowRight(FolderType.Item("Subject")), FolderID, RdoFolderLeft.EntryID,
-                                           RdoFolderRight.EntryID, Sensitivity2, MessageFlags2,
-                                           (MessageFlags1 <> 0), prevCompanyNameRight,
-                                           NormalizeMessageClass(tmpRowRight(FolderType.Item("MessageClass"))),
-                                           IIf(((tmpRowRight(FolderType.Item("UnRead")) And 1) = 1), 0, 1))
+                                           MAPIUtils.HrArrayToString(tmpRowRight(columnIndexes.Item("EntryID"))),
+                                           NormalizeDate(tmpRowRight(columnIndexes.Item("LastModificationTime"))),
+                                           tmpRowRight(columnIndexes.Item("Subject")), FolderID, RdoFolderLeft.EntryID,
+                                           RdoFolderRight.EntryID, Sensitivity2, categoriesRight,
+                                           (categoriesLeft <> 0), prevCompanyNameRight,
+                                           NormalizeMessageClass(tmpRowRight(columnIndexes.Item("MessageClass"))),
+                                           IIf(((tmpRowRight(columnIndexes.Item("UnRead")) And 1) = 1), 0, 1))
                             Else
                                 Throw New Exception("MAPIUtils Is Nothing")
                             End If
@@ -802,8 +802,8 @@ Namespace Synchronization
                 tmpTableLeft = Nothing
                 tmpTableRight = Nothing
                 MAPIUtils = Nothing
-                MessageFlags1 = Nothing
-                MessageFlags2 = Nothing
+                categoriesLeft = Nothing
+                categoriesRight = Nothing
 
                 Try
                     If Not FTSyncCommon.NoGC Then
@@ -819,23 +819,23 @@ Namespace Synchronization
 
         ''' <summary>
         ''' Copies every hidden item with message class IPM.Microsoft.FolderDesign.FormsDescription
-        ''' from RdoFolder1 into the hidden items of Rdofolder2, unless one there has an equal
+        ''' from sourceFolder into the hidden items of targetFolder, unless one there has an equal
         ''' Fields(805371934) value. Each source form is counted in the statistics whether or not it
         ''' is copied, under LeftStoreGUID even when copying right to left. Returns False on
         ''' cancellation or on an error outside a single copy.
         ''' </summary>
-        Private Function SyncCustomForms(ByRef RdoFolder1 As Redemption.RDOFolder, ByRef Rdofolder2 As Redemption.RDOFolder,
+        Private Function SyncCustomForms(ByRef sourceFolder As Redemption.RDOFolder, ByRef targetFolder As Redemption.RDOFolder,
                                          ByVal LeftStoreGUID As Guid, ByVal worker As BackgroundWorker,
                                          ByVal e As DoWorkEventArgs) As Boolean
-            Dim TempCustomFormLeft As Redemption.RDOMail = Nothing
-            Dim TempCustomFormRight As Redemption.RDOMail = Nothing
+            Dim sourceForm As Redemption.RDOMail = Nothing
+            Dim targetForm As Redemption.RDOMail = Nothing
             Dim TempCustomFormCol As Collection = New Collection
             Dim TmpNewItem As Redemption.RDOMail
 
             Try
                 'Loop At Collection Hidden Items To Find the Custom Forms
-                For Each TempCustomFormLeft In RdoFolder1.HiddenItems
-                    If TempCustomFormLeft.MessageClass.Equals("IPM.Microsoft.FolderDesign.FormsDescription") Then
+                For Each sourceForm In sourceFolder.HiddenItems
+                    If sourceForm.MessageClass.Equals("IPM.Microsoft.FolderDesign.FormsDescription") Then
                         ' There Is a Custom Form
                         Dim bIs_It_There As Boolean
 
@@ -846,10 +846,10 @@ Namespace Synchronization
                         bIs_It_There = False
                         ' Searches the destination linearly for each source form, so the cost
                         ' grows with the product of both counts.
-                        For Each TempCustomFormRight In Rdofolder2.HiddenItems
-                            If TempCustomFormRight.MessageClass.Equals("IPM.Microsoft.FolderDesign.FormsDescription") Then
-                                If TempCustomFormLeft.Fields(805371934).Equals(
-                                    TempCustomFormRight.Fields(805371934)) Then
+                        For Each targetForm In targetFolder.HiddenItems
+                            If targetForm.MessageClass.Equals("IPM.Microsoft.FolderDesign.FormsDescription") Then
+                                If sourceForm.Fields(805371934).Equals(
+                                    targetForm.Fields(805371934)) Then
                                     ' That Means Is it in the Destination Folder, Then you Don't Have to Copy it.
                                     bIs_It_There = True
                                     Exit For
@@ -859,11 +859,11 @@ Namespace Synchronization
                         If bIs_It_There = False Then
                             ' The  forms folder does not contain the CustomForms
                             'Copy the Custom Form into the  Forms Collection BUT only one time.
-                            If TempCustomFormCol.Contains(TempCustomFormLeft.EntryID) = False Then
-                                TempCustomFormCol.Add(TempCustomFormLeft, TempCustomFormLeft.EntryID)
+                            If TempCustomFormCol.Contains(sourceForm.EntryID) = False Then
+                                TempCustomFormCol.Add(sourceForm, sourceForm.EntryID)
                             End If
                         End If
-                        TempCustomFormLeft = Nothing
+                        sourceForm = Nothing
                     End If
                     If worker.CancellationPending Then
                         e.Cancel = True
@@ -877,15 +877,15 @@ Namespace Synchronization
 
                 ' A failure copying one form is logged and the rest are still copied. A
                 ' cancellation stops here, but forms already saved stay in place.
-                For Each TempCustomFormLeft In TempCustomFormCol
+                For Each sourceForm In TempCustomFormCol
                     TmpNewItem = Nothing
                     Try
                         ' The new item is created as IPM.Note and gets the form class before
                         ' CopyTo and Save.
-                        TmpNewItem = Rdofolder2.HiddenItems.Add("IPM.Note")
+                        TmpNewItem = targetFolder.HiddenItems.Add("IPM.Note")
 
                         TmpNewItem.MessageClass = "IPM.Microsoft.FolderDesign.FormsDescription"
-                        TempCustomFormLeft.CopyTo(TmpNewItem)
+                        sourceForm.CopyTo(TmpNewItem)
                         TmpNewItem.Save()
                         If worker.CancellationPending Then
                             e.Cancel = True
@@ -902,10 +902,10 @@ Namespace Synchronization
                 FTLog.Error(ex.Message)
                 Return False
             Finally
-                FTSyncCommon.ReleaseComObject(TempCustomFormLeft)
-                FTSyncCommon.ReleaseComObject(TempCustomFormRight)
-                TempCustomFormLeft = Nothing
-                TempCustomFormRight = Nothing
+                FTSyncCommon.ReleaseComObject(sourceForm)
+                FTSyncCommon.ReleaseComObject(targetForm)
+                sourceForm = Nothing
+                targetForm = Nothing
                 TempCustomFormCol = Nothing
                 Try
                     If Not FTSyncCommon.NoGC Then
@@ -932,9 +932,9 @@ Namespace Synchronization
             Try
                 If (DefaultItemType = 2 Or DefaultItemType = 7) Then
                     tmpCompanyNameLeft = RowLeft
-                    If (tmpCompanyNameLeft = (-2147221233).ToString()) Then tmpCompanyNameLeft = ""
+                    If (tmpCompanyNameLeft = Consts.MAPIENOTFOUND.ToString()) Then tmpCompanyNameLeft = ""
                     tmpCompanyNameRight = RowRight
-                    If (tmpCompanyNameRight = (-2147221233).ToString()) Then tmpCompanyNameRight = ""
+                    If (tmpCompanyNameRight = Consts.MAPIENOTFOUND.ToString()) Then tmpCompanyNameRight = ""
                 End If
             Catch ex As Exception
                 Throw New Exception(ex.Message)
@@ -950,9 +950,9 @@ Namespace Synchronization
             'Check NOT NULL
             Try
                 Sensitivity = tempRowSensitivity
-                If Sensitivity = -2147221233 Then Sensitivity = 0
+                If Sensitivity = Consts.MAPIENOTFOUND Then Sensitivity = 0
                 If (TypeName(Subject) = "Integer") Then
-                    Subject = New String("")
+                    Subject = String.Empty
                 End If
             Catch ex As Exception
                 Throw New Exception(ex.Message)
@@ -1061,7 +1061,7 @@ Namespace Synchronization
 
         ''' <summary>
         ''' Finds items recorded in tblItems for FolderID whose EntryID on this side is no longer in
-        ''' Folder (Nmb 1 reads EntryID1, any other value EntryID2). Each one becomes a
+        ''' Folder (sideNumber 1 reads EntryID1, any other value EntryID2). Each one becomes a
         ''' ClassItemDelete in delCollection. Both lists are sorted and walked in step. The folder
         ''' is read without the item filter, so only removed items, not filtered-out ones, count as
         ''' deleted. Returns False only on cancellation; other errors are logged and it returns
@@ -1069,7 +1069,7 @@ Namespace Synchronization
         ''' </summary>
         Private Function SearchDeletes(ByRef Folder As Redemption.RDOFolder,
                                        ByRef delCollection As Collection, _
-                                       ByVal Nmb As Integer, ByVal FolderID As Long,
+                                       ByVal sideNumber As Integer, ByVal FolderID As Long,
                                        ByVal StoreID As Guid, ByVal PairFolderEntryID As String, _
                                        ByVal IsExchangeFolder As Boolean,
                                        ByVal worker As BackgroundWorker, ByVal e As DoWorkEventArgs) As Boolean
@@ -1083,7 +1083,7 @@ Namespace Synchronization
             Dim tmpTable As New Redemption.MAPITable
             Dim MAPIutils As New Redemption.MAPIUtils
             Dim EntryIDList As New List(Of String)
-            Dim elenEnum As IEnumerator(Of String) = Nothing
+            Dim entryIDEnumerator As IEnumerator(Of String) = Nothing
 
             tmpItem = Nothing
             column(0) = 268370178
@@ -1112,10 +1112,10 @@ Namespace Synchronization
                     ' back in SQLite ORDER BY order. The walk below is correct only while both
                     ' orders agree.
                     EntryIDList.Sort()
-                    elenEnum = EntryIDList.GetEnumerator()
+                    entryIDEnumerator = EntryIDList.GetEnumerator()
                     ' On an empty folder, MoveNext returns False and Current is Nothing, so the
                     ' tail loop reports every stored row as deleted.
-                    elenEnum.MoveNext()
+                    entryIDEnumerator.MoveNext()
                 Else
                     Throw New Exception("tempTable is Nothing")
                 End If
@@ -1143,7 +1143,7 @@ Namespace Synchronization
                             e.Cancel = True
                             Return False
                         End If
-                        If Nmb = 1 Then
+                        If sideNumber = 1 Then
                             cmd.CommandText = "SELECT EntryID1, Subject2, EntryID2 " & tempSQL
                         Else
                             cmd.CommandText = "SELECT EntryID2, Subject1, EntryID1 " & tempSQL
@@ -1161,14 +1161,14 @@ Namespace Synchronization
                                 ' stored one means the stored item is gone, so only the database
                                 ' row advances. Otherwise the folder item has no stored row, and
                                 ' only the list advances.
-                                While Not elenEnum.Current Is Nothing And hasRow
+                                While Not entryIDEnumerator.Current Is Nothing And hasRow
                                     tempRowEntryID = .GetString(0)
-                                    Select Case elenEnum.Current
+                                    Select Case entryIDEnumerator.Current
                                         Case tempRowEntryID
-                                            elenEnum.MoveNext()
+                                            entryIDEnumerator.MoveNext()
                                             hasRow = .Read()
                                         Case Is > tempRowEntryID
-                                            If (TypeOf delCollection Is Collection) Then
+                                            If delCollection IsNot Nothing Then
                                                 tmpItem = New ClassItemDelete(FilterHash)
 
                                                 tmpItem.DeletedItemEntryID = tempRowEntryID
@@ -1192,7 +1192,7 @@ Namespace Synchronization
                                             End If
                                             hasRow = .Read()
                                         Case Else
-                                            elenEnum.MoveNext()
+                                            entryIDEnumerator.MoveNext()
                                     End Select
                                     System.Threading.Thread.Sleep(FTSystemTimeMonitor.Delay)
                                     If (worker.CancellationPending) Then
@@ -1206,9 +1206,9 @@ Namespace Synchronization
                                 End If
                                 ' Stored rows left after the folder list is exhausted are all
                                 ' deletions.
-                                If elenEnum.Current Is Nothing And hasRow Then
+                                If entryIDEnumerator.Current Is Nothing And hasRow Then
                                     While hasRow
-                                        If (TypeOf delCollection Is Collection) Then
+                                        If delCollection IsNot Nothing Then
                                             tempRowEntryID = .GetString(0)
 
                                             tmpItem = New ClassItemDelete(FilterHash)
@@ -1254,7 +1254,7 @@ Namespace Synchronization
                 column = Nothing
                 tempRow = Nothing
                 MAPIutils = Nothing
-                If elenEnum IsNot Nothing Then elenEnum.Dispose()
+                If entryIDEnumerator IsNot Nothing Then entryIDEnumerator.Dispose()
                 EntryIDList.Clear()
 
                 Try
@@ -1311,10 +1311,10 @@ Namespace Synchronization
                                           ByRef SortOrders() As Boolean,
                                           ByVal IsExchangeFolder As Boolean) As Dictionary(Of String, Integer)
             Dim ColumnIterator As Short = -1
-            Dim FolderType As New Dictionary(Of String, Integer)
-            FolderType.Add("EntryID", 0)
-            FolderType.Add("LastModificationTime", 1)
-            FolderType.Add("Subject", 2)
+            Dim columnIndexes As New Dictionary(Of String, Integer)
+            columnIndexes.Add("EntryID", 0)
+            columnIndexes.Add("LastModificationTime", 1)
+            columnIndexes.Add("Subject", 2)
             '*****************
             '*Specific settings
             '******************
@@ -1330,9 +1330,9 @@ Namespace Synchronization
                     Case 1
                         ReDim Columns(10)
                         ReDim SortCriterias(4)
-                        Columns(FolderType.Item("EntryID")) = columnEntryId
-                        Columns(FolderType.Item("LastModificationTime")) = 805830720
-                        Columns(FolderType.Item("Subject")) = 236781599
+                        Columns(columnIndexes.Item("EntryID")) = columnEntryId
+                        Columns(columnIndexes.Item("LastModificationTime")) = 805830720
+                        Columns(columnIndexes.Item("Subject")) = 236781599
                         SortCriterias(0) = 236781599
                         If Not Folder Is Nothing Then
                             ColumnIterator = 3
@@ -1350,33 +1350,33 @@ Namespace Synchronization
 
                             ' CompanyName lands at index 5 here. Together with Sensitivity at 6 it
                             ' is sorted on but lies outside the compared range 2 to 4.
-                            FolderType.Add("CompanyName", ColumnIterator)
+                            columnIndexes.Add("CompanyName", ColumnIterator)
                             Columns(ColumnIterator) = Folder.GetIDsFromNames("{00062002-0000-0000-C000-000000000046}",
                                                                              (33303)) Or 3
                             SortCriterias(ColumnIterator - 2) = Columns(ColumnIterator)
                             ColumnIterator += 1
 
-                            FolderType.Add("Sensitivity", ColumnIterator)
+                            columnIndexes.Add("Sensitivity", ColumnIterator)
                             Columns(ColumnIterator) = 3538947
                             SortCriterias(ColumnIterator - 2) = 3538947
                             ColumnIterator += 1
 
                             ' Status, FilterDate, MessageClass and UnRead are read but neither
                             ' sorted on nor compared.
-                            FolderType.Add("Status", ColumnIterator)
+                            columnIndexes.Add("Status", ColumnIterator)
                             Columns(ColumnIterator) = 268304387
                             ColumnIterator += 1
 
-                            FolderType.Add("FilterDate", ColumnIterator)
+                            columnIndexes.Add("FilterDate", ColumnIterator)
                             Columns(ColumnIterator) = Folder.GetIDsFromNames("{00062002-0000-0000-C000-000000000046}",
                                                                              (33334)) Or 64
                             ColumnIterator += 1
 
-                            FolderType.Add("MessageClass", ColumnIterator)
+                            columnIndexes.Add("MessageClass", ColumnIterator)
                             Columns(ColumnIterator) = 1703966
                             ColumnIterator += 1
 
-                            FolderType.Add("UnRead", ColumnIterator)
+                            columnIndexes.Add("UnRead", ColumnIterator)
                             Columns(ColumnIterator) = 235339779
                         Else
                             Throw New Exception("oTempItem Is Nothing")
@@ -1394,9 +1394,9 @@ Namespace Synchronization
                             ReDim SortCriterias(8)
                         End If
 
-                        Columns(FolderType.Item("EntryID")) = columnEntryId
-                        Columns(FolderType.Item("LastModificationTime")) = 805830720
-                        Columns(FolderType.Item("Subject")) = 805371934
+                        Columns(columnIndexes.Item("EntryID")) = columnEntryId
+                        Columns(columnIndexes.Item("LastModificationTime")) = 805830720
+                        Columns(columnIndexes.Item("Subject")) = 805371934
                         SortCriterias(0) = 236781599
 
                         ColumnIterator = 3
@@ -1405,7 +1405,7 @@ Namespace Synchronization
                         ColumnIterator += 1
 
                         If Not Folder Is Nothing Then
-                            FolderType.Add("Email1Address", ColumnIterator)
+                            columnIndexes.Add("Email1Address", ColumnIterator)
                             Columns(ColumnIterator) = Folder.GetIDsFromNames("{00062004-0000-0000-C000-000000000046}",
                                                                            (32899)) Or 30
                             SortCriterias(ColumnIterator - 2) = Columns(ColumnIterator)
@@ -1414,14 +1414,14 @@ Namespace Synchronization
                             Throw New Exception("oTempItem Is Nothing")
                         End If
 
-                        FolderType.Add("Email2Address", ColumnIterator)
+                        columnIndexes.Add("Email2Address", ColumnIterator)
                         Columns(ColumnIterator) = Folder.GetIDsFromNames("{00062004-0000-0000-C000-000000000046}",
                                                                        (32915)) Or 30
                         If (Not IsExchangeFolder) Then _
                             SortCriterias(ColumnIterator - 2) = Columns(ColumnIterator)
                         ColumnIterator += 1
 
-                        FolderType.Add("Email3Address", ColumnIterator)
+                        columnIndexes.Add("Email3Address", ColumnIterator)
                         Columns(ColumnIterator) = Folder.GetIDsFromNames("{00062004-0000-0000-C000-000000000046}",
                                                                        (32931)) Or 30
                         If (Not IsExchangeFolder) Then
@@ -1429,7 +1429,7 @@ Namespace Synchronization
                         End If
                         ColumnIterator += 1
 
-                        FolderType.Add("BusinessTelephoneNumber", ColumnIterator)
+                        columnIndexes.Add("BusinessTelephoneNumber", ColumnIterator)
                         Columns(ColumnIterator) = 973602846
                         If (Not IsExchangeFolder) Then
                             SortCriterias(ColumnIterator - 2) = Columns(ColumnIterator)
@@ -1438,14 +1438,14 @@ Namespace Synchronization
                         End If
                         ColumnIterator += 1
 
-                        FolderType.Add("Home2TelephoneNumber", ColumnIterator)
+                        columnIndexes.Add("Home2TelephoneNumber", ColumnIterator)
                         Columns(ColumnIterator) = 973668382
                         If (Not IsExchangeFolder) Then
                             SortCriterias(ColumnIterator - 2) = Columns(ColumnIterator)
                         End If
                         ColumnIterator += 1
 
-                        FolderType.Add("MobileTelephoneNumber", ColumnIterator)
+                        columnIndexes.Add("MobileTelephoneNumber", ColumnIterator)
                         Columns(ColumnIterator) = 974913566
                         If (Not IsExchangeFolder) Then
                             SortCriterias(ColumnIterator - 2) = Columns(ColumnIterator)
@@ -1455,11 +1455,11 @@ Namespace Synchronization
                         ColumnIterator += 1
 
 
-                        FolderType.Add("CompanyName", ColumnIterator)
+                        columnIndexes.Add("CompanyName", ColumnIterator)
                         Columns(ColumnIterator) = 974520350
                         ColumnIterator += 1
 
-                        FolderType.Add("Sensitivity", ColumnIterator)
+                        columnIndexes.Add("Sensitivity", ColumnIterator)
                         Columns(ColumnIterator) = 3538947
                         If (Not IsExchangeFolder) Then
                             ' CompanyName at index 10 is not a sort key, so Sensitivity at 11
@@ -1470,19 +1470,19 @@ Namespace Synchronization
                         End If
                         ColumnIterator += 1
 
-                        FolderType.Add("Status", ColumnIterator)
+                        columnIndexes.Add("Status", ColumnIterator)
                         Columns(ColumnIterator) = 268304387
                         ColumnIterator += 1
 
-                        FolderType.Add("FilterDate", ColumnIterator)
+                        columnIndexes.Add("FilterDate", ColumnIterator)
                         Columns(ColumnIterator) = 805830720
                         ColumnIterator += 1
 
-                        FolderType.Add("MessageClass", ColumnIterator)
+                        columnIndexes.Add("MessageClass", ColumnIterator)
                         Columns(ColumnIterator) = 1703966
                         ColumnIterator += 1
 
-                        FolderType.Add("UnRead", ColumnIterator)
+                        columnIndexes.Add("UnRead", ColumnIterator)
                         Columns(ColumnIterator) = 235339779
 
                         ReDim SortOrders(3)
@@ -1491,9 +1491,9 @@ Namespace Synchronization
                         ReDim Columns(10)
                         ReDim SortCriterias(4)
 
-                        Columns(FolderType.Item("EntryID")) = columnEntryId
-                        Columns(FolderType.Item("LastModificationTime")) = 805830720
-                        Columns(FolderType.Item("Subject")) = 236781599
+                        Columns(columnIndexes.Item("EntryID")) = columnEntryId
+                        Columns(columnIndexes.Item("LastModificationTime")) = 805830720
+                        Columns(columnIndexes.Item("Subject")) = 236781599
                         SortCriterias(0) = 236781599
 
                         If Not Folder Is Nothing Then
@@ -1515,27 +1515,27 @@ Namespace Synchronization
 
                             ' CompanyName has no column of its own and points at the column just
                             ' added, index 5.
-                            FolderType.Add("CompanyName", ColumnIterator - 1)
+                            columnIndexes.Add("CompanyName", ColumnIterator - 1)
 
-                            FolderType.Add("Sensitivity", ColumnIterator)
+                            columnIndexes.Add("Sensitivity", ColumnIterator)
                             Columns(ColumnIterator) = 3538947
                             SortCriterias(ColumnIterator - 2) = 3538947
                             ColumnIterator += 1
 
-                            FolderType.Add("Status", ColumnIterator)
+                            columnIndexes.Add("Status", ColumnIterator)
                             Columns(ColumnIterator) = Folder.GetIDsFromNames("{00062003-0000-0000-C000-000000000046}",
                                                                              (33025)) Or 3
                             ColumnIterator += 1
 
-                            FolderType.Add("FilterDate", ColumnIterator)
+                            columnIndexes.Add("FilterDate", ColumnIterator)
                             Columns(ColumnIterator) = 805830720
                             ColumnIterator += 1
 
-                            FolderType.Add("MessageClass", ColumnIterator)
+                            columnIndexes.Add("MessageClass", ColumnIterator)
                             Columns(ColumnIterator) = 1703966
                             ColumnIterator += 1
 
-                            FolderType.Add("UnRead", ColumnIterator)
+                            columnIndexes.Add("UnRead", ColumnIterator)
                             Columns(ColumnIterator) = 235339779
                         Else
                             Throw New Exception("oTempItem Is Nothing")
@@ -1546,9 +1546,9 @@ Namespace Synchronization
                     Case 4
                         ReDim Columns(10)
                         ReDim SortCriterias(4)
-                        Columns(FolderType.Item("EntryID")) = columnEntryId
-                        Columns(FolderType.Item("LastModificationTime")) = 805830720
-                        Columns(FolderType.Item("Subject")) = 236781599
+                        Columns(columnIndexes.Item("EntryID")) = columnEntryId
+                        Columns(columnIndexes.Item("LastModificationTime")) = 805830720
+                        Columns(columnIndexes.Item("Subject")) = 236781599
                         SortCriterias(0) = 236781599
                         If Not Folder Is Nothing Then
                             ColumnIterator = 3
@@ -1568,26 +1568,26 @@ Namespace Synchronization
                             SortCriterias(ColumnIterator - 2) = Columns(ColumnIterator)
                             ColumnIterator += 1
 
-                            FolderType.Add("CompanyName", ColumnIterator - 1)
-                            FolderType.Add("Sensitivity", ColumnIterator)
+                            columnIndexes.Add("CompanyName", ColumnIterator - 1)
+                            columnIndexes.Add("Sensitivity", ColumnIterator)
                             Columns(ColumnIterator) = 3538947
                             SortCriterias(ColumnIterator - 2) = 3538947
                             ColumnIterator += 1
 
-                            FolderType.Add("Status", ColumnIterator)
+                            columnIndexes.Add("Status", ColumnIterator)
                             Columns(ColumnIterator) = 268304387
                             ColumnIterator += 1
 
-                            FolderType.Add("FilterDate", ColumnIterator)
+                            columnIndexes.Add("FilterDate", ColumnIterator)
                             Columns(ColumnIterator) = Folder.GetIDsFromNames("{0006200A-0000-0000-C000-000000000046}",
                                                                              (34566)) Or 64
                             ColumnIterator += 1
 
-                            FolderType.Add("MessageClass", ColumnIterator)
+                            columnIndexes.Add("MessageClass", ColumnIterator)
                             Columns(ColumnIterator) = 1703966
                             ColumnIterator += 1
 
-                            FolderType.Add("UnRead", ColumnIterator)
+                            columnIndexes.Add("UnRead", ColumnIterator)
                             Columns(ColumnIterator) = 235339779
                         Else
                             Throw New Exception("oTempItem Is Nothing")
@@ -1598,29 +1598,29 @@ Namespace Synchronization
 
                         ReDim Columns(8)
                         ReDim SortCriterias(1)
-                        Columns(FolderType.Item("EntryID")) = columnEntryId
+                        Columns(columnIndexes.Item("EntryID")) = columnEntryId
 
-                        Columns(FolderType.Item("LastModificationTime")) = 805830720
-                        Columns(FolderType.Item("Subject")) = 236781599
+                        Columns(columnIndexes.Item("LastModificationTime")) = 805830720
+                        Columns(columnIndexes.Item("Subject")) = 236781599
 
                         ' Only the subject at index 2 is compared (9 - 7 = 2). CompanyName reads a
                         ' second copy of the subject column.
-                        FolderType.Add("CompanyName", 3)
+                        columnIndexes.Add("CompanyName", 3)
                         Columns(3) = 236781599
 
-                        FolderType.Add("Sensitivity", 4)
+                        columnIndexes.Add("Sensitivity", 4)
                         Columns(4) = 3538947
 
-                        FolderType.Add("Status", 5)
+                        columnIndexes.Add("Status", 5)
                         Columns(5) = 268304387
 
-                        FolderType.Add("FilterDate", 6)
+                        columnIndexes.Add("FilterDate", 6)
                         Columns(6) = 805830720
 
-                        FolderType.Add("MessageClass", 7)
+                        columnIndexes.Add("MessageClass", 7)
                         Columns(7) = 1703966
 
-                        FolderType.Add("UnRead", 8)
+                        columnIndexes.Add("UnRead", 8)
                         Columns(8) = 235339779
 
                         SortCriterias(0) = 268435486
@@ -1630,9 +1630,9 @@ Namespace Synchronization
 
                         ReDim Columns(10)
                         ReDim SortCriterias(4)
-                        Columns(FolderType.Item("EntryID")) = columnEntryId
-                        Columns(FolderType.Item("LastModificationTime")) = 805830720
-                        Columns(FolderType.Item("Subject")) = 236781599
+                        Columns(columnIndexes.Item("EntryID")) = columnEntryId
+                        Columns(columnIndexes.Item("LastModificationTime")) = 805830720
+                        Columns(columnIndexes.Item("Subject")) = 236781599
                         SortCriterias(0) = 236781599
                         ColumnIterator = 3
 
@@ -1646,31 +1646,31 @@ Namespace Synchronization
 
                         ' CompanyName points at index 4, which is also inside the compared range 2
                         ' to 4.
-                        FolderType.Add("CompanyName", ColumnIterator - 1)
+                        columnIndexes.Add("CompanyName", ColumnIterator - 1)
 
-                        FolderType.Add("To", ColumnIterator)
+                        columnIndexes.Add("To", ColumnIterator)
                         Columns(ColumnIterator) = 235143198
                         SortCriterias(ColumnIterator - 2) = 235143198
                         ColumnIterator += 1
 
-                        FolderType.Add("Sensitivity", ColumnIterator)
+                        columnIndexes.Add("Sensitivity", ColumnIterator)
                         Columns(ColumnIterator) = 3538947
                         SortCriterias(ColumnIterator - 2) = 3538947
                         ColumnIterator += 1
 
-                        FolderType.Add("Status", ColumnIterator)
+                        columnIndexes.Add("Status", ColumnIterator)
                         Columns(ColumnIterator) = 268304387
                         ColumnIterator += 1
 
-                        FolderType.Add("FilterDate", ColumnIterator)
+                        columnIndexes.Add("FilterDate", ColumnIterator)
                         Columns(ColumnIterator) = 235274304
                         ColumnIterator += 1
 
-                        FolderType.Add("MessageClass", ColumnIterator)
+                        columnIndexes.Add("MessageClass", ColumnIterator)
                         Columns(ColumnIterator) = 1703966
                         ColumnIterator += 1
 
-                        FolderType.Add("UnRead", ColumnIterator)
+                        columnIndexes.Add("UnRead", ColumnIterator)
                         Columns(ColumnIterator) = 235339779
 
                         ReDim SortOrders(3)
@@ -1680,9 +1680,9 @@ Namespace Synchronization
 
                         ReDim Columns(10)
                         ReDim SortCriterias(4)
-                        Columns(FolderType.Item("EntryID")) = columnEntryId
-                        Columns(FolderType.Item("LastModificationTime")) = 805830720
-                        Columns(FolderType.Item("Subject")) = 236781599
+                        Columns(columnIndexes.Item("EntryID")) = columnEntryId
+                        Columns(columnIndexes.Item("LastModificationTime")) = 805830720
+                        Columns(columnIndexes.Item("Subject")) = 236781599
                         SortCriterias(0) = 236781599
                         ColumnIterator = 3
 
@@ -1694,31 +1694,31 @@ Namespace Synchronization
                         SortCriterias(ColumnIterator - 2) = 805765184
                         ColumnIterator += 1
 
-                        FolderType.Add("CompanyName", ColumnIterator - 1)
+                        columnIndexes.Add("CompanyName", ColumnIterator - 1)
 
-                        FolderType.Add("To", ColumnIterator)
+                        columnIndexes.Add("To", ColumnIterator)
                         Columns(ColumnIterator) = 235143198
                         SortCriterias(ColumnIterator - 2) = 235143198
                         ColumnIterator += 1
 
-                        FolderType.Add("Sensitivity", ColumnIterator)
+                        columnIndexes.Add("Sensitivity", ColumnIterator)
                         Columns(ColumnIterator) = 3538947
                         SortCriterias(ColumnIterator - 2) = 3538947
                         ColumnIterator += 1
 
-                        FolderType.Add("Status", ColumnIterator)
+                        columnIndexes.Add("Status", ColumnIterator)
                         Columns(ColumnIterator) = 268304387
                         ColumnIterator += 1
 
-                        FolderType.Add("FilterDate", ColumnIterator)
+                        columnIndexes.Add("FilterDate", ColumnIterator)
                         Columns(ColumnIterator) = 805830720
                         ColumnIterator += 1
 
-                        FolderType.Add("MessageClass", ColumnIterator)
+                        columnIndexes.Add("MessageClass", ColumnIterator)
                         Columns(ColumnIterator) = 1703966
                         ColumnIterator += 1
 
-                        FolderType.Add("UnRead", ColumnIterator)
+                        columnIndexes.Add("UnRead", ColumnIterator)
                         Columns(ColumnIterator) = 235339779
 
                         ReDim SortOrders(3)
@@ -1726,7 +1726,7 @@ Namespace Synchronization
             Catch ex As Exception
                 Throw (New Exception(ex.Message))
             End Try
-            Return FolderType
+            Return columnIndexes
         End Function
 
         ''' <summary>
@@ -1790,7 +1790,7 @@ Namespace Synchronization
                         If (RightLastModTime > RightLastModTime1) Or (UnReadRight <> UnReadLeft1) Then
                             tmpItem = New ClassItem(FilterHash)
 
-                            If tmpItem Is Nothing = False Then
+                            If tmpItem IsNot Nothing Then
                                 With tmpItem
                                     .EntryID = RightEntryID
                                     .PairEntryID = LeftEntryID
@@ -1822,7 +1822,7 @@ Namespace Synchronization
                             tmpItem = New ClassItem(FilterHash)
 
                             'Check the modifications
-                            If tmpItem Is Nothing = False Then
+                            If tmpItem IsNot Nothing Then
                                 With tmpItem
                                     .EntryID = LeftEntryID
                                     .PairEntryID = RightEntryID
@@ -1856,7 +1856,7 @@ Namespace Synchronization
                 ElseIf (HasPairRight And Not HasPairLeft) Then
                     If SyncDirection <> 2 Then
                         tmpItem = New ClassItem(FilterHash)
-                        If tmpItem Is Nothing = False Then
+                        If tmpItem IsNot Nothing Then
                             With tmpItem
                                 .EntryID = LeftEntryID
                                 .LeftSubject = LeftSubject
@@ -2048,7 +2048,6 @@ Namespace Synchronization
                 End If
             Catch ex As Exception
                 FTLog.Error(ex.Message)
-            Finally
             End Try
         End Sub
 
@@ -2089,7 +2088,6 @@ Namespace Synchronization
                 End If
             Catch ex As Exception
                 FTLog.Error(ex.Message)
-            Finally
             End Try
         End Sub
 
@@ -2108,32 +2106,29 @@ Namespace Synchronization
                                Optional ByVal MessageClass As String = "",
                                Optional ByVal UnReadRight As Short = 0)
             Dim tempRightPairIsFound As Boolean = False
-            Dim LeftSubject1 As String = ""
-            Dim LeftLastModTime1 As Date
-            Dim RightSubject1 As String = ""
-            Dim leftCompanyName1 As String = ""
+            Dim storedLeftEntryID As String = ""
+            Dim storedRightLastModTime As Date
+            Dim storedLeftSubject As String = ""
+            Dim storedLeftCompanyName As String = ""
             Dim tmpItem As ClassItem
-            Dim UnReadLeft1 As Short
+            Dim storedUnRead As Short
 
-            ' Out values arrive by position. LeftSubject1 receives the stored left EntryID, which
-            ' is then used as PairEntryID and as the key. RightSubject1 receives the stored left
-            ' subject, and LeftLastModTime1 the stored right-side modification time.
             Try
                 'Find the PairItem At The LeftFolder
                 GetTempDataRight(RightEntryID, tempRightPairIsFound,
-                                 LeftSubject1, RightSubject1, LeftLastModTime1, FolderID, leftCompanyName1, UnReadLeft1)
+                                 storedLeftEntryID, storedLeftSubject, storedRightLastModTime, FolderID, storedLeftCompanyName, storedUnRead)
                 If tempRightPairIsFound Then
-                    If (RightLastModTime > LeftLastModTime1) Or (UnReadRight <> UnReadLeft1) Then
+                    If (RightLastModTime > storedRightLastModTime) Or (UnReadRight <> storedUnRead) Then
                         tmpItem = New ClassItem(FilterHash)
 
-                        If tmpItem Is Nothing = False Then
+                        If tmpItem IsNot Nothing Then
                             With tmpItem
                                 .EntryID = RightEntryID
-                                .PairEntryID = LeftSubject1
+                                .PairEntryID = storedLeftEntryID
                                 .RightSubject = RightSubject
                                 .RightCompanyName = RightCompanyName
-                                .LeftSubject = RightSubject1
-                                .LeftCompanyName = leftCompanyName1
+                                .LeftSubject = storedLeftSubject
+                                .LeftCompanyName = storedLeftCompanyName
                                 .LastModified = RightLastModTime
                                 .FolderID = FolderID
                                 .FolderLeftEntryID = FolderLeftEntryID
@@ -2146,12 +2141,12 @@ Namespace Synchronization
                         Else
                             Throw New Exception("tmpItem Is Nothing")
                         End If
-                        AddModifiedRightItem(LeftSubject1, RightEntryID, RightLastModTime, tmpItem, IfConflict)
+                        AddModifiedRightItem(storedLeftEntryID, RightEntryID, RightLastModTime, tmpItem, IfConflict)
                         tmpItem = Nothing
                     End If
                 Else
                     tmpItem = New ClassItem(FilterHash)
-                    If tmpItem Is Nothing = False Then
+                    If tmpItem IsNot Nothing Then
                         With tmpItem
                             .EntryID = RightEntryID
                             .RightSubject = RightSubject
@@ -2189,7 +2184,7 @@ Namespace Synchronization
         Private Sub GetTempDataRight(ByVal RightEntryID As String,
                                      ByRef HasPair1 As Boolean,
                                      ByRef EntryID1 As String, ByRef Subject1 As String,
-                                     ByRef LastModificationTime1 As Date, ByVal FolderID As Long,
+                                     ByRef LastModificationTime2 As Date, ByVal FolderID As Long,
                                      ByRef CompanyName1 As String,
                                      ByRef UnRead As Short)
             Try
@@ -2210,7 +2205,7 @@ Namespace Synchronization
                             With rd
                                 If .Read() Then
                                     EntryID1 = .GetString(0)
-                                    LastModificationTime1 = Date.FromFileTimeUtc(.GetInt64(1))
+                                    LastModificationTime2 = Date.FromFileTimeUtc(.GetInt64(1))
                                     Subject1 = FTDbProvider.GetString(.GetValue(2))
                                     CompanyName1 = FTDbProvider.GetString(.GetValue(3))
                                     UnRead = .GetInt16(4)
@@ -2244,31 +2239,28 @@ Namespace Synchronization
                                 Optional ByVal MessageClass As String = "",
                                 Optional ByVal UnReadLeft As Short = 0)
             Dim tempLeftPairIsFound As Boolean = False
-            Dim RightSubject1 As String = ""
-            Dim RightLastModTime1 As Date
-            Dim LeftSubject1 As String = ""
-            Dim rightCompanyName1 As String = ""
+            Dim storedRightEntryID As String = ""
+            Dim storedLeftLastModTime As Date
+            Dim storedRightSubject As String = ""
+            Dim storedRightCompanyName As String = ""
             Dim tmpItem As ClassItem
-            Dim UnReadRight As Short
-            ' Out values arrive by position. RightSubject1 receives the stored right EntryID,
-            ' LeftSubject1 the stored right subject, RightLastModTime1 the stored left-side
-            ' modification time, and UnReadRight the stored UnRead.
+            Dim storedUnRead As Short
             Try
                 'Find the PairItem At The LeftFolder
                 GetTempDataLeft(LeftEntryID, tempLeftPairIsFound,
-                                RightSubject1, LeftSubject1, RightLastModTime1, FolderID, rightCompanyName1, UnReadRight)
+                                storedRightEntryID, storedRightSubject, storedLeftLastModTime, FolderID, storedRightCompanyName, storedUnRead)
                 If tempLeftPairIsFound Then
-                    If (LeftLastModTime > RightLastModTime1) Or (UnReadRight <> UnReadLeft) Then
+                    If (LeftLastModTime > storedLeftLastModTime) Or (storedUnRead <> UnReadLeft) Then
                         tmpItem = New ClassItem(FilterHash)
 
-                        If tmpItem Is Nothing = False Then
+                        If tmpItem IsNot Nothing Then
                             With tmpItem
                                 .EntryID = LeftEntryID
-                                .PairEntryID = RightSubject1
+                                .PairEntryID = storedRightEntryID
                                 .LeftSubject = LeftSubject
                                 .LeftCompanyName = LeftCompanyName
-                                .RightSubject = LeftSubject1
-                                .RightCompanyName = rightCompanyName1
+                                .RightSubject = storedRightSubject
+                                .RightCompanyName = storedRightCompanyName
                                 .LastModified = LeftLastModTime
                                 .FolderID = FolderID
                                 .FolderLeftEntryID = FolderLeftEntryID
@@ -2281,14 +2273,14 @@ Namespace Synchronization
                         Else
                             Throw New Exception("tmpItem Is Nothing")
                         End If
-                        AddModifiedLeftItem(LeftEntryID, RightSubject1, LeftLastModTime,
+                        AddModifiedLeftItem(LeftEntryID, storedRightEntryID, LeftLastModTime,
                                             tmpItem, IfConflict)
                         tmpItem = Nothing
                     End If
                 Else
                     tmpItem = New ClassItem(FilterHash)
 
-                    If tmpItem Is Nothing = False Then
+                    If tmpItem IsNot Nothing Then
                         With tmpItem
                             .EntryID = LeftEntryID
                             .LeftSubject = LeftSubject
@@ -2322,7 +2314,7 @@ Namespace Synchronization
         Private Sub GetTempDataLeft(ByVal LeftEntryID As String,
                                     ByRef HasPair2 As Boolean,
                                     ByRef EntryID2 As String, ByRef Subject2 As String,
-                                    ByRef LastModificationTime2 As Date, ByVal FolderID As Long,
+                                    ByRef LastModificationTime1 As Date, ByVal FolderID As Long,
                                     ByRef CompanyName2 As String,
                                     ByRef UnRead As Short)
             Try
@@ -2344,7 +2336,7 @@ Namespace Synchronization
                             With rd
                                 If .Read() Then
                                     EntryID2 = .GetString(0)
-                                    LastModificationTime2 = Date.FromFileTimeUtc(.GetInt64(1))
+                                    LastModificationTime1 = Date.FromFileTimeUtc(.GetInt64(1))
                                     Subject2 = FTDbProvider.GetString(.GetValue(2))
                                     CompanyName2 = FTDbProvider.GetString(.GetValue(3))
                                     UnRead = .GetInt16(4)
@@ -2388,105 +2380,88 @@ Namespace Synchronization
         ''' <summary>
         ''' Builds the filter for an item type: 1 gives an FTAppointmentsFilter, 2 an
         ''' FTContactsFilter, 3 an FTTasksFilter, 4 an FTJournalFilter and 0 an FTMailsFilter. Any
-        ''' other type gives Nothing. ignoreFlagInNewProfile is passed as the negation of its
+        ''' other type gives Nothing. ignorePrivateItems is passed as the negation of its
         ''' setting. Errors are logged and give Nothing.
         ''' </summary>
         Public Function GetFilterSettings(ByVal DefaultItemType As Integer) As Object
             Try
-                Dim ignoreFlagInNewProfile As Boolean = Not (CType(_settings.Items(
+                Dim ignorePrivateItems As Boolean = Not (CType(_settings.Items(
                                                                  Enums.OstToPstSettings.SyncPrivateItems.
                                                                  ToString()).Value, Boolean))
-                Dim DefaultDate As Integer = _
+                Dim defaultMonths As Integer = _
                     CType(_settings.Items(Enums.OstToPstSettings.SyncInLastMonths.ToString()).Value, Integer)
                 Select Case DefaultItemType
                     Case 1
-                        Dim appointmentsFilter As FTAppointmentsFilter = Nothing
                         ' The type's own date setting is used when it is above 0, otherwise the
                         ' general one, and a result of 0 turns the filter off. Example: a type
                         ' setting of 0 with a general setting of 30 gives 30 with the filter on.
                         ' Both at 0 give 0 and no filter. A negative type setting also falls back
                         ' to the general one.
-                        Dim appointmentDate As Integer = _
+                        Dim appointmentMonths As Integer = _
                             CType(
                                 IIf((CType(_settings.Items(Enums.OstToPstSettings.SyncInLastMonthsCalendar.ToString()).
                                                       Value, Integer) > 0),
                                     _settings.Items(
                                         Enums.OstToPstSettings.SyncInLastMonthsCalendar.ToString()).Value,
-                                    DefaultDate), Integer)
+                                    defaultMonths), Integer)
                         Dim useAppointmentsFilter As Boolean
-                        If appointmentDate = 0 Then
+                        If appointmentMonths = 0 Then
                             useAppointmentsFilter = False
                         Else
                             useAppointmentsFilter = True
                         End If
 
-                        appointmentsFilter = New FTAppointmentsFilter(ignoreFlagInNewProfile,
-                                                                      useAppointmentsFilter,
-                                                                      appointmentDate, False, Nothing)
-
-                        Return appointmentsFilter
+                        Return New FTAppointmentsFilter(ignorePrivateItems,
+                                                        useAppointmentsFilter,
+                                                        appointmentMonths, False, Nothing)
 
                     Case 2
-                        Dim contactsFilter As FTContactsFilter = Nothing
-
-                        contactsFilter = New FTContactsFilter(ignoreFlagInNewProfile, False, Nothing)
-
-                        Return contactsFilter
+                        Return New FTContactsFilter(ignorePrivateItems, False, Nothing)
                     Case 3
-                        Dim tasksFilter As FTTasksFilter = Nothing
-                        Dim taskDate As Integer = _
+                        Dim taskMonths As Integer = _
                             CType(
                                 IIf((CType(_settings.Items(Enums.OstToPstSettings.SyncInLastMonthsTasks.ToString()).
                                       Value, Integer) > 0),
                                     _settings.Items(Enums.OstToPstSettings.SyncInLastMonthsTasks.ToString()).Value,
-                                    DefaultDate), Integer)
+                                    defaultMonths), Integer)
                         Dim useTasksFilter As Boolean
-                        If taskDate = 0 Then
+                        If taskMonths = 0 Then
                             useTasksFilter = False
                         Else
                             useTasksFilter = True
                         End If
 
-                        tasksFilter = New FTTasksFilter(ignoreFlagInNewProfile, useTasksFilter, taskDate, False, Nothing, False)
-
-                        Return tasksFilter
+                        Return New FTTasksFilter(ignorePrivateItems, useTasksFilter, taskMonths, False, Nothing, False)
                     Case 4
-                        Dim journalFilter As FTJournalFilter = Nothing
-                        Dim journalDate As Integer = _
+                        Dim journalMonths As Integer = _
                             CType(
                                 IIf((CType(_settings.Items(Enums.OstToPstSettings.SyncInLastMonthsJournal.ToString()).
                                       Value, Integer) > 0),
                                     _settings.Items(Enums.OstToPstSettings.SyncInLastMonthsJournal.ToString()).Value,
-                                    DefaultDate), Integer)
+                                    defaultMonths), Integer)
                         Dim useJournalFilter As Boolean
-                        If journalDate = 0 Then
+                        If journalMonths = 0 Then
                             useJournalFilter = False
                         Else
                             useJournalFilter = True
                         End If
 
-                        journalFilter = New FTJournalFilter(ignoreFlagInNewProfile, useJournalFilter, journalDate, False, Nothing)
-
-                        Return journalFilter
+                        Return New FTJournalFilter(ignorePrivateItems, useJournalFilter, journalMonths, False, Nothing)
                     Case 0
-                        Dim mailsFilter As FTMailsFilter = Nothing
-
-                        Dim mailsDate As Integer = _
+                        Dim mailsMonths As Integer = _
                             CType(
                                 IIf((CType(_settings.Items(Enums.OstToPstSettings.SyncInLastMonthsMails.ToString()).
                                       Value, Integer) > 0),
                                     _settings.Items(Enums.OstToPstSettings.SyncInLastMonthsMails.ToString()).Value,
-                                    DefaultDate), Integer)
+                                    defaultMonths), Integer)
                         Dim useMailsFilter As Boolean
-                        If mailsDate = 0 Then
+                        If mailsMonths = 0 Then
                             useMailsFilter = False
                         Else
                             useMailsFilter = True
                         End If
 
-                        mailsFilter = New FTMailsFilter(ignoreFlagInNewProfile, useMailsFilter, mailsDate, False, Nothing)
-
-                        Return mailsFilter
+                        Return New FTMailsFilter(ignorePrivateItems, useMailsFilter, mailsMonths, False, Nothing)
                     Case Else
                         Return Nothing
                 End Select

@@ -83,8 +83,8 @@ Namespace Synchronization
         ''' <summary>
         ''' Mirrors each left store into its paired right store. The first pass counts folders and
         ''' items for progress. Then, for each store, it removes deleted folders if enabled, copies
-        ''' the root, and then copies each top-level folder and its subtree. Returns STOPPED on
-        ''' cancellation or when a folder sync returns False, and ERRORS when the save folder is
+        ''' the root, and then copies each top-level folder and its subtree. Returns SyncStopped on
+        ''' cancellation or when a folder sync returns False, and SyncFailed when the save folder is
         ''' lost or an unexpected error occurs. FTDiskSpaceException always reaches the caller.
         ''' </summary>
         Public Function Sync(syncDirection As Short, ByRef syncBeStores As Dictionary(Of Guid, FTSyncBEStore), ByVal worker As System.ComponentModel.BackgroundWorker, ByVal e As System.ComponentModel.DoWorkEventArgs, totalFiles As Integer) As FtSyncStatus
@@ -139,8 +139,8 @@ Namespace Synchronization
                             FilterManager = New FolderFilterManager(_settings.GetSettingsFolder)
                             ' A filter saved for this store path takes precedence. Otherwise the
                             ' ignore list is built from the SkipFolders setting.
-                            If FilterManager.Filters((beStore.LeftStorePath)) IsNot Nothing Then
-                                FolderFilters = FilterManager.Filters((beStore.LeftStorePath)).Folders
+                            If FilterManager.Filters(beStore.LeftStorePath) IsNot Nothing Then
+                                FolderFilters = FilterManager.Filters(beStore.LeftStorePath).Folders
                             Else
                                 FolderFilters = New List(Of Folder)
                                 FolderFilters = FTOutlookProvider.GetIgnoredFolders(CType(_settings(OstToPstSettings.SkipFolders.ToString).Value, Specialized.StringCollection), beStore.LeftStore)
@@ -180,7 +180,7 @@ Namespace Synchronization
                                         FTLog.Error(ex.Message)
                                         ' Only after several consecutive errors are the causes
                                         ' probed. A missing save folder aborts the whole run with
-                                        ' ERRORS, unless the check reports the setting as empty.
+                                        ' SyncFailed, unless the check reports the setting as empty.
                                         ' An unavailable store only skips the rest of that store.
                                         If FTLog.ConsecutiveErrCountReached Then
                                             Dim result As PathHelper.PathErrors
@@ -217,8 +217,8 @@ Namespace Synchronization
                             ' The root folder's own items are copied unless the store's filter
                             ' lists the root. With no filter for the store, the root is always
                             ' copied.
-                            If FilterManager.Filters((beStore.LeftStorePath)) IsNot Nothing Then
-                                If Not FilterManager.Filters((beStore.LeftStorePath)).ContainsRoot Then
+                            If FilterManager.Filters(beStore.LeftStorePath) IsNot Nothing Then
+                                If Not FilterManager.Filters(beStore.LeftStorePath).ContainsRoot Then
                                     If Not SyncRootFolder(beStore.LeftStore.IPMRootFolder, beStore, False, worker, e) Then Return FtSyncStatus.SyncStopped
                                 End If
                             Else
@@ -232,7 +232,7 @@ Namespace Synchronization
 
                                     ' The last argument is computed in floating point before
                                     ' conversion. With 2 stores and 4 files it is 30 * 2 / 4 = 15.
-                                    If FTSyncCommon.CalculateProgressBarValue(_prgTotalItemsCount, _prgProcessedItemsCount, 12, 30 * syncBeStores.Count / totalFiles, percent) Then
+                                    If FTSyncCommon.CalculateProgressBarValue(_prgTotalItemsCount, _prgProcessedItemsCount, Data.Consts.PrgBarSyncStartValue, Data.Consts.PrgBarSyncEndValue * syncBeStores.Count / totalFiles, percent) Then
                                         worker.ReportProgress(percent, New ProgressReport(ProgressStages.ConvertingItems, IO.Path.GetFileName(beStore.LeftStorePath)))
                                     End If
 
@@ -250,7 +250,7 @@ Namespace Synchronization
                                         If Not SyncFolder(currentFolder, beStore, False, allowedFolderCopyList, worker, e) Then Return FtSyncStatus.SyncStopped
                                     End If
 
-                                    If FTSyncCommon.CalculateProgressBarValue(_prgTotalItemsCount, _prgProcessedItemsCount, 12, 30 * syncBeStores.Count / totalFiles, percent) Then
+                                    If FTSyncCommon.CalculateProgressBarValue(_prgTotalItemsCount, _prgProcessedItemsCount, Data.Consts.PrgBarSyncStartValue, Data.Consts.PrgBarSyncEndValue * syncBeStores.Count / totalFiles, percent) Then
                                         worker.ReportProgress(percent, New ProgressReport(ProgressStages.ConvertingItems, IO.Path.GetFileName(beStore.LeftStorePath)))
                                     End If
 
@@ -299,7 +299,7 @@ Namespace Synchronization
                             Next
                             ' This final report uses the counts from both stores and the
                             ' statistics totals rather than the processed-item counter.
-                            If FTSyncCommon.CalculateProgressBarValue(ItemsCount, FTStatistics.Totals.TotalFoldersCount + FTStatistics.Totals.TotalItemsFoundCount, 12, 30 * syncBeStores.Count / totalFiles - 1, percent) Then
+                            If FTSyncCommon.CalculateProgressBarValue(ItemsCount, FTStatistics.Totals.TotalFoldersCount + FTStatistics.Totals.TotalItemsFoundCount, Data.Consts.PrgBarSyncStartValue, Data.Consts.PrgBarSyncEndValue * syncBeStores.Count / totalFiles - 1, percent) Then
                                 worker.ReportProgress(percent, New ProgressReport(ProgressStages.ConvertingItems, IO.Path.GetFileName(beStore.LeftStorePath)))
                             End If
 
@@ -327,8 +327,8 @@ Namespace Synchronization
                                 ' for this run. An error while recording it is only logged, so
                                 ' Failed is still counted below.
                                 _syncErrors.FailedStores.Add(New FTFailedStore(beStore.SRCGuid, FTOutlookProvider.GetStorePath(beStore.LeftStore, False), ex.Message, FTDbProvider.GetPstErrorCount(beStore.SRCGuid) + 1))
-                            Catch xexc As Exception
-                                FTLog.Error(xexc.Message)
+                            Catch recordEx As Exception
+                                FTLog.Error(recordEx.Message)
                             End Try
                             _syncErrors.Failed += 1
                             FTLog.Error(String.Format(LogTexts.Errors_StoreFailed, FTOutlookProvider.GetStorePath(beStore.LeftStore, False), ex.Message))
@@ -354,7 +354,7 @@ Namespace Synchronization
             Finally
                 ' COM references are released and, unless NoGC is set, a collection is forced so
                 ' that remaining runtime callable wrappers let go of the stores. This runs on
-                ' every return, including STOPPED and ERRORS.
+                ' every return, including SyncStopped and SyncFailed.
                 FTSyncCommon.ReleaseComObject(currentFolder)
                 FTSyncCommon.ReleaseComObject(rdoparentFolder)
                 currentFolder = Nothing
@@ -459,7 +459,7 @@ Namespace Synchronization
             Dim RefFolderEntryID As String = String.Empty
             Dim leftStore As RDOStore = beStore.LeftStore
             Dim rightStore As RDOStore = beStore.RightStore
-            Dim foldertype As Boolean
+            Dim sameType As Boolean
             Dim folderPath As String
             Dim tempFolder As RDOFolder = Nothing
 
@@ -511,8 +511,8 @@ Namespace Synchronization
                             End If
                         Catch : End Try
 
-                        foldertype = FTOutlookProvider.GetRdoFolderTypeFromItemType(NewFolder.DefaultMessageClass) = FTOutlookProvider.GetRdoFolderTypeFromItemType(SourceFolder.DefaultMessageClass)
-                        If Not foldertype Then
+                        sameType = FTOutlookProvider.GetRdoFolderTypeFromItemType(NewFolder.DefaultMessageClass) = FTOutlookProvider.GetRdoFolderTypeFromItemType(SourceFolder.DefaultMessageClass)
+                        If Not sameType Then
                             Return False
                         End If
 
@@ -526,9 +526,9 @@ Namespace Synchronization
 
                         If NewFolder IsNot Nothing Then
 
-                            foldertype = FTOutlookProvider.GetRdoFolderTypeFromItemType(NewFolder.DefaultMessageClass) = FTOutlookProvider.GetRdoFolderTypeFromItemType(SourceFolder.DefaultMessageClass)
+                            sameType = FTOutlookProvider.GetRdoFolderTypeFromItemType(NewFolder.DefaultMessageClass) = FTOutlookProvider.GetRdoFolderTypeFromItemType(SourceFolder.DefaultMessageClass)
 
-                            If Not foldertype Then
+                            If Not sameType Then
                                 Return False
                             End If
 
@@ -614,8 +614,8 @@ Namespace Synchronization
                         Catch
                         End Try
 
-                        foldertype = FTOutlookProvider.GetRdoFolderTypeFromItemType(NewFolder.DefaultMessageClass) = FTOutlookProvider.GetRdoFolderTypeFromItemType(SourceFolder.DefaultMessageClass)
-                        If Not foldertype Then
+                        sameType = FTOutlookProvider.GetRdoFolderTypeFromItemType(NewFolder.DefaultMessageClass) = FTOutlookProvider.GetRdoFolderTypeFromItemType(SourceFolder.DefaultMessageClass)
+                        If Not sameType Then
                             Return False
                         Else
                             FTDbProvider.AddFoldersMetadata(SourceFolder.EntryID, NewFolder.EntryID, LeftStoreGUID, RightStoreGUID, SyncID, Swap)
@@ -625,10 +625,10 @@ Namespace Synchronization
 
                 If NewFolder IsNot Nothing Then
                     If FTOutlookProvider.GetRdoFolderTypeFromItemType(SourceFolder.DefaultMessageClass) = FTOutlookProvider.GetRdoFolderTypeFromItemType(NewFolder.DefaultMessageClass) Then
-                        ' This local shadows the SyncID field. Item sync uses the ID read from the
-                        ' database for the left store, while the folder metadata above is written
-                        ' with the field set by DefinePSTSQL.
-                        Dim SyncID As Integer = FTDbProvider.GetSyncID(LeftStoreGUID, True)
+                        ' Item sync uses the ID read from the database for the left store, while
+                        ' the folder metadata above is written with the SyncID field set by
+                        ' DefinePSTSQL.
+                        Dim leftStoreSyncId As Integer = FTDbProvider.GetSyncID(LeftStoreGUID, True)
                         ' Swap reverses the direction so the right folder becomes the source. Sync
                         ' always passes False.
                         If Not Swap Then
@@ -637,18 +637,18 @@ Namespace Synchronization
                             ' it at the end. Otherwise the contents are synced here and a False
                             ' result stops the walk.
                             If _syncCommon.UseIndexingThread Then
-                                IndexingWorker.AddToIndex(1, SourceFolder, NewFolder, SyncID, LeftStoreGUID)
+                                IndexingWorker.AddToIndex(1, SourceFolder, NewFolder, leftStoreSyncId, LeftStoreGUID)
                             Else
-                                If Not _outlookFoldersSync.SyncOutlookFolders(1, SourceFolder, NewFolder, SyncID, LeftStoreGUID, worker, e) Then Return False
+                                If Not _outlookFoldersSync.SyncOutlookFolders(1, SourceFolder, NewFolder, leftStoreSyncId, LeftStoreGUID, worker, e) Then Return False
                             End If
 
                             Result = True
                         Else
 
                             If _syncCommon.UseIndexingThread Then
-                                IndexingWorker.AddToIndex(1, NewFolder, SourceFolder, SyncID, LeftStoreGUID)
+                                IndexingWorker.AddToIndex(1, NewFolder, SourceFolder, leftStoreSyncId, LeftStoreGUID)
                             Else
-                                If Not _outlookFoldersSync.SyncOutlookFolders(1, NewFolder, SourceFolder, SyncID, LeftStoreGUID, worker, e) Then Return False
+                                If Not _outlookFoldersSync.SyncOutlookFolders(1, NewFolder, SourceFolder, leftStoreSyncId, LeftStoreGUID, worker, e) Then Return False
                             End If
 
                             Result = True
@@ -760,19 +760,19 @@ Namespace Synchronization
 
                 If NewFolder IsNot Nothing Then
                     If FTOutlookProvider.GetRdoFolderTypeFromItemType(SourceFolder.DefaultMessageClass) = FTOutlookProvider.GetRdoFolderTypeFromItemType(NewFolder.DefaultMessageClass) Then
-                        Dim SyncID As Integer = FTDbProvider.GetSyncID(LeftStoreGUID, True)
+                        Dim leftStoreSyncId As Integer = FTDbProvider.GetSyncID(LeftStoreGUID, True)
                         If Not swap Then
                             If _syncCommon.UseIndexingThread Then
-                                IndexingWorker.AddToIndex(1, SourceFolder, NewFolder, SyncID, LeftStoreGUID)
+                                IndexingWorker.AddToIndex(1, SourceFolder, NewFolder, leftStoreSyncId, LeftStoreGUID)
                             Else
-                                If Not _outlookFoldersSync.SyncOutlookFolders(1, SourceFolder, NewFolder, SyncID, LeftStoreGUID, worker, e) Then Return False
+                                If Not _outlookFoldersSync.SyncOutlookFolders(1, SourceFolder, NewFolder, leftStoreSyncId, LeftStoreGUID, worker, e) Then Return False
                             End If
                             Result = True
                         Else
                             If _syncCommon.UseIndexingThread Then
-                                IndexingWorker.AddToIndex(1, NewFolder, SourceFolder, SyncID, LeftStoreGUID)
+                                IndexingWorker.AddToIndex(1, NewFolder, SourceFolder, leftStoreSyncId, LeftStoreGUID)
                             Else
-                                If Not _outlookFoldersSync.SyncOutlookFolders(1, NewFolder, SourceFolder, SyncID, LeftStoreGUID, worker, e) Then Return False
+                                If Not _outlookFoldersSync.SyncOutlookFolders(1, NewFolder, SourceFolder, leftStoreSyncId, LeftStoreGUID, worker, e) Then Return False
                             End If
                             Result = True
                         End If
@@ -866,15 +866,15 @@ Namespace Synchronization
         Private Sub IncreaseProcessedItemsCountForProgressReport(count As Long)
             _prgProcessedItemsCount = UpdateItemsCountForProgressReport(count, _prgProcessedItemsCount, True)
         End Sub
-        Private Function UpdateItemsCountForProgressReport(count As Long, allTemsCount As Long, increase As Boolean) As Long
+        Private Function UpdateItemsCountForProgressReport(count As Long, currentCount As Long, increase As Boolean) As Long
             ' A zero count is taken as 10, so empty folders still move the progress bar. The same
             ' substitution applies on increase and decrease, so Increase(0) adds 10 and
             ' Decrease(0) removes exactly those 10.
-            If count = 0 Then count = 10
+            If count = 0 Then count = Data.Consts.PrgBarEmptyDirectoryItemsEquivalent
             If increase Then
-                Return allTemsCount + count
+                Return currentCount + count
             Else
-                Return allTemsCount - count
+                Return currentCount - count
             End If
         End Function
 
@@ -1321,12 +1321,12 @@ Namespace Synchronization
         ''' (appointment) to 9 (calendar). Any other value gives 0.
         ''' </summary>
         Private Function ItemTypeToFolderType(ByVal ItemType As Long) As Long
-            If ItemType = 0 Then Return 6
-            If ItemType = 1 Then Return 9
-            If ItemType = 2 Then Return 10
-            If ItemType = 3 Then Return 13
-            If ItemType = 4 Then Return 11
-            If ItemType = 5 Then Return 12
+            If ItemType = 0 Then Return rdoDefaultFolders.olFolderInbox
+            If ItemType = 1 Then Return rdoDefaultFolders.olFolderCalendar
+            If ItemType = 2 Then Return rdoDefaultFolders.olFolderContacts
+            If ItemType = 3 Then Return rdoDefaultFolders.olFolderTasks
+            If ItemType = 4 Then Return rdoDefaultFolders.olFolderJournal
+            If ItemType = 5 Then Return rdoDefaultFolders.olFolderNotes
 
             Return 0
         End Function

@@ -42,11 +42,11 @@ Public Class IndexingWorker
     Private ReadOnly _mainWorker As BackgroundWorker
     Private ReadOnly _mainWorkerE As System.ComponentModel.DoWorkEventArgs
     Private _FinishedAdding As Boolean
-    Private _m_workerCompletedIndexing As Boolean = True
+    Private _indexingCompleted As Boolean = True
 
     Public ReadOnly Property IsRunning() As Boolean
         Get
-            Return Not Me.m_workerCompletedIndexing
+            Return Not Me.IndexingCompleted
         End Get
     End Property
 
@@ -68,12 +68,12 @@ Public Class IndexingWorker
         End Set
     End Property
 
-    Private Property m_workerCompletedIndexing() As Boolean
+    Private Property IndexingCompleted() As Boolean
         Get
-            Return Me._m_workerCompletedIndexing
+            Return Me._indexingCompleted
         End Get
         Set(ByVal value As Boolean)
-            Me._m_workerCompletedIndexing = value
+            Me._indexingCompleted = value
         End Set
     End Property
 
@@ -152,12 +152,12 @@ Public Class IndexingWorker
     Private Sub Run()
         ' The flag prevents a second RunWorkerAsync while one is running. It is set back if the
         ' start throws, so a later AddToIndex can try again.
-        If (Me.m_workerCompletedIndexing AndAlso (Me.queue.Count > 0 And Not _mainWorker.CancellationPending And Not (Me.worker.IsBusy))) Then
+        If (Me.IndexingCompleted AndAlso (Me.queue.Count > 0 And Not _mainWorker.CancellationPending And Not (Me.worker.IsBusy))) Then
             Try
-                Me.m_workerCompletedIndexing = False
+                Me.IndexingCompleted = False
                 Me.worker.RunWorkerAsync()
             Catch ex As Exception
-                Me.m_workerCompletedIndexing = True
+                Me.IndexingCompleted = True
             End Try
         End If
     End Sub
@@ -167,7 +167,7 @@ Public Class IndexingWorker
         ' worker ever started, the flag is already True and the wait returns at once.
         FinishedAdding = True
         FTLog.Debug("Indexing Thread: Main synchronization thread informed that it's waiting for indexing to complete.")
-        While (Not (m_workerCompletedIndexing))
+        While (Not (IndexingCompleted))
             System.Threading.Thread.Sleep(500)
         End While
         FTLog.Debug("Indexing Thread: Indexing has been complete. Returning to Main synchronization thread.")
@@ -177,7 +177,7 @@ Public Class IndexingWorker
     End Sub
 
     Private Sub worker_RunWorkerCompleted(ByVal sender As Object, ByVal e As System.ComponentModel.RunWorkerCompletedEventArgs) Handles worker.RunWorkerCompleted
-        Me.m_workerCompletedIndexing = True
+        Me.IndexingCompleted = True
     End Sub
 
     ''' <summary>
@@ -185,7 +185,7 @@ Public Class IndexingWorker
     ''' </summary>
     Private Sub worker_indexingWorkerCompleted(ByVal result As Exception)
         Me.resultException = result
-        Me.m_workerCompletedIndexing = True
+        Me.IndexingCompleted = True
     End Sub
 End Class
 End Namespace
