@@ -122,8 +122,8 @@ Public Class PstFileAddToOutlookManager
         Dim MAPIFolder As Outlook.MAPIFolder
 
         For Each MAPIFolder In Folders
-            ' Every folder whose name matches the inbox name
-            ' is selected in turn, which expands its tree in the explorer.
+            ' Every folder whose name matches the inbox name is selected in turn, which expands its
+            ' tree in the explorer.
             If MAPIFolder.Name = olNameSpace.GetDefaultFolder(Outlook.OlDefaultFolders.olFolderInbox).Name Then application.ActiveExplorer().CurrentFolder = MAPIFolder
             'The Outlook enigine throws an error if you try to
             'get the .Folders collection of a deleted (no parent)
